@@ -1,0 +1,36 @@
+Imports System.Windows
+Imports System.Windows.Forms
+Imports DalleNix
+Imports System.Windows.Input
+Imports System.Windows.Markup
+Imports System.Windows.Controls
+
+''' <summary>
+''' Frameless window that shows unknown tags from the main window view model, supplied through
+''' SetData.
+''' </summary>
+Public Class frmUnknownTags
+
+    Dim MyData As vmMainWindow
+
+    ''' <summary>
+    ''' DragMove only works while the left button is down, so check the button first.
+    ''' </summary>
+    Private Sub frmNewEvent_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles MyBase.MouseDown
+        If e.LeftButton = MouseButtonState.Pressed Then Me.DragMove()
+    End Sub
+    Public Sub CloseMe()
+        Me.Close()
+    End Sub
+    Private Sub btnClose_Click(sender As Object, e As RoutedEventArgs)
+        CloseMe()
+    End Sub
+
+    ''' <summary>
+    ''' Bindings have no source until this runs.
+    ''' </summary>
+    Public Sub SetData(ByVal DF As vmMainWindow)
+        MyData = DF
+        Me.DataContext = MyData
+    End Sub
+End Class

@@ -1,0 +1,40 @@
+''' <summary>
+''' Name/value pair with an integer value. ToString gives "Name:Value", for example "Laps:3".
+''' </summary>
+Public Class mKeyPairInt
+    Inherits mBase
+    Private _KeyName As String
+    Public Property KeyName() As String
+        Get
+            Return _KeyName
+        End Get
+        Set(ByVal value As String)
+            _KeyName = value
+            OnPropertyChanged("KeyName")
+        End Set
+    End Property
+    Private _KeyValue As Integer
+    Public Property KeyValue() As Integer
+        Get
+            Return _KeyValue
+        End Get
+        Set(ByVal value As Integer)
+            _KeyValue = value
+            OnPropertyChanged("KeyValue")
+        End Set
+    End Property
+    Public Sub New()
+
+    End Sub
+    ''' <summary>
+    ''' Sets the fields directly, so no change events are raised during construction.
+    ''' </summary>
+    Public Sub New(ByVal Name As String, ByVal Value As Integer)
+        _KeyName = Name
+        _KeyValue = Value
+    End Sub
+
+    Public Overrides Function ToString() As String
+        Return KeyName & ":" & KeyValue
+    End Function
+End Class

@@ -1,0 +1,7 @@
+Imports System.Windows.Controls
+''' <summary>
+''' Code-behind has no logic; the layout lives entirely in the XAML.
+''' </summary>
+Public Class vwXMLStationObject
+
+End Class
