@@ -491,6 +491,7 @@ Partial Class vmMainWindow
         ' A cancelled dialog leaves FileName empty, so nothing is opened.
         If Not MyOpenDialog.FileName = "" Then
             OpenTagMap(MyOpenDialog.FileName)
+            HasChanged = True
         End If
 
     End Sub
@@ -503,6 +504,7 @@ Partial Class vmMainWindow
             UserStartNo = 1
             UserTagID = ""
             TheTagMap.Clear()
+            HasChanged = True
             DisplayMessage = GetResource("lblTagmapCleared")
         End If
 
@@ -513,6 +515,7 @@ Partial Class vmMainWindow
             ' ObservableCollection.Remove returns False for an entry that is not in the list, or
             ' for Nothing, instead of throwing.
             TheTagMap.Remove(SelectedTag)
+            HasChanged = True
 
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -559,6 +562,7 @@ Partial Class vmMainWindow
                         If SelectedTag.StartNo = UserStartNo Then
                             If SelectedTag.TAG <> UserTagID Then
                                 SelectedTag.TAG = UserTagID
+                                HasChanged = True
                             End If
                         Else
                             If SelectedTag.TAG = UserTagID Then
@@ -594,6 +598,7 @@ Partial Class vmMainWindow
                                     Next
                                     If Not iSNPresent Then
                                         TheTagMap.Add(New mEditTagMapObject(UserTagID, UserStartNo, GetResource("lblTagAdded")))
+                                        HasChanged = True
                                     End If
                                 End If
                             End If
