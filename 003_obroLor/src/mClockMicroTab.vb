@@ -96,7 +96,7 @@ Partial Public Class mClockMicroTab
 			' A new manager and connection are made for every send and are closed at the end.
 			m_DisplayMng = New DisplayBoardManager(technology:=Technology.Fibers,
 																						 model:=Me.ModelType,
-																						 protocolType:=CommunicationProtocol.ENC28j60)
+																						 communicationProtocol:=CommunicationProtocol.ENC28j60)
 			m_DisplayMng.EthIPAddress = Me.IPAdress
 			m_DisplayMng.EthPortNumber = Me.Port
 			m_DisplayMng.OpenConnection()
@@ -121,10 +121,10 @@ Partial Public Class mClockMicroTab
 				' The WS1355 shows clock number 1, while other models show clock number 0 with
 				' text font 3.
 				If ModelType = Model.WS1355 Then
-					m_DisplayMng.ShowClock1(clocknumber:=1, timeFormat:=TimeFormat.H_MM_SS)
+					m_DisplayMng.ShowClock1(column:=1, format:=TimeFormat.H_MM_SS)
 				Else
 					m_DisplayMng.SetEmulationTextFont(GraphFont.kTextFont3)
-					m_DisplayMng.ShowClock1(clocknumber:=0, timeFormat:=TimeFormat.H_MM_SS)
+					m_DisplayMng.ShowClock1(column:=0, format:=TimeFormat.H_MM_SS)
 				End If
 			Else
 				'WS1355MicroTab - Set to Zero

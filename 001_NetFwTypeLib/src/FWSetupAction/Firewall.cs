@@ -51,6 +51,7 @@ namespace FWSetupAction {
 
         protected object getInstance(String typeName) {
             // the uuid.. server is a fixed value.
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT) return WindowsFirewallStandIn.StandInFirewall.CreateInstance(typeName);
             if (typeName == "INetFwMgr")
                 return Activator.CreateInstance(
                     Type.GetTypeFromCLSID(new Guid("{304CE942-6E39-40D8-943A-B913C40C9CD4}")));
