@@ -512,6 +512,10 @@ Partial Public Class mNewiPicoRemoteCloud
         End Function
 
         Public Overrides Sub Execute(parameter As Object)
+            Dim frm As New frmRemoteStations
+            frm.DataContext = MyData
+            frm.Owner = MyData.MyParent.MyForm
+            frm.Show()
         End Sub
 
     End Class

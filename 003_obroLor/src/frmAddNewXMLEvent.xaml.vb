@@ -7,7 +7,7 @@ Imports System.Windows.Input
 ''' View model for the new-event dialog. It registers one event with the web service and, on
 ''' success, takes one web licence and selects the new event.
 ''' </summary>
-Public Class vmAddNewXMLEvent
+Partial Public Class vmAddNewXMLEvent
     Inherits mBase
 
 
@@ -181,6 +181,7 @@ Public Class vmAddNewXMLEvent
 #End Region
 
     'Command Classes
+#If False Then ' Repeat of the fuller copy in vmAddNewXMLEvent.vb (with its CanExecute checks), which is the one built.
     Public Class DoMakeNewEventCommand
         Implements ICommand
 
@@ -210,5 +211,6 @@ Public Class vmAddNewXMLEvent
 
         End Sub
     End Class
+#End If
 
 End Class

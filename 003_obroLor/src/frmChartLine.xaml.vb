@@ -25,6 +25,10 @@ Partial Public Class frmChartLine
     CloseMe()
   End Sub
 
+  Private Sub btnSavePng_Click(sender As Object, e As RoutedEventArgs)
+    MyData.ExportGraph()
+  End Sub
+
   Private Sub frmEditDistance_MouseDown(sender As Object, e As Input.MouseButtonEventArgs) Handles Me.MouseDown
     If e.LeftButton = Input.MouseButtonState.Pressed Then
       Me.DragMove()

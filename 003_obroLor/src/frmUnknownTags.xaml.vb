@@ -27,6 +27,15 @@ Public Class frmUnknownTags
     End Sub
 
     ''' <summary>
+    ''' Adds the selected unknown tag to the tag map with bib -1.
+    ''' </summary>
+    Private Sub btnAddToTagMap_Click(sender As Object, e As RoutedEventArgs)
+        If MyData IsNot Nothing AndAlso MyData.TagHandler.SelectedUnknownTag IsNot Nothing Then
+            MyData.DoAddBiBToUnKnownTag()
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Bindings have no source until this runs.
     ''' </summary>
     Public Sub SetData(ByVal DF As vmMainWindow)

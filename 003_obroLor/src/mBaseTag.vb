@@ -1,5 +1,8 @@
 Imports System.Windows
 
+' The one tag class of the suite: built into 006_DalleNix (DalleNix.vbproj links this file) as
+' DalleNix.Common.mBaseTag, which obroLor uses through its DalleNix.Common import.
+Namespace Common
 ''' <summary>
 ''' Wraps one raw reader string and derives ID, time and type from its length: 36 characters is a
 ''' finish read, 30 is a start read. Any other length leaves TagType Unknown, TagID 0 and TagTime at
@@ -388,3 +391,4 @@ Public Class mBaseTag
 
 
 End Class
+End Namespace

@@ -78,7 +78,7 @@ Partial Public Class mClockLapCounter
             ' Every format change is persisted at once.
             _SelectedDisplayFormat = value
             onPropertyChanged("SelectedDisplayFormat")
-            SaveExternalClocks()
+            MyData.SaveExternalClocks()
         End Set
     End Property
 
@@ -164,15 +164,15 @@ Partial Public Class mClockLapCounter
                     MG.CloseConnection()
                     MG.Dispose()
                 Catch ex As Exception
-                    DebugData("Unable to write to MicroGraph.", True)
+                    MyData.DebugData("Unable to write to MicroGraph.", True)
                 End Try
 
 
             Else
-                DebugData("Unable to write to MicroGraph.", True)
+                MyData.DebugData("Unable to write to MicroGraph.", True)
             End If
         Catch ex As Exception
-            DebugData("Unable to write to MicroGraph.", True)
+            MyData.DebugData("Unable to write to MicroGraph.", True)
         End Try
 
     End Sub
@@ -186,7 +186,7 @@ Partial Public Class mClockLapCounter
 
         ' Updates happen only after post-loading and only for contestants whose last lap matches
         ' the checkpoint filter, or for all of them when the filter is empty.
-        If FLAG_POSTLOADINGDONE = True And (CheckpointFilter = "" _
+        If MyData.FLAG_POSTLOADINGDONE = True And (CheckpointFilter = "" _
                                             Or csCont.LastLapName = CheckpointFilter) Then
 
             For Each cCPoint As mCheckpointTimeObject In csCont.CheckPoints

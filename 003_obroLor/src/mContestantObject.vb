@@ -1580,7 +1580,7 @@ Partial Public Class mContestantObject
     ''' name unless it is "Start", and the last time as hh:mm:ss with one second added. Only the
     ''' Hours component is written.
     ''' </summary>
-    Public Function ToGalrotroExportString() As String
+    Public Function ToVodafoneExportString() As String
         Dim sOut As String = FullName.ToUpper & "," & BibNumber & "," & Replace(Distance.ToUpper, "KM", "", , , CompareMethod.Text) & ","
 
         If LastLapName <> "Start" Then
@@ -1636,9 +1636,9 @@ Partial Public Class mContestantObject
         MyC.Category = Categorie
 
 
-        Dim lCheck As New List(Of CheckpointObject)
+        Dim lCheck As New List(Of wsDPS.CheckpointObject)
         For Each cp In CheckPoints
-            Dim cpOut As New CheckpointObject
+            Dim cpOut As New wsDPS.CheckpointObject
             cpOut.CheckpointName = cp.CheckpointName
             If LapType = LapTypes.Cumulative Then
                 cpOut.CheckpointResult = cp.CummulativeString
@@ -1669,7 +1669,7 @@ Partial Public Class mContestantObject
         MyC.TotalDistance = TotalDistanceInt
         MyC.TotalDistanceString = TotalDistance
         ' ExtraData is always sent as an empty array.
-        Dim lKeys As New List(Of KeyPairObject)
+        Dim lKeys As New List(Of wsDPS.KeyPairObject)
         MyC.ExtraData = lKeys.ToArray
         Return MyC
     End Function

@@ -389,10 +389,10 @@ Partial Public Class mDistanceObject
             ChartPointsOveral.Add(New DataPoint(CurrHour, 1))
 
         Else
-            ' DataPoint is a value type, so the last point is copied, incremented and stored back.
-            ' Assigning the item also raises a replace notification for bound views.
+            ' DataPoint is a value type that cannot be changed, so the last point is replaced by one
+            ' with Y one higher. Assigning the item also raises a replace notification for bound views.
             Dim DP As DataPoint = ChartPointsOveral.Item(ChartPointsOveral.Count - 1)
-            DP.Y += 1
+            DP = New DataPoint(DP.X, DP.Y + 1)
             ChartPointsOveral.Item(ChartPointsOveral.Count - 1) = DP
 
         End If

@@ -221,6 +221,10 @@ Partial Public Class mNewiPicoElite
     End Sub
 
 
+    Private _DoSyncTime As DoSyncTimeCommand
+    Private _DoClearReader As DoClearReaderCommand
+    Private _DoDownloadTTY As DoDownloadTTYCommand
+    Private _DoDownloadFSLS As DoDownloadFSLSCommand
     Public Property DoSyncTime() As DoSyncTimeCommand
         Get
             Return _DoSyncTime
@@ -457,7 +461,7 @@ Partial Public Class mNewiPicoElite
 
     Public Overrides Sub SetIcon()
         Select Case ConnectionState
-            Case obroLor.ReaderConnectionStates.Connected
+            Case ReaderConnectionStates.Connected
                 ' A connected but unsynced reader shows the clock-warning icon set in the
                 ' constructor.
                 If TimeSyncOk = True Then
@@ -465,11 +469,11 @@ Partial Public Class mNewiPicoElite
                 Else
                     Icon = iconYellow
                 End If
-            Case obroLor.ReaderConnectionStates.Connecting
+            Case ReaderConnectionStates.Connecting
                 Icon = iconYellow
-            Case obroLor.ReaderConnectionStates.ConnectionError
+            Case ReaderConnectionStates.ConnectionError
                 Icon = iconRed
-            Case obroLor.ReaderConnectionStates.Disconnected
+            Case ReaderConnectionStates.Disconnected
                 Icon = iconGrey
             Case Else
         End Select

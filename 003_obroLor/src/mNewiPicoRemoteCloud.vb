@@ -74,7 +74,7 @@ Partial Public Class mNewiPicoRemoteCloud
             Try
                 Dim DPS As New MyDPSWebserviceClient
                 Dim bList As New List(Of RemoteStationStateObject)
-                bList = DPS.RemoteServices_GetRemoteStationState(MyParent.Settings.Licence).ToList
+                bList = DPS.RemoteServices_GetRemoteStationState(MyParent.Settings.XMLKeyToken).ToList
                 For Each remoteStation In bList
                     'Update remote station status
                     Dim bFound As Boolean = False

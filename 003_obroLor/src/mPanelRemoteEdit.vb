@@ -723,7 +723,7 @@ Public Class mPanelRemoteEdit
 
 
     ''' <summary>
-    ''' This command and DoUploadEventImageCommand both run UploadEventImage.
+    ''' Shows the selected event's image as the server holds it (GetDisplayEventImage).
     ''' </summary>
     Public Class DoDownloadImageCommand
         Implements ICommand
@@ -734,7 +734,7 @@ Public Class mPanelRemoteEdit
             _CommandManager = CommandManager
         End Sub
         Public Sub DoExecute(ByVal parameter As Object) Implements System.Windows.Input.ICommand.Execute
-            _CommandManager.UploadEventImage()
+            _CommandManager.GetDisplayEventImage()
         End Sub
         Public Function DoCanExecute(ByVal parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
             Return _CommandManager.SelectedEvent IsNot Nothing
@@ -782,7 +782,7 @@ Public Class mPanelRemoteEdit
                 If iLen > 0 Then
                     ' checked size filesize, now check width/height
                     Try
-                        Dim img As Drawing.Image = Drawing.Image.FromFile(dialog.FileName)
+                        Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(dialog.FileName)
                         iWidth = img.Width
                         iHeight = img.Height
                         img = Nothing

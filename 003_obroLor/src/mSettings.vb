@@ -43,7 +43,7 @@ Partial Public Class mSettings
 
     Private _FromDate As Long = 0
     Private _AllTimeFormats As New List(Of TimeDisplayFormats)
-    Private LoadedLanguage As New mLanguageObject("English", "EN", "uk-us.png")
+    Private LoadedLanguage As New mLanguageObject("English", "EN", "uk-us")
     Private _RaceDBiD As Integer = -1
 
     Private _WebServiceFilter As New Generic.Dictionary(Of Integer, Integer)
@@ -1768,14 +1768,6 @@ Partial Public Class mSettings
         AllTimeFormats.Add(TimeDisplayFormats.OneDigitHour)
         AllTimeFormats.Add(TimeDisplayFormats.NoHour)
 
-        ' These entries are translated labels. SetMessage and SaveEditMessage match against the
-        ' same resource keys.
-        MessageListCombo.Add(MyData.GetResource("lblEditSMSLapMessage", ""))
-        MessageListCombo.Add(MyData.GetResource("lblEditSMSMessage", ""))
-        MessageListCombo.Add(MyData.GetResource("lblEditWSStartMessage", ""))
-        MessageListCombo.Add(MyData.GetResource("lblEditWSLapMessage", ""))
-        MessageListCombo.Add(MyData.GetResource("lblEditWSLiveView", ""))
-        MessageListCombo.Add(MyData.GetResource("lblEditEmail", ""))
         'Load settings from disk.
         LoadSettings()
         ' This relies on LoadedLanguage, which comes from the Settings.txt just read.
@@ -1784,6 +1776,14 @@ Partial Public Class mSettings
         LoadLanguages()
         'Load local event settings.
         LoadLocalSettings()
+        ' These entries are translated labels. SetMessage and SaveEditMessage match against the
+        ' same resource keys.
+        MessageListCombo.Add(MyData.GetResource("lblEditSMSLapMessage", ""))
+        MessageListCombo.Add(MyData.GetResource("lblEditSMSMessage", ""))
+        MessageListCombo.Add(MyData.GetResource("lblEditWSStartMessage", ""))
+        MessageListCombo.Add(MyData.GetResource("lblEditWSLapMessage", ""))
+        MessageListCombo.Add(MyData.GetResource("lblEditWSLiveView", ""))
+        MessageListCombo.Add(MyData.GetResource("lblEditEmail", ""))
 
 
         'Load message texts.
@@ -1807,7 +1807,8 @@ Partial Public Class mSettings
 
         Validator.Licence = Licence
         Validator.OptionLapCounter = OptionLapCounter
-        Validator.StartValidation()
+        ' An empty licence is validated by CheckBaseSettings once the user has entered one.
+        If Licence <> "" Then Validator.StartValidation()
 
     End Sub
 
@@ -3586,7 +3587,7 @@ Partial Public Class mSettings
                     'Check if image is within max size
                     If FileSize > 0 Then
                         Try
-                            Dim ss As System.Drawing.Image = Drawing.Image.FromFile(OFD.FileName)
+                            Dim ss As System.Drawing.Image = System.Drawing.Image.FromFile(OFD.FileName)
                             ImageWidth = ss.Width
                             ImageHeight = ss.Height
                             ss = Nothing

@@ -456,9 +456,9 @@ Public Class mXMLReaderStateObject : Inherits mBase
             'update action table for that station...
             Try
                 Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
-                ' Arguments in order: key token, event ID, station GUID, command name, reader
+                ' Arguments in order: key token, event GUID, station GUID, command name, reader
                 ' name, command text. A False result is logged as an error.
-                Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEventID, Me.StationGUID, "PopupMessage", Me.ReaderName, sMessage)
+                Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "PopupMessage", Me.ReaderName, sMessage)
                 'now close...
                 clientS.Close()
                 If bResult Then
@@ -484,7 +484,7 @@ Public Class mXMLReaderStateObject : Inherits mBase
         'update action table for that station...
         Try
             Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
-            Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEventID, Me.StationGUID, "SyncTime", Me.ReaderName, "")
+            Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "SyncTime", Me.ReaderName, "")
             'now close...
             clientS.Close()
             If bResult Then
@@ -507,7 +507,7 @@ Public Class mXMLReaderStateObject : Inherits mBase
         'update action table for that station...
         Try
             Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
-            Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEventID, Me.StationGUID, "DownloadFSLS", Me.ReaderName, "")
+            Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "DownloadFSLS", Me.ReaderName, "")
             'now close...
             clientS.Close()
             If bResult Then
@@ -530,7 +530,7 @@ Public Class mXMLReaderStateObject : Inherits mBase
         'update action table for that station...
         Try
             Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
-            Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEventID, Me.StationGUID, "Connect", Me.ReaderName, "")
+            Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "Connect", Me.ReaderName, "")
             'now close...
             clientS.Close()
             If bResult Then
@@ -553,7 +553,7 @@ Public Class mXMLReaderStateObject : Inherits mBase
         'update action table for that station...
         Try
             Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
-            Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEventID, Me.StationGUID, "Disconnect", Me.ReaderName, "")
+            Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "Disconnect", Me.ReaderName, "")
             'now close...
             clientS.Close()
             If bResult Then
@@ -581,7 +581,7 @@ Public Class mXMLReaderStateObject : Inherits mBase
         ' The list is emptied before the call, so after a failed call it stays empty.
         Me.StationFiles.Clear()
         Try
-            aFiles = Await clientS.GetFileNamesAsync(Me.MyParent.Settings.Licence, Me.StationGUID)
+            aFiles = Await clientS.GetFileNamesAsync(Me.MyParent.Settings.XMLKeyToken, Me.StationGUID)
         Catch ex As Exception
             Me.LogIt("Unable to download file information:" & vbCrLf & ex.Message)
         End Try

@@ -295,9 +295,9 @@ Public Class vmContestants
         ' strSQLWHERE is empty exactly when all three filters are empty, so only the ordering is
         ' applied.
         If SearchForText = "" And SearchForAff = "" And SearchForCat = "" Then
-            SearchQuery = Items.OrderBy(strSQLORDERBY)
+            SearchQuery = Items.AsQueryable.OrderBy(strSQLORDERBY)
         Else
-            SearchQuery = Items.Where(strSQLWHERE, arrSearchParams.ToArray).OrderBy(strSQLORDERBY)
+            SearchQuery = Items.AsQueryable.Where(strSQLWHERE, arrSearchParams.ToArray).OrderBy(strSQLORDERBY)
         End If
 
 

@@ -143,10 +143,10 @@ Partial Public Class vmDataServer
         sOut = Replace(sOut, "##LAPNO", CType(LapNo, String), , , CompareMethod.Text)
         sOut = Replace(sOut, "##TOTALDISTANCE", cs.TotalDistance, , , CompareMethod.Text)
         sOut = Replace(sOut, "##DISTANCE", cs.TotalDistance, , , CompareMethod.Text)
-        ' Unless useDorleNixSMS is set, the whole text is trimmed and URL-escaped, because
+        ' Unless useSplitTimeSMS is set, the whole text is trimmed and URL-escaped, because
         ' SendSMSThreadProc puts it into SMSURL as a query value. GenerateMailMessage builds its
         ' body through this same function, so the e-mail body is escaped too.
-        If Not MyData.Settings.useDorleNixSMS Then
+        If Not MyData.Settings.useSplitTimeSMS Then
             sOut = Uri.EscapeDataString(Trim(sOut))
         End If
             Return sOut
@@ -208,9 +208,6 @@ Partial Public Class vmDataServer
 
             Try
                 Dim csMessaged As mContestantObject = csUpdate.Clone
-                ' The queued copy has its e-mail blanked. bgwQueue_DoWork only e-mails when Email
-                ' is not empty, so it sends no e-mail for items queued here.
-                csMessaged.Email = ""
                 ' The final and lap flags are copied onto the clone, so the queued copy carries
                 ' the same markers that the SMS, web-service and e-mail checks test.
                 csMessaged.DataServerUpdateFinalResult = csUpdate.DataServerUpdateFinalResult
@@ -313,7 +310,7 @@ Partial Public Class vmDataServer
             End If
             ' Entries with an empty message or phone number are taken off the queue and dropped.
             If Not sMesage = "" And Not sPhone = "" Then
-                If Not MyData.Settings.useDorleNixSMS Then
+                If Not MyData.Settings.useSplitTimeSMS Then
                     ' ##PHONE is replaced before ##TEXT, so text inside the message is never
                     ' treated as a tag.
                     Dim sURL As String = ParseURLToSend(Trim(MyData.Settings.SMSURL), sPhone)
@@ -754,6 +751,10 @@ Partial Public Class vmDataServer
 
             End Try
         End If
+        Try
+            MyData.MyForm.Dispatcher.Invoke(Sub() MyData.Settings.FLAG_WS_IS_UP = (sPong = "Pong"))
+        Catch ex As Exception
+        End Try
         threadPingWS = Nothing
     End Sub
 

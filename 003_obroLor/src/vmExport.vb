@@ -255,7 +255,7 @@ Partial Public Class vmExport
 
 			TotalContestants = q.Count
 			Try
-				Dim t As New Threading.Thread(AddressOf ExportThreadProc)
+				Dim t As New System.Threading.Thread(AddressOf ExportThreadProc)
 				t.Start()
 			Catch ex As Exception
 				MsgBox("Unable to start export thread:" & vbCrLf & ex.Message)

@@ -713,7 +713,7 @@ Partial Public Class vmMainWindow
         End Try
 
         Try
-            If Not File.Exists(ResultFolder & "\" & sFile) Then
+            If Not File.Exists(ResultFolder & "\" & sFile & ".csv") Then
                 Dim writer As StreamWriter = New StreamWriter(ResultFolder & "\" & sFile & ".csv", False, Encoding.UTF8)
                 writer.WriteLine(sHeader)
                 writer.Flush()
@@ -1454,7 +1454,7 @@ Partial Public Class vmMainWindow
     End Function
 
     ''' <summary>
-    ''' LicenceOk and LicenceTempOK add no suffix; states not listed get " - DEMO.".
+    ''' LicenceOk adds no suffix; states not listed get " - DEMO.".
     ''' </summary>
     Public Sub CreateHeader()
         Dim FormHeader As String = ""
@@ -1462,16 +1462,15 @@ Partial Public Class vmMainWindow
         FormHeader = GetResource("lblMainWindowHeader") & " " & CStr(iBuildNo) & " - " & " " & Settings.EventFolder
 
         Select Case Settings.Validator.State
-            Case ValidatorReturnState.LicenceWarning
+            Case ValidatorReturnState.Warning
                 FormHeader = FormHeader & " - License warning, contact Northwind Support."
-            Case ValidatorReturnState.LicenceExpired
+            Case ValidatorReturnState.Expired
                 FormHeader = FormHeader & " - License has expired, demo mode."
-            Case ValidatorReturnState.LicenceDisabled
+            Case ValidatorReturnState.Disabled
                 FormHeader = FormHeader & " - License has been disabled, demo mode."
-            Case ValidatorReturnState.LicenceUnknown
+            Case ValidatorReturnState.NotFound
                 FormHeader = FormHeader & " - Unknown license, demo mode."
             Case ValidatorReturnState.LicenceOk
-            Case ValidatorReturnState.LicenceTempOK
             Case Else
                 FormHeader = FormHeader & " - DEMO."
         End Select
@@ -1579,7 +1578,7 @@ Partial Public Class vmMainWindow
 
     ''' <summary>
     ''' With NoDigits 0, any milliseconds round the seconds up. For example, 1:02:03.450 becomes
-    ''' 1:02:04. NoHour leaves out a zero hour, as in 02:04. Hour24 pads it, as in 00:02:04. Any
+    ''' 1:02:04. NoHour leaves out a zero hour, as in 02:04. TwoDigitHour pads it, as in 00:02:04. Any
     ''' other format gives 0:02:04. When the span is a day or more the format setting is ignored,
     ''' giving 1d 01:02:04.
     ''' </summary>
@@ -1595,7 +1594,7 @@ Partial Public Class vmMainWindow
                     If ResultTimespan.Hours > 0 Then
                         sRes = CStr(ResultTimespan.Hours) & ":"
                     End If
-                Case TimeDisplayFormats.Hour24
+                Case TimeDisplayFormats.TwoDigitHour
                     sRes = Make2(CStr(ResultTimespan.Hours)) & ":"
                 Case Else
                     sRes = CStr(ResultTimespan.Hours) & ":"
@@ -1969,9 +1968,9 @@ Partial Public Class vmMainWindow
                                         NewPelviRia.ReaderType = ReaderTypes.Elite
                                         NewPelviRia.Name = rStr(1)
                                         NewPelviRia.IPAddress = rStr(2)
+                                        NewPelviRia.ReaderMode = CInt(rStr(5))
                                         NewPelviRia.Port = rStr(3)
                                         NewPelviRia.CheckPoint = rStr(4)
-                                        NewPelviRia.ReaderMode = CInt(rStr(5))
                                         AddHandler NewPelviRia.evtReceiveTag, AddressOf evtReceiveTag
                                         AddHandler NewPelviRia.RemoveMe, AddressOf evtRemoveNewiPico
                                         AddHandler NewPelviRia.EditMe, AddressOf evtEditiPico
@@ -1981,9 +1980,9 @@ Partial Public Class vmMainWindow
                                         NewPelviRia.ReaderType = ReaderTypes.Octal
                                         NewPelviRia.Name = rStr(1)
                                         NewPelviRia.IPAddress = rStr(2)
+                                        NewPelviRia.ReaderMode = CInt(rStr(5))
                                         NewPelviRia.Port = rStr(3)
                                         NewPelviRia.CheckPoint = rStr(4)
-                                        NewPelviRia.ReaderMode = CInt(rStr(5))
                                         AddHandler NewPelviRia.evtReceiveTag, AddressOf evtReceiveTag
                                         AddHandler NewPelviRia.RemoveMe, AddressOf evtRemoveNewiPico
                                         AddHandler NewPelviRia.EditMe, AddressOf evtEditiPico
@@ -2041,14 +2040,10 @@ Partial Public Class vmMainWindow
     End Sub
 
     ''' <summary>
-    ''' Tags are only appended here, and the router is started only when idle. A router that is
-    ''' already running must pick up tags added while it works, or they wait until the next call.
+    ''' Reader tags go to the tag router's queue (AddTags), which starts the router when idle.
     ''' </summary>
     Public Sub evtReceiveTag(Tags As List(Of mBaseTag))
-        For Each Tag As mBaseTag In Tags
-            TagHandler.IncommmingBuffer.Add(Tag)
-        Next
-        If Not TagHandler.bgwTagRouter.IsBusy Then TagHandler.bgwTagRouter.RunWorkerAsync()
+        TagHandler.AddTags(Tags)
     End Sub
 
     ''' <summary>
@@ -2369,6 +2364,12 @@ Partial Public Class vmMainWindow
             _VirtualiPicoVisibility = value
             OnPropertyChanged("VirtualiPicoVisibility")
         End Set
+    End Property
+
+    Public ReadOnly Property VirtualiPico() As mVirtualiPico
+        Get
+            Return _VirtualiPico
+        End Get
     End Property
 
     Public Property BackgroundImage() As String

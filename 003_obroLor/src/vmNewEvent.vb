@@ -8,7 +8,7 @@ Imports System.Windows.Input
 ''' optionally parses a tag map file, and creates the event folder with TagMap.txt and
 ''' Contestants.txt.
 ''' </summary>
-Public Class vmNewEvent
+Partial Public Class vmNewEvent
     Inherits mBase
 
     Private MyForm As frmNewEvent
@@ -284,6 +284,7 @@ Public Class vmNewEvent
     End Function
 
     ' Define DoCreateEvent command
+#If False Then ' Repeat of the fuller copy in vmNewEvent.2.vb (with its CanExecute checks), which is the one built.
     Public Class DoCreateEventCommand
         Implements ICommand
 
@@ -304,6 +305,7 @@ Public Class vmNewEvent
         End Sub
 
     End Class
+#End If
 
     ''' <summary>
     ''' Creates the event folder, then TagMap.txt, then Contestants.txt. It sets the created flag
@@ -405,6 +407,7 @@ Public Class vmNewEvent
     End Sub
 
     ' Define Select Tag Map command
+#If False Then ' Repeat of the fuller copy in vmNewEvent.2.vb (with its CanExecute checks), which is the one built.
     Public Class DoSelectTagMapCommand
         Implements ICommand
 
@@ -425,6 +428,7 @@ Public Class vmNewEvent
         End Sub
 
     End Class
+#End If
 
 
 #End Region

@@ -7,7 +7,7 @@ Imports System.Windows.Input
 ''' View model for the reader dialog. It adds, edits or deletes a reader and pings the reader's IP
 ''' address whenever the reader raises IPChanged.
 ''' </summary>
-Public Class vmNewiPicoForm
+Partial Public Class vmNewiPicoForm
     Inherits mBase
 
     Private Const iconGray As String = "/obroLor;component/Images/OrbGray.png"
@@ -235,6 +235,7 @@ Public Class vmNewiPicoForm
     End Sub
 
     ' Define Save pelviRia command
+#If False Then ' Repeat of the fuller copy in vmNewiPicoForm.2.vb (with its CanExecute checks), which is the one built.
     Public Class DoSaveiPicoCommand
         Implements ICommand
 
@@ -255,8 +256,10 @@ Public Class vmNewiPicoForm
         End Sub
 
     End Class
+#End If
 
     ' Define Delete pelviRia command
+#If False Then ' Repeat of the fuller copy in vmNewiPicoForm.2.vb (with its CanExecute checks), which is the one built.
     Public Class DoDeleteiPicoCommand
         Implements ICommand
 
@@ -277,6 +280,7 @@ Public Class vmNewiPicoForm
         End Sub
 
     End Class
+#End If
 
 #End Region
 

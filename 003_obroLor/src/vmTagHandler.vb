@@ -456,9 +456,8 @@ Public Class vmTagHandler
     Private iBatch As Integer = 433
 
     ''' <summary>
-    ''' Incremented once per intermediate batch that ParseFile dispatches, not once per tag. The
-    ''' first batch in a file is sent on its 1001st data line, so a load where no file reaches that
-    ''' many lines leaves this at 0.
+    ''' Incremented once per batch that ParseFile dispatches (the 1000-line ones and each file's
+    ''' last one), not once per tag. A load with no tags leaves this at 0.
     ''' </summary>
     Private iNoTagsRead As Integer
     Private iNoThreads As Integer
@@ -712,6 +711,7 @@ Public Class vmTagHandler
             End If
             Try
                 MyData.MyForm.Dispatcher.Invoke(Sub()
+                                                    If LoadedTags.Count > 0 Then iNoTagsRead += 1
                                                     AddTagsFromFile(LoadedTags)
                                                 End Sub, System.Windows.Threading.DispatcherPriority.Normal)
             Catch ex As Exception
@@ -776,6 +776,9 @@ Public Class vmTagHandler
                                                 If no_tags = 0 Then
                                                     MyData.FLAG_SORTINGTAGSDONE = True
                                                     MyData.FLAG_RECALCDONE = True
+                                                ElseIf Not bgwFileTagRouter.IsBusy Then
+                                                    ' The router drained before this flag was set.
+                                                    bgwFileTagRouter_Completed(Nothing, Nothing)
                                                 End If
 
                                             End Sub, System.Windows.Threading.DispatcherPriority.Normal)

@@ -16,7 +16,7 @@ Namespace Common
 
         Public Function Make3(strInput As String) As String
             Dim _strInput As String = strInput
-            If Len(_strInput) < 3 Then _strInput = "0" + _strInput
+            If Len(_strInput) < 3 Then _strInput = New String("0"c, 3 - Len(_strInput)) + _strInput
             Return _strInput
         End Function
 

@@ -438,8 +438,8 @@ Namespace GALMEREXClient
 
             Dim rc As Integer
             Try
-                ' If EndRead throws, rc stays 0. A count of 0 is not treated as a disconnect
-                ' either, and the read is re-armed below.
+                ' If EndRead throws, rc stays 0. A count of 0 means the stream is closed: the
+                ' client disconnects and the read is not re-armed.
                 rc = client.GetStream().EndRead(ar)
             Catch ex As Exception
 
@@ -455,6 +455,9 @@ Namespace GALMEREXClient
 
                 FixBuffers(strReceived)
 
+            Else
+                Disconnect()
+                Exit Sub
             End If
 
             Try

@@ -96,8 +96,8 @@ Namespace GALMEREXServer
             ElseIf Server4iWisOn = True Then
                 Return
             Else
-                Server4Client = Nothing
-                Server4Client = New csTCPServer
+                Server4iWis = Nothing
+                Server4iWis = New csTCPServer
             End If
 
             Server4iWisOn = True
@@ -265,7 +265,7 @@ Namespace GALMEREXServer
                         Server4Client.Send(Socket, "*#%SYNCEND#Nodata%*#")
                     Case "QUERYCONTESTANT"
                         For Each cont In Contestants
-                            If cont.Tag = cmd.Payload Or cont.Startnumber = CDbl(cmd.Payload) Then
+                            If cont.Tag = cmd.Payload OrElse (IsNumeric(cmd.Payload) AndAlso cont.Startnumber = CDbl(cmd.Payload)) Then
                                 Server4Client.Send(Socket, cont.ToSyncString)
                                 Exit For
                             End If
@@ -363,7 +363,7 @@ Namespace GALMEREXServer
         End Sub
 
         Sub SetMode(newMode As ScoreboardState)
-            Server4Client.SendAll("*#%SETMODE#" & CInt(newMode) & CommandFooter)
+            Server4Client.SendAll("*#%SETMODE#" & newMode.ToString & CommandFooter)
         End Sub
 
         Private Sub LogIt(strMessage)

@@ -108,7 +108,7 @@ Public Class SoftwareValidator
 
     Public Function ValidateLicence() As ValidatorResponse
         Dim varSplitTimeValidatorClient As New wsValidator.SplitTimeValidatorClient
-        Dim vrResult As ValidatorResponse
+        Dim vrResult As ValidatorResponse = ValidatorResponse.NotCheked
         Try
 
             varSplitTimeValidatorClient.ClientCredentials.Windows.ClientCredential.UserName = "ClientUser"

@@ -133,5 +133,18 @@ Public Class mClockObject
         isRunning = False
         Me._Offset = 0
     End Sub
+
+    ''' <summary>
+    ''' A running clock named ClockName, started at Now + Offset (in ticks) as the server's SetClock
+    ''' sets it.
+    ''' </summary>
+    Public Sub New(ByVal ClockName As String, ByVal Offset As Long)
+        MyBase.New()
+        Me._ClockName = ClockName
+        Me._Offset = Offset
+        Me.StartTime = New Date(Now.Ticks + Offset)
+        isRunning = True
+        UpdateTime()
+    End Sub
 End Class
 End Namespace

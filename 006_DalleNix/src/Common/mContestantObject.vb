@@ -546,8 +546,11 @@ Public Class mContestantObject : Inherits mBase
             For Each str As String In sLaps
                 If str <> "" Then
 
+                    ' Entries arrive as name^millis (see CreatePayload); the result text is rebuilt
+                    ' from the time.
                     Dim sCP() As String = str.Split("^")
-                    Checkpoints.Add(New mCheckpointObject(sCP(0), sCP(1), New TimeSpan(CLng(sCP(2)))))
+                    Dim tsCP As New TimeSpan(CLng(sCP(1)) * 10000)
+                    Checkpoints.Add(New mCheckpointObject(sCP(0), FormatResult(tsCP, False), tsCP))
                 End If
             Next
 

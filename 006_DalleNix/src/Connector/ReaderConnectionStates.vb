@@ -8,5 +8,8 @@ Public Enum ReaderConnectionStates
 	Connected
 	Connecting
 	ConnectionError
+	Down
+	Reconnecting
+	Unavailable
 End Enum
 End Namespace

@@ -591,8 +591,12 @@ Public Class vmConnectoriPico
             ReaderConnectionState = Connector.ReaderConnectionStates.Disconnected
         End Try
 
-        ' Zero bytes appends nothing. This happens when the peer closes or when EndRead threw and
-        ' left the count at 0.
+        ' Zero bytes means the peer closed or EndRead threw: the connection is down and no new
+        ' read is armed.
+        If numberOfBytesRead = 0 Then
+            ReaderConnectionState = Connector.ReaderConnectionStates.Disconnected
+            Exit Sub
+        End If
         If numberOfBytesRead > 0 Then
 
             Dim strReceived As String = System.Text.Encoding.UTF8.GetString(readBuffer, 0, numberOfBytesRead)

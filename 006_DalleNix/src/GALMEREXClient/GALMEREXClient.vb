@@ -168,6 +168,7 @@ Public Class GALMEREXClient
         End Get
         Set(value As ConnectionState)
             If _ServerState <> ConnectionState.Connected And value = ConnectionState.Connected Then
+                _ServerState = value
                 SendMessage("*#%IDENTIFICATION#" + ClientName + ";" + CStr(ClientType) + CommandFooter)
             End If
             _ServerState = value
@@ -936,8 +937,8 @@ Public Class GALMEREXClient
     End Sub
 
     ''' <summary>
-    ''' Socket read callback. It queues received text for parsing and always re-arms the next read.
-    ''' An IOException from the stream disconnects.
+    ''' Socket read callback. It queues received text for parsing and re-arms the next read. A read
+    ''' of zero bytes (server closed) or an IOException from the stream disconnects.
     ''' </summary>
     Private Sub doRead(ByVal ar As IAsyncResult)
         RaiseEvent DebugInfo("doRead Called")
@@ -965,6 +966,10 @@ Public Class GALMEREXClient
         If numberOfByteRead > 0 Then
             strData = Encoding.UTF8.GetString(myreadBuffer, 0, numberOfByteRead)
             FixBuffers(strData)
+        Else
+            ' Nothing read: the server closed the stream (or the read failed), so no new read.
+            Disconnect()
+            Exit Sub
         End If
         Try
             client.GetStream().BeginRead(myreadBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf doRead), Nothing)
@@ -1003,10 +1008,7 @@ Public Class GALMEREXClient
                 ResultToDisplay = List.Item(0)
 
             Else
-                If ResultIndex = 1 Then
-                    EventHeader = List.Item(0)
-                    ResultToDisplay = List.Item(0)
-                ElseIf ResultIndex = List.Count - 1 Then
+                If ResultIndex = List.Count - 1 Then
                     EventHeader = List.Item(0)
                     ResultToDisplay = List.Item(0)
                 Else

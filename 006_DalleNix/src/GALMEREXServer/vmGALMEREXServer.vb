@@ -135,6 +135,8 @@ Public Class vmGALMEREXServer
     Public Sub StopClientserver()
         Server4Client.stopListen(True)
         Server4ConnCheck.stopListen(True)
+        Server4ClientOn = False
+        Server4ConnCheckOn = False
     End Sub
 
     Private Sub StartConnCheckServer()
@@ -196,13 +198,13 @@ Public Class vmGALMEREXServer
                 Else
                     Select Case csMess.GALMEREXCommand
                         Case GALMEREXCommandType.FullSync
-                            DispSendData(csMess.Socket, "*#%SYNCSTART#Nodata" & CommandFooter)
+                            DispSendData(csMess.Socket, "*#%STARTSYNC#Nodata" & CommandFooter)
                             SyncLock Contestants
                                 For Each lc As mContestantObject In Contestants
                                     DispSendData(csMess.Socket, lc.ToAddString)
                                 Next
                             End SyncLock
-                            DispSendData(csMess.Socket, "*#%SYNCEND#Nodata" & CommandFooter)
+                            DispSendData(csMess.Socket, "*#%ENDSYNC#Nodata" & CommandFooter)
                         Case GALMEREXCommandType.Identification
                             Dim PayloadStrings() As String
                             PayloadStrings = csMess.Payload.Split(CChar(";"))
@@ -248,6 +250,8 @@ Public Class vmGALMEREXServer
                             DispSendData(csMess.Socket, "*#%SETRUNNINGTIME#" & csMess.Payload & CommandFooter)
                         Case GALMEREXCommandType.AddClock
                             DispSendData(csMess.Socket, "*#%ADDRUNNINGTIME#" & csMess.Payload & CommandFooter)
+                        Case GALMEREXCommandType.RemoveClock
+                            DispSendData(csMess.Socket, "*#%REMOVERUNNINGTIME#" & csMess.Payload & CommandFooter)
                         Case GALMEREXCommandType.SetDisplayType
                             DispSendData(csMess.Socket, "*#%SETDISPLAYTYPE#" & csMess.Payload & CommandFooter)
                         Case GALMEREXCommandType.UpdateContestantToDisplay
@@ -488,6 +492,13 @@ Public Class vmGALMEREXServer
         SyncLock ServerWorkload
             ServerWorkload.Add(New mServerMessage(GALMEREXCommandType.RemoveClock, ClockName, iSocket))
         End SyncLock
+        Try
+            If bgwGALMEREXWorker.IsBusy = False Then
+                bgwGALMEREXWorker.RunWorkerAsync()
+            End If
+        Catch ex As Exception
+
+        End Try
     End Sub
 
     Public Sub AddResults(ByVal DistanceName As String, ByVal Results As List(Of mContestantObject))

@@ -492,6 +492,8 @@ Namespace Validator
                                                 MsgBox(ex.Message)
                                             End Try
                                         End Sub, System.Windows.Threading.DispatcherPriority.Normal)
+                    ' Only a LicenceOk answer keeps the key; any other answer writes an EVALUATION key file.
+                    If myValReturn.State <> ReturnState.LicenceOk Then sEncoder.SoftwareKey = ""
                     sEncoder.EncodeFile()
                 Catch ex As Exception
                     If myValReturn.DebugInfo = "" Then
