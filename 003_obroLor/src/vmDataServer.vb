@@ -529,9 +529,9 @@ Partial Public Class vmDataServer
         Dim bSendFinalOrLap As Boolean = False
         If MyData.Settings.WSUseLiveStream Then
             If cs.DataServerUpdateFinalResult Then
-                ParseMessageToSend(MyData.Settings.WSMessage, cs)
+                SendTextToWCFLiveView(ParseMessageToSend(MyData.Settings.WSMessage, cs))
             Else
-                ParseMessageToSend(MyData.Settings.WSLapMessage, cs)
+                SendTextToWCFLiveView(ParseMessageToSend(MyData.Settings.WSLapMessage, cs))
             End If
         End If
         ' Lap updates are sent only when WSSendLaps is set, while final results are always sent.
