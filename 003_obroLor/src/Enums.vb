@@ -23,10 +23,12 @@ Namespace Global.SplitTimeG4
         Remote
     End Enum
 
+    ''' <summary>
+    ''' Saved by name; a number read back means 0 Laptimes, any other Cumulative.
+    ''' </summary>
     Public Enum LapTypes
-        Cumulative
         Laptimes
-        Lap
+        Cumulative
     End Enum
 
     Public Enum MessageState

@@ -93,9 +93,9 @@ Partial Public Class mCheckpointTimeObject
 
     <XmlIgnore> ReadOnly Property ResultTimespan As TimeSpan
         Get
-            ' The distance's LapType picks the time that is shown: Lap uses the lap span, any
+            ' The distance's LapType picks the time that is shown: Laptimes uses the lap span, any
             ' other type uses the cumulative span.
-            If MyParent.MyData.Distances.Items(MyParent.DistanceIndex).LapType = LapTypes.Lap Then Return LapTimespan
+            If MyParent.MyData.Distances.Items(MyParent.DistanceIndex).LapType = LapTypes.Laptimes Then Return LapTimespan
             Return CummulativeTimespan
         End Get
     End Property
@@ -113,7 +113,7 @@ Partial Public Class mCheckpointTimeObject
 
             ' ResultTimespan and Result are raised only when this span is the one shown for the
             ' distance.
-            If MyParent.MyData.Distances.Items(MyParent.DistanceIndex).LapType = LapTypes.Lap Then
+            If MyParent.MyData.Distances.Items(MyParent.DistanceIndex).LapType = LapTypes.Laptimes Then
                 OnPropertyChanged("ResultTimespan")
                 OnPropertyChanged("Result")
             End If
@@ -249,7 +249,7 @@ Partial Public Class mCheckpointTimeObject
         If State = ResultState.DNF And Type = CheckPointType.Finish Then Return "DNF"
         If State = ResultState.DNS And Type = CheckPointType.Finish Then Return "DNS"
         If State = ResultState.DQ And Type = CheckPointType.Finish Then Return "DQ"
-        If MyParent.MyData.Distances.Items(MyParent.DistanceIndex).LapType = LapTypes.Lap Then
+        If MyParent.MyData.Distances.Items(MyParent.DistanceIndex).LapType = LapTypes.Laptimes Then
             Result = MyParent.MyData.FormatResult(LapTimespan)
         Else
             Result = MyParent.MyData.FormatResult(CummulativeTimespan)

@@ -723,7 +723,7 @@ Partial Public Class mContestantObject
                 For i = CheckPoints.Count - 1 To 0 Step -1
                     If CheckPoints.Item(i).LapTimespan.Ticks <> 0 Then
                         Select Case MyData.Distances.Items.Item(Me.DistanceIndex).LapType
-                            Case LapTypes.Lap
+                            Case LapTypes.Laptimes
                                 tOut = CheckPoints.Item(i).LapTimespan
                                 Exit For
                             Case Else

@@ -481,7 +481,7 @@ Partial Public Class mNewiPicoElite
 
     Public Overrides Function Clone() As mNewiPicoBase
         ' Copies settings only; connection state, tag count and log are not carried over.
-        Return New mNewiPicoElite(LogPath, MyParent) With {.Name = Name, .IPAddress = IPAddress, .Port = Port, .CheckPoint = CheckPoint, .ReaderType = ReaderType, .ReaderMode = ReaderMode, .pelviRiaGUID = pelviRiaGUID, .LogFileName = LogFileName, .LogPath = LogPath}
+        Return New mNewiPicoElite(LogPath, MyParent) With {.Name = Name, .IPAddress = IPAddress, .ReaderMode = ReaderMode, .Port = Port, .CheckPoint = CheckPoint, .ReaderType = ReaderType, .pelviRiaGUID = pelviRiaGUID, .LogFileName = LogFileName, .LogPath = LogPath}
     End Function
 
     Public Overrides Sub Merge(cs As mNewiPicoBase)
@@ -499,10 +499,11 @@ Partial Public Class mNewiPicoElite
         LogFileName = cElite.LogFileName
         LogPath = cElite.LogPath
         Log = ""
-        ' ReaderMode is copied only from another Elite.
+        ' ReaderMode is copied only from another Elite. Its setter resets Port, so Port follows.
         If cElite IsNot Nothing Then
             ReaderMode = cElite.ReaderMode
         End If
+        Port = cs.Port
 
     End Sub
 

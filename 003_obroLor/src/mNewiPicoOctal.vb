@@ -628,10 +628,10 @@ Partial Public Class mNewiPicoOctal
         Dim iOut As New mNewiPicoOctal(Me.LogPath, MyParent) With {
             .Name = Me.Name,
             .IPAddress = Me.IPAddress,
+            .ReaderMode = Me.ReaderMode,
             .Port = Me.Port,
             .CheckPoint = Me.CheckPoint,
             .ReaderType = Me.ReaderType,
-            .ReaderMode = Me.ReaderMode,
             .pelviRiaGUID = Me.pelviRiaGUID,
             .LogFileName = Me.LogFileName,
             .LogPath = Me.LogPath
@@ -663,6 +663,7 @@ Partial Public Class mNewiPicoOctal
         Me.LogPath = iM.LogPath
 
         If Not iM Is Nothing Then Me.ReaderMode = iM.ReaderMode
+        Me.Port = cs.Port
 
 
     End Sub

@@ -1,8 +1,8 @@
 Partial Class mXMLReaderObject
 
     ''' <summary>
-    ''' Takes this reader out of the checkpoint that holds it; the server learns it on the next
-    ''' save of the remote config.
+    ''' Removes this reader from the cloud server's reader list (RemoteServices_RemoveReader, the
+    ''' counterpart of DoXMLCreateReader's save), then from the local list, and reloads the config.
     ''' </summary>
     Public Class DoDeleteReaderCommand
         Inherits mBaseCommand
@@ -11,14 +11,24 @@ Partial Class mXMLReaderObject
             MyData = sVM
         End Sub
         Public Overrides Function CanExecute(parameter As Object) As Boolean
-            Return MyData.MyParent IsNot Nothing
+            Return MyData.MyParent IsNot Nothing AndAlso (MyData.MyParent.XMLEnable And MyData.MyParent.XMLKeyToken <> "")
         End Function
         Public Overrides Sub Execute(parameter As Object)
-            For Each st As mXMLStationObject In MyData.MyParent.XMLConfig.Concat(MyData.MyParent.XMLStations)
-                For Each cp As mXMLCheckpointObject In st.Checkpoints
-                    If cp.Readers.Remove(MyData) Then Exit Sub
-                Next
-            Next
+            Try
+                Dim _client As New wsDPS.MyDPSWebserviceClient
+                If _client.RemoteServices_RemoveReader(MyData.MyParent.XMLKeyToken, MyData.ToDPSObject2) Then
+                    MyData.MyParent.XMLReaders.Remove(MyData)
+                    MyData.MyParent.LoadXMLConfig()
+                Else
+                    MsgBox("Unable to remove reader.")
+                End If
+                Try
+                    If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close()
+                Catch ex As Exception
+                End Try
+            Catch ex As Exception
+                MsgBox(ex.Message)
+            End Try
         End Sub
     End Class
 

@@ -41,6 +41,7 @@ Partial Class mXMLStationObject
         End Function
         Public Overrides Sub Execute(parameter As Object)
             Dim CopyAdd As mXMLStationObject = MyData.Clone
+            CopyAdd.MyParent = MyData.MyParent
             CopyAdd.EventID = MyData.MyParent.XMLSelectedEventID
             CopyAdd.Index = MyData.MyParent.XMLConfig.Count
             MyData.MyParent.XMLConfig.Add(CopyAdd)
@@ -66,6 +67,7 @@ Partial Class mXMLStationObject
             For Each st As mXMLStationObject In MyData.MyParent.XMLStations
                 If st.StationGUID = MyData.StationGUID Then st.StationVisibility = Visibility.Visible
             Next
+            MyData.MyParent.ReIndex()
             MyData.MyParent.RunXMLQuery()
         End Sub
     End Class
@@ -89,6 +91,7 @@ Partial Class mXMLStationObject
             For Each st As mXMLStationObject In MyData.MyParent.XMLStations.Where(Function(x) x.StationGUID = MyData.StationGUID).ToList
                 MyData.MyParent.XMLStations.Remove(st)
             Next
+            MyData.MyParent.ReIndex()
             MyData.MyParent.RunXMLQuery()
         End Sub
     End Class
