@@ -492,8 +492,13 @@ Namespace Validator
                                                 MsgBox(ex.Message)
                                             End Try
                                         End Sub, System.Windows.Threading.DispatcherPriority.Normal)
-                    ' Only a LicenceOk answer keeps the key; any other answer writes an EVALUATION key file.
-                    If myValReturn.State <> ReturnState.LicenceOk Then sEncoder.SoftwareKey = ""
+                    ' A refusal (Expired, Disabled, NotFound) writes an EVALUATION key file and drops the
+                    ' lap-counter option; LicenceOk and Warning keep them.
+                    If myValReturn.State <> ReturnState.LicenceOk AndAlso myValReturn.State <> ReturnState.Warning Then
+                        sEncoder.SoftwareKey = ""
+                        sEncoder.OptionLapcounter = False
+                        OptionLapCounter = False
+                    End If
                     sEncoder.EncodeFile()
                 Catch ex As Exception
                     If myValReturn.DebugInfo = "" Then
