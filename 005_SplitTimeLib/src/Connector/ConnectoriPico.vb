@@ -155,6 +155,11 @@ Public Class ConnectoriPico
         Catch ex As Exception
             Me.ReaderConnectionState = ReaderConnectionStates.Disconnected
         End Try
+        ' Zero bytes means the reader closed the connection (or EndRead threw): no new read is queued.
+        If BytesRead = 0 Then
+            Me.ReaderConnectionState = ReaderConnectionStates.Disconnected
+            Exit Sub
+        End If
         If BytesRead > 0 Then
             ' A reader line can be split across two reads. ParseBuffer keeps the unfinished tail
             ' for the next call.
@@ -164,7 +169,7 @@ Public Class ConnectoriPico
             ParseBuffer()
         End If
         Try
-            ' Each callback queues the next read, so the loop only stops when the stream throws.
+            ' Each callback queues the next read, so the loop stops when the stream throws or closes.
             Me.client.GetStream.BeginRead(Me.readBuffer, 0, Me.BYTES_TO_READ, New AsyncCallback(AddressOf Me.doRead), Nothing)
         Catch ex As Exception
             Me.ReaderConnectionState = ReaderConnectionStates.Disconnected
