@@ -124,8 +124,7 @@ Partial Public Class mRemoteReaderObject
 
     ''' <summary>
     ''' Matches by name and IP rather than by reference, so it removes the first reader with the
-    ''' same pair. Any exception, for example when MyCheckpoint is Nothing, is swallowed without
-    ''' notice.
+    ''' same pair. Any exception is swallowed without notice.
     ''' </summary>
     Private Sub RemoveMe()
         Try
@@ -462,6 +461,7 @@ Partial Public Class mRemoteStationObject
         Dim iCount As Integer
         For Each st In Checkpoints
             If st.CheckpointName = cpName Then
+                newReader.MyCheckpoint = st
                 st.Readers.Add(newReader)
                 trySearch = True
                 Exit For
@@ -470,7 +470,8 @@ Partial Public Class mRemoteStationObject
         Next
 
         If trySearch = False Then
-            Dim newCP As New mRemoteCheckpointObject(MyParent) With {.CheckpointName = cpName}
+            Dim newCP As New mRemoteCheckpointObject(MyParent) With {.CheckpointName = cpName, .MyStation = Me}
+            newReader.MyCheckpoint = newCP
             newCP.Readers.Add(newReader)
             Checkpoints.Add(newCP)
         End If
@@ -619,7 +620,9 @@ Partial Public Class mRemoteStationObject
         result.WireupCommands()
 
         For Each cp In Checkpoints
-            result.Checkpoints.Add(cp.Clone)
+            Dim ccp As mRemoteCheckpointObject = cp.Clone
+            ccp.MyStation = result
+            result.Checkpoints.Add(ccp)
         Next
 
         Return result

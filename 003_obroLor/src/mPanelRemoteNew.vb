@@ -205,9 +205,10 @@ Partial Public Class mPanelRemoteNew
 
                 MyParent.SelectedEvent = serverev
                 MyParent.MyParent.Settings.XMLSelectedEventID = serverev.EventID
+                MyParent.MyParent.Settings.XMLAllEvents.Add(serverev)
                 For Each iev As wsDPS.EventObject In MyParent.MyParent.Settings.XMLAllEvents
                     Try
-                        If iev.EventGUID = SelectedExistingEvent.EventGUID Then
+                        If iev.EventGUID = serverev.EventGUID Then
                             MyParent.MyParent.Settings.XMLSelectedEvent = iev
                             Exit For
                         End If

@@ -124,14 +124,17 @@ Partial Public Class mRemoteCheckpointObject
     End Sub
 
     ''' <summary>
-    ''' Readers are cloned one by one. MyStation, Index and SelectedReader are not copied.
+    ''' Readers are cloned one by one, with the copy as their checkpoint. MyStation, Index and
+    ''' SelectedReader are not copied; the caller sets MyStation.
     ''' </summary>
     Public Function Clone() As mRemoteCheckpointObject
         Dim resp As New mRemoteCheckpointObject(MyParent)
         resp.TagCount = TagCount
         resp.CheckpointName = CheckpointName
         For Each ireader As mRemoteReaderObject In Readers
-            resp.Readers.Add(ireader.Clone)
+            Dim ctemp As mRemoteReaderObject = ireader.Clone
+            ctemp.MyCheckpoint = resp
+            resp.Readers.Add(ctemp)
         Next
 
         Return resp

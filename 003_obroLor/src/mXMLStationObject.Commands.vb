@@ -73,7 +73,8 @@ Partial Class mXMLStationObject
     End Class
 
     ''' <summary>
-    ''' Drops the station from both lists, so the next DoXMLSaveEvent leaves it out.
+    ''' Removes the station on the cloud server (RemoteServices_RemoveRemoteStation), then from both
+    ''' lists.
     ''' </summary>
     Public Class DoXMLDeleteStationCommand
         Inherits mBaseCommand
@@ -85,6 +86,18 @@ Partial Class mXMLStationObject
             Return MyData.MyParent IsNot Nothing
         End Function
         Public Overrides Sub Execute(parameter As Object)
+            Try
+                Dim _client As New wsDPS.MyDPSWebserviceClient
+                Dim bRemoved As Boolean = _client.RemoteServices_RemoveRemoteStation(MyData.MyParent.XMLKeyToken, MyData.ToDPSObject)
+                If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close()
+                If Not bRemoved Then
+                    MsgBox("Unable to remove station.")
+                    Exit Sub
+                End If
+            Catch ex As Exception
+                MsgBox(ex.Message)
+                Exit Sub
+            End Try
             For Each st As mXMLStationObject In MyData.MyParent.XMLConfig.Where(Function(x) x.StationGUID = MyData.StationGUID).ToList
                 MyData.MyParent.XMLConfig.Remove(st)
             Next

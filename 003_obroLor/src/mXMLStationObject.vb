@@ -541,15 +541,13 @@ Partial Public Class mXMLStationObject
         _StationName = cs.StationName
         _StationGUID = cs.StationGUID
         _LastSeen = New TimeSpan(0)
-        _EventID = -1
+        _EventID = cs.StationEventID
         ' LastSeen is zero here, so the station starts green and online.
         CheckIcon()
         Checkpoints = New ObservableCollection(Of mXMLCheckpointObject)
         ReaderStates = New ObservableCollection(Of mXMLReaderStateObject)
 
-        For Each sLine As String In cs.Checkpoints
-            Checkpoints.Add(New mXMLCheckpointObject)
-        Next
+        DecodeCheckpointString(cs.Checkpoints)
     End Sub
     Public Sub New(cs As wsDPS.RemoteStationStateObject, DF As vmMainWindow)
         WireupCommands()

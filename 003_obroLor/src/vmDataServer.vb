@@ -336,6 +336,8 @@ Partial Public Class vmDataServer
                             MyData.MyForm.Dispatcher.Invoke(MyAction, System.Windows.Threading.DispatcherPriority.Normal)
                         End Try
                     End If
+                Else
+                    TRSMSService.SendSMS(sPhone, sMesage)
                 End If
             End If
         End While
@@ -571,7 +573,7 @@ Partial Public Class vmDataServer
     End Sub
 
     Public Sub EnableBroadcast()
-        If Not MyBeacon.IsEnabled And MyData.Settings.DDEnable Then
+        If Not MyBeacon.IsEnabled Then
             Beacon_Tick(Nothing, Nothing)
         End If
     End Sub

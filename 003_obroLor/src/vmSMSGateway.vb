@@ -56,6 +56,7 @@ Public Class vmSMSGateway
                     ' The message and the number are each wrapped in square brackets before
                     ' they are sent.
                     Dim Response As Xml.XmlNode = asistProxy.SendSms(SmsAsistUsername, SmsAsistPassword, SmsAsistUserCode, SmsAsistApiKey, SmsAsistAccountID, String.Empty, "60", SmsAsistOriginator, "", "[" & csMsg.Message & "]", "[" & csMsg.GSMNumber & "]", "")
+                    vmDataServer.MyData.MyForm.Dispatcher.Invoke(Sub() vmDataServer.MyData.Settings.SMSSplitTimeServerUp = True)
                     Dim ResultStatus, ResultDesc As String
                     ResultStatus = String.Empty
                     ResultDesc = String.Empty
