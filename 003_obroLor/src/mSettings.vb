@@ -569,6 +569,7 @@ Partial Public Class mSettings
         Set(value As Boolean)
             _ShowDebug = value
             OnPropertyChanged("ShowDebug")
+            SaveSettings()
 
         End Set
     End Property
@@ -1986,6 +1987,15 @@ Partial Public Class mSettings
 
                                 OnPropertyChanged("WSUseLiveStream")
 
+                            Case "WSEnable"
+                                If Splits(1).ToUpper = "TRUE" Then
+                                    _WSEnable = True
+                                Else
+                                    _WSEnable = False
+                                End If
+
+                                OnPropertyChanged("WSEnable")
+
                             Case "WSSendLaps"
                                 If Splits(1).ToUpper = "TRUE" Then
                                     _WSSendLaps = True
@@ -2434,6 +2444,7 @@ Partial Public Class mSettings
         Reader &= "EmailUseSSL," & _EmailUseSSL.ToString & vbNewLine
         Reader &= "EmailSendOnFinish," & _EmailSendOnFinish.ToString & vbNewLine
         Reader &= "WSUseLiveStream," & _WSUseLiveStream.ToString & vbNewLine
+        Reader &= "WSEnable," & _WSEnable.ToString & vbNewLine
         Reader &= "WSSendLaps," & _WSSendLaps.ToString & vbNewLine
         Reader &= "WebServiceFilterList," & _WebServiceFilterList & vbNewLine
         Reader &= "XMLEnable," & _XMLEnable.ToString & vbNewLine

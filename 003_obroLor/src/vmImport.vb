@@ -883,8 +883,7 @@ Partial Public Class vmImport
                                     csCont.DistanceIndex = i
                                     csCont.CheckPoints.Add(New mCheckpointTimeObject(csCont, "Finish", CheckPointType.Finish))
                                 Else
-                                    '   Add Checkpoints (this also happens when editing contestants)
-                                    '   Let's add the checkPoints
+                                    '   The checkpoints were added by setting csCont.Distance above (OnDistanceChanged)
 
                                     '   First wait for a moment to see, if all distances are loaded to next thing works
                                     '   Do not crash this if the index does not occor, because searching through een list that's not complete anymore.
@@ -895,9 +894,6 @@ Partial Public Class vmImport
                                     Catch ex As Exception
                                         bgWorker.ReportProgress(-4, "VMCSVImport:ThreadingError" & vbNewLine & ex.Message)
                                     End Try
-                                    For Each xCP As mCheckpointObject In MyDF.Distances.Items(csCont.DistanceIndex).CheckPoints
-                                        csCont.CheckPoints.Add(New mCheckpointTimeObject(csCont, xCP.CheckpointName, xCP.Type))
-                                    Next
                                     If MyDF.Distances.Items(csCont.DistanceIndex).Status = DistanceState.Started Or MyDF.Distances.Items(csCont.DistanceIndex).Status = DistanceState.Finished Then
                                         '   Making sure, the contestant gets the gun time is in the distance is Started or Finished
                                         '   I have experienced that when adding the contestan later, the gettime was reset.
@@ -1220,6 +1216,19 @@ Partial Public Class vmImport
                                         bgWorker.ReportProgress(-4, "Error in row " & RecordNumber & " - VMExcelImport:UpdateContestant" & vbNewLine & ex.Message)
                                     End Try
                                 Else
+                                    '   As in CSV_DoWork: setting csCont.Distance above gave a known distance its index and
+                                    '   checkpoints; a new distance is added with a Finish checkpoint. Then the contestant
+                                    '   goes into the event's contestants and tag map.
+                                    If Trim(csCont.Distance) = "" Then csCont.Distance = MyDF.GetResource("lblUnused", "")
+                                    If Not MyDF.Distances.Items.Any(Function(xDist) xDist.DistanceName = csCont.Distance) Then
+                                        MyDF.MyForm.Dispatcher.Invoke(New Action(Sub() MyDF.Distances.AddDistance(csCont.Distance)), DispatcherPriority.Normal)
+                                        csCont.DistanceIndex = MyDF.Distances.Items.Count - 1
+                                        csCont.CheckPoints.Add(New mCheckpointTimeObject(csCont, "Finish", CheckPointType.Finish))
+                                    ElseIf MyDF.Distances.Items(csCont.DistanceIndex).Status = DistanceState.Started Or MyDF.Distances.Items(csCont.DistanceIndex).Status = DistanceState.Finished Then
+                                        csCont.AddGunTime(MyDF.Distances.Items(csCont.DistanceIndex).GunTime)
+                                    End If
+                                    csCont.HasDistanceChanged = False
+                                    CheckAndEditContestants(csCont, bgWorker)
                                     Try
                                         Dim xAdd As New Action(Sub()
                                                                    csCont.HasDistanceChanged = False
