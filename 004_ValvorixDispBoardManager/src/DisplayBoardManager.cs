@@ -627,10 +627,7 @@ namespace Valvorix.DispBoard.Manager
             {
                 this.StrongReset();
 
-                using (StreamReader reader = new StreamReader(filePath))
-                {
-                    this.Send(reader.ReadToEnd());
-                }
+                this.Send(File.ReadAllBytes(filePath));
             }
         }
 

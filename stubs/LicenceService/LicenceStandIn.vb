@@ -5,7 +5,8 @@
 '   http://tempuri.org/ISplitTimeValidator/GetDetails -> "No licence found for <key>."
 '   http://tempuri.org/ISplitTimeValidator/CheckBuild -> "OK" (no newer build known)
 '   http://tempuri.org/Validator/ValidateLicence (005 wsAmazon) -> mLicenceResponse, LicenceState LicenceNotOk
-'   http://tempuri.org/IValidatorService/ValidateLicence (006 wsValidator) -> mValidateReturnObject, State NotFound
+'   http://tempuri.org/IValidatorService/ValidateLicence (006 wsValidator) -> mValidateReturnObject, State NotFound,
+'     ExtraLicences empty
 '   http://tempuri.org/IValidatorService/Ping -> "pong"
 ' Any other action gets a SOAP fault. Requests are counted in RequestCount.
 Imports System.IO
@@ -119,6 +120,7 @@ Public Class LicenceStandIn
                 If op = "ValidateLicence" Then
                     Dim a As XNamespace = "http://schemas.datacontract.org/2004/07/Validator"
                     Return Result(op, Nothing, a,
+                                  New XElement(a + "ExtraLicences"),
                                   New XElement(a + "State", "NotFound"),
                                   New XElement(a + "WarningText", "No licence found for " & Arg(Request, "Licence") & " on " & Arg(Request, "ComputerName") & "."))
                 ElseIf op = "Ping" Then

@@ -1,5 +1,5 @@
 ' Console entry of the licence web-service stand-in (see LicenceStandIn.vb).
-' Usage: mono LicenceService.exe [port=8731]   (serves http://127.0.0.1:port/, stops on Enter or end of input)
+' Usage: mono LicenceService.exe [port=8731]   (serves http://127.0.0.1:port/, stops on Enter; at end of input it serves on until killed)
 Module Program
     Sub Main(ByVal args() As String)
         Dim port As Integer = If(args.Length > 0, CInt(args(0)), 8731)

@@ -59,6 +59,9 @@ Namespace Common
             For i As Integer = 0 To PasswordAsByteArray.Length - 1
                 PasswordUsernameCombined(i) = PasswordAsByteArray(i)
             Next
+            For i As Integer = 0 To UserNameAsByteArray.Length - 1
+                PasswordUsernameCombined(PasswordAsByteArray.Length + i) = UserNameAsByteArray(i)
+            Next
             Dim PasswordUserNameHash() As Byte = sha2.ComputeHash(PasswordUsernameCombined)
             retVal = Convert.ToBase64String(PasswordUserNameHash)
             Return retVal

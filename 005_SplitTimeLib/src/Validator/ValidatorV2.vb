@@ -169,14 +169,17 @@ Namespace Validator
             Dim xVal As New wsAmazon.ValidatorClient
             Dim xResponse As New wsAmazon.mLicenceResponse
             Dim xBackRoundW As BackgroundWorker = CType(sender, BackgroundWorker)
+            Dim bCallFailed As Boolean = False
 
             Try
                 xResponse = xVal.ValidateLicence(_ApplicationKey, _LicenceKey, _ComputerName, BuildNo)
 
             Catch ex As System.Exception
+                bCallFailed = True
             End Try
 
-            If xResponse.LicenceState = wsAmazon.LicenceStateList.LicenceNotOk Then
+            'offline: only then the key file decides
+            If bCallFailed Then
                 If KeyFileFolder <> "" Then
                     Dim xSecure As New SecurityEncoder
                     xSecure.SoftwareKey = LicenceKey
@@ -190,11 +193,13 @@ Namespace Validator
                     xResponse.LicenceState = wsAmazon.LicenceStateList.LicenceNotOk
                     xResponse.WarningText = "Unable to validate licence, you are basically screwed."
                 End If
-            ElseIf xResponse.LicenceState = wsAmazon.LicenceStateList.LicenceOk Then
+            ElseIf xResponse.LicenceState <> wsAmazon.LicenceStateList.LicenceWarning Then
                 If KeyFileFolder <> "" Then
                     Dim xSecure As New SecurityEncoder
                     xSecure.SoftwareKey = LicenceKey
                     xSecure.FolderName = Me.KeyFileFolder
+                    'a refusal writes an EVALUATION key file, so no licensed key file is left behind
+                    If xResponse.LicenceState <> wsAmazon.LicenceStateList.LicenceOk Then xSecure.SoftwareKey = ""
                     xSecure.EncodeFile()
                 End If
             End If

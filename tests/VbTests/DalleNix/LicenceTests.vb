@@ -4,8 +4,8 @@ Imports DalleNix.wsValidator
 Namespace DalleNixTests
     ''' <summary>
     ''' wsValidator against the licence stand-in (App.config: 127.0.0.1:18090), which always
-    ''' refuses, and the key file vmLicenceValidator writes for that answer. vmLicenceValidator
-    ''' itself reports through Dispatcher.Invoke, which Mono does not implement.
+    ''' refuses, and the key file offline. vmLicenceValidator itself reports through
+    ''' Dispatcher.Invoke, which Mono does not implement.
     ''' </summary>
     Public Class LicenceTests
 
@@ -17,9 +17,6 @@ Namespace DalleNixTests
             Try
                 Dim answer = New ValidatorServiceClient().ValidateLicence("KEY-1", "APP", Environment.MachineName, 1)
                 Assert.NotEqual(ReturnState.LicenceOk, answer.State)
-                ' vmLicenceValidator: an answer other than LicenceOk encodes no licence key
-                Dim enc As New SecurityEncoder With {.FolderName = dir, .SoftwareKey = ""}
-                Assert.True(enc.EncodeFile())
             Finally
                 service.Stop()
             End Try
@@ -30,7 +27,6 @@ Namespace DalleNixTests
             offline.DecodeFile()
             Assert.Equal("EVALUATION", offline.ReadSoftwareKey)
             Assert.False(offline.SystemLicensed)
-            File.Delete(dir & "\KeyFile.enc")
         End Sub
     End Class
 End Namespace

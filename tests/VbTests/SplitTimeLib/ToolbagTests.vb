@@ -18,5 +18,10 @@ Namespace SplitTimeLibTests
             Assert.Equal("005", New Toolbag().Make3("5"))
         End Sub
 
+        <Fact>
+        Public Sub EncryptPasswordDependsOnUserName()
+            Assert.NotEqual(New Toolbag().EncryptPassword("ann", "pw"), New Toolbag().EncryptPassword("bob", "pw"))
+        End Sub
+
     End Class
 End Namespace

@@ -13,7 +13,7 @@ Namespace SplitTimeLibTests
         <InlineData("Threaded", True, ValidatorResponse.CustomerNotFound)>
         <InlineData("Threaded", False, ValidatorResponse.GeneralError)>
         <InlineData("V2", True, ValidatorResponse.Hacked)>
-        <InlineData("V2", False, ValidatorResponse.NotCheked)>
+        <InlineData("V2", False, ValidatorResponse.Hacked)>
         Public Sub ValidatorEndsUnlicensed(ByVal kind As String, ByVal serviceUp As Boolean, ByVal expected As ValidatorResponse)
             Dim service As New LicenceService.LicenceStandIn(18091)
             If serviceUp Then service.Start()
@@ -25,7 +25,28 @@ Namespace SplitTimeLibTests
             End Try
         End Sub
 
-        Private Shared Function Validate(ByVal kind As String) As ValidatorResponse
+        <Fact>
+        Public Sub V2RefusalOutweighsLicensedKeyFile()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "splittime-" & Guid.NewGuid.ToString("N"))
+            Directory.CreateDirectory(dir)
+            Dim licensed As New SecurityEncoder With {.FolderName = dir, .SoftwareKey = "KEY-1"}
+            licensed.EncodeFile()
+            licensed.DecodeFile()
+            Assert.True(licensed.SystemLicensed)
+            Dim service As New LicenceService.LicenceStandIn(18091)
+            service.Start()
+            Try
+                Assert.Equal(ValidatorResponse.Hacked, Validate("V2", dir))
+            Finally
+                service.Stop()
+            End Try
+            Dim after As New SecurityEncoder With {.FolderName = dir, .SoftwareKey = "KEY-1"}
+            after.DecodeFile()
+            Assert.False(after.SystemLicensed)
+            Directory.Delete(dir, True)
+        End Sub
+
+        Private Shared Function Validate(ByVal kind As String, Optional ByVal keyFolder As String = "") As ValidatorResponse
             Select Case kind
                 Case "Software"
                     Return New SoftwareValidator With {.LicenseKey = "KEY-1", .ApplicationKey = "APP"}.ValidateLicence()
@@ -35,7 +56,7 @@ Namespace SplitTimeLibTests
                     Assert.True(UiThread.WaitFor(Function() v.Validated <> ValidatorResponse.NotCheked, 15000))
                     Return v.Validated
                 Case Else
-                    Dim v As New ValidatorV2 With {.LicenceKey = "KEY-1", .ApplicationKey = "APP"}
+                    Dim v As New ValidatorV2 With {.LicenceKey = "KEY-1", .ApplicationKey = "APP", .KeyFileFolder = keyFolder}
                     Dim done As New ManualResetEventSlim(False)
                     AddHandler v.ValidationDone, Sub() done.Set()
                     v.StartValidation()
