@@ -27,7 +27,7 @@ Public Class frmUnknownTags
     End Sub
 
     ''' <summary>
-    ''' Adds the selected unknown tag to the tag map with bib -1.
+    ''' Asks for the bib of the selected unknown tag and adds it to the tag map.
     ''' </summary>
     Private Sub btnAddToTagMap_Click(sender As Object, e As RoutedEventArgs)
         If MyData IsNot Nothing AndAlso MyData.TagHandler.SelectedUnknownTag IsNot Nothing Then

@@ -75,10 +75,11 @@ Partial Public Class mClockLapCounter
             Return _SelectedDisplayFormat
         End Get
         Set(value As enumLapDisplayFormat)
-            ' Every format change is persisted at once.
+            ' Every format change of a listed clock is persisted at once; while LoadExternalClocks
+            ' builds a clock it is not listed yet, so loading does not save a partial list.
             _SelectedDisplayFormat = value
             onPropertyChanged("SelectedDisplayFormat")
-            MyData.SaveExternalClocks()
+            If MyData.ExternalClocks.Contains(Me) Then MyData.SaveExternalClocks()
         End Set
     End Property
 

@@ -21,6 +21,7 @@ Partial Public Class mContestantObject
     ''' True while SortTimesAndRecalc replays tags.
     ''' </summary>
     <XmlIgnore> Private FLAG_RECALC As Boolean = False
+    <XmlIgnore> Private CountedSlots As New HashSet(Of Integer)
     Private _MyData As vmMainWindow
     <XmlIgnore> Public HasDistanceChanged As Boolean = False
     Private _HasGunTime As Boolean = False
@@ -81,7 +82,7 @@ Partial Public Class mContestantObject
             End If
         End Set
     End Property
-    Private _EditContestandExpanded As Visibility
+    Private _EditContestandExpanded As Visibility = Visibility.Collapsed
     Private _GridIcon As String = IconIdle
     Private _hasManualTags As Boolean = False
     Private _LowLapCount As Integer = 0
@@ -1043,11 +1044,13 @@ Partial Public Class mContestantObject
         End If
         CheckPoints.Item(CheckPointIndex).EndTime = TimeObj.TagTime
         CheckPoints.Item(CheckPointIndex).isManual = TimeObj.IsManualTag
-        MyData.Distances.Items(DistanceIndex).IncreaseNoPassed(CheckPointIndex)
+        ' Each slot of a contestant counts once: a replay (SortTimesAndRecalc) does not count again.
+        Dim bCount As Boolean = CountedSlots.Add(CheckPointIndex)
+        If bCount Then MyData.Distances.Items(DistanceIndex).IncreaseNoPassed(CheckPointIndex)
 
         If CheckPoints.Item(CheckPointIndex).Type = CheckPointType.Start Then
             GridIcon = IconRunning
-            MyData.Distances.Items(DistanceIndex).NoStarted += 1
+            If bCount Then MyData.Distances.Items(DistanceIndex).NoStarted += 1
             HasStarted = True
         Else
             ' CalResult runs before HasFinished is set, using the FinishTime just assigned. Once
@@ -1058,7 +1061,7 @@ Partial Public Class mContestantObject
                 GridIcon = IconFinished
                 CalResult()
                 HasFinished = True
-                MyData.Distances.Items(DistanceIndex).NoFinished += 1
+                If bCount Then MyData.Distances.Items(DistanceIndex).NoFinished += 1
             End If
             ' Laps marked LapTooFast do not count toward the fastest lap and are not pushed to the
             ' results service.

@@ -160,7 +160,8 @@ Partial Class mDistanceObject
     End Class
 
     ''' <summary>
-    ''' The new checkpoint goes before Finish, named as the old "Lap n" checkpoints were.
+    ''' The new checkpoint goes before Finish, named as the old "Lap n" checkpoints were, with the
+    ''' first n not in use.
     ''' </summary>
     Public Class DoAddCheckPointCommand : Inherits mBaseCommand
         Public Property MyData As mDistanceObject
@@ -173,8 +174,11 @@ Partial Class mDistanceObject
         Public Overrides Sub Execute(ByVal parameter As Object)
             Dim iPos As Integer = MyData.CheckPoints.Count
             If iPos > 0 AndAlso MyData.CheckPoints(iPos - 1).Type = CheckPointType.Finish Then iPos -= 1
-            Dim iLaps As Integer = MyData.CheckPoints.Where(Function(c) c.Type = CheckPointType.CheckPoint).Count
-            Dim newcpo As New mCheckpointObject("Lap " & CStr(iLaps + 1), CheckPointType.CheckPoint)
+            Dim iLaps As Integer = 1
+            While MyData.CheckPoints.Any(Function(c) c.CheckpointName = "Lap " & CStr(iLaps))
+                iLaps += 1
+            End While
+            Dim newcpo As New mCheckpointObject("Lap " & CStr(iLaps), CheckPointType.CheckPoint)
             AddHandler newcpo.RemoveMe, AddressOf MyData.evtRemoveCheckPoint
             AddHandler newcpo.SaveDistances, AddressOf MyData.evtSaveDistances
             MyData.CheckPoints.Insert(iPos, newcpo)

@@ -91,6 +91,9 @@ Partial Public Class mDistanceObject
         Set(value As Date)
             _GunTime = value
             OnPropertyChanged("GunTime")
+            ' The header race clock runs from the gun time a distance got last.
+            MyData.Distances.SelectedRunningTimeDate = value
+            MyData.Distances.HasStartTime = True
 
             If Not MyData.FLAG_ISLOADING Then evtSaveDistances()
         End Set
@@ -335,12 +338,10 @@ Partial Public Class mDistanceObject
     Public Sub SetStartTimeManually()
         GunTime = SelectedStartTime.TagTime
         MyData.Distances.SaveDistances()
-        ' Counts restart from zero before the new gun time is handed to contestants.
-        NoStarted = 0
-        NoFinished = 0
 
-        ' Contestants are matched to this distance by name, so they only receive the time if they
-        ' carry the current DistanceName.
+        ' Counts are kept, as a started contestant's replay does not count again. Contestants are
+        ' matched to this distance by name, so they only receive the time if they carry the current
+        ' DistanceName.
         For Each l As mContestantObject In (From x As mContestantObject In MyData.Contestants.Items Where x.Distance = DistanceName)
             l.AddGunTime(SelectedStartTime.TagTime)
         Next

@@ -619,6 +619,12 @@ Partial Public Class mNewiPicoBase
             SetState(ReaderConnectionStates.Disconnected)
         End Try
 
+        ' Zero bytes means the reader closed the link or EndRead threw: the connection is down and
+        ' no new read is armed.
+        If bytes = 0 Then
+            SetState(ReaderConnectionStates.Disconnected)
+            Exit Sub
+        End If
         If bytes > 0 Then
             Dim translated = System.Text.Encoding.UTF8.GetString(readBuffer, 0, bytes)
 
@@ -649,8 +655,7 @@ Partial Public Class mNewiPicoBase
         End If
 
         ' The next read is armed only after readBuffer has been decoded, so one buffer serves all
-        ' reads with one read pending at a time. A failed EndRead leaves bytes at 0 and still
-        ' reaches this point.
+        ' reads with one read pending at a time.
         Try
             client.GetStream.BeginRead(readBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf doRead), Nothing)
         Catch exp As Exception
@@ -722,6 +727,7 @@ Partial Public Class mNewiPicoBase
         clGI.CheckPoint = CheckPoint
         clGI.ReaderType = ReaderType
         clGI.pelviRiaGUID = pelviRiaGUID
+        clGI.LogPath = LogPath
 
         Return clGI
     End Function

@@ -5,6 +5,7 @@ Public Class mNewiPicoRemote
         MyBase.New(sLogPath, DF)
         ' Runs after the base constructor, overriding any name it assigned.
         Name = ""
+        ReaderType = ReaderTypes.Remote
     End Sub
 
 End Class

@@ -262,6 +262,7 @@ Public Class vmDistances
                 MyData.LogIt("LoadDistances:OuterError", ex.Message, MessageState.Warning)
             End Try
         End If
+        LoadStatData()
         ' The flag is set even when the file is missing or the load failed.
         MyData.FLAG_DISTANCESDONE = True
 
@@ -356,12 +357,44 @@ Public Class vmDistances
         Next
     End Sub
 
+    ''' <summary>
+    ''' Each distance writes its chart data to Statistics\&lt;name&gt;.txt. Only for the event the
+    ''' distances were loaded from: when another event is opened, EventFolder has changed already.
+    ''' </summary>
     Public Sub SaveStatData()
-
+        If LoadFilename <> MyData.Settings.EventFolder & "\EventData.txt" Then Exit Sub
+        For Each dist As mDistanceObject In Items
+            dist.SaveStatData()
+        Next
     End Sub
 
+    ''' <summary>
+    ''' Reads back what mDistanceObject.SaveStatData wrote: the line after the header into the
+    ''' distance's chart, each further "name=;x:y;..." line into the checkpoint of that name. The
+    ''' last overall X becomes LastPointTime, so new passings go on from there.
+    ''' </summary>
     Public Sub LoadStatData()
-
+        For Each dist As mDistanceObject In Items
+            Dim sFile As String = MyData.Settings.EventFolder & "\Statistics\" & dist.DistanceName & ".txt"
+            If Not IO.File.Exists(sFile) Then Continue For
+            Try
+                Dim Lines() As String = IO.File.ReadAllLines(sFile)
+                For i As Integer = 1 To Lines.Length - 1
+                    Dim iEq As Integer = Lines(i).LastIndexOf("=")
+                    Dim sName As String = Lines(i).Substring(0, iEq)
+                    Dim Points As System.Collections.ObjectModel.ObservableCollection(Of Global.OxyPlot.DataPoint) = dist.ChartPointsOveral
+                    If i > 1 Then Points = (From c In dist.CheckPoints Where c.CheckpointName = sName Select c.ChartPointsOveral).FirstOrDefault
+                    If Points Is Nothing Then Continue For
+                    For Each sPair As String In Lines(i).Substring(iEq + 1).Split(CChar(";"))
+                        Dim xy() As String = sPair.Split(CChar(":"))
+                        If xy.Length = 2 Then Points.Add(New Global.OxyPlot.DataPoint(CDbl(xy(0)), CDbl(xy(1))))
+                    Next
+                Next
+                If dist.ChartPointsOveral.Count > 0 Then dist.LastPointTime = dist.ChartPointsOveral(dist.ChartPointsOveral.Count - 1).X
+            Catch ex As Exception
+                MyData.LogIt("LoadStatData:Error " & dist.DistanceName, ex.Message, MessageState.Warning)
+            End Try
+        Next
     End Sub
     ''' <summary>
     ''' Names are matched exactly and case-sensitively. A new name is added on the application

@@ -1156,7 +1156,9 @@ Partial Public Class vmMainWindow
     End Sub
 
     Public Sub DoAddBiBToUnKnownTag()
-        TagMap.Items.Add(New mTagMapObject(-1, TagHandler.SelectedUnknownTag.TagIDString))
+        ' Cancel returns an empty string, which fails IsNumeric, so nothing is added.
+        Dim sBib As String = InputBox("Enter the bib number for tag " & TagHandler.SelectedUnknownTag.TagIDString & ":", "Enter bib", "")
+        If IsNumeric(sBib) Then TagMap.AddEntry(CInt(sBib), TagHandler.SelectedUnknownTag.TagIDString)
     End Sub
 
     ''' <summary>
@@ -1216,8 +1218,9 @@ Partial Public Class vmMainWindow
                 End If
 
                 ' Lap counter boards get their own clone. They get it even when the live pane is
-                ' hidden or suppressed, but not when the bib was held back as a repeat.
-                If Not FlagNotSend And Not FLAG_ISLOADING Then
+                ' hidden or suppressed, but not when the bib was held back as a repeat, and only
+                ' while the lap-counter option is licensed.
+                If Not FlagNotSend And Not FLAG_ISLOADING And Settings.OptionLapCounter Then
                     For Each Clock In ExternalClocks
                         Dim oClockLC As mClockLapCounter = TryCast(Clock, mClockLapCounter)
                         If Not oClockLC Is Nothing Then
@@ -1963,6 +1966,17 @@ Partial Public Class vmMainWindow
                                         AddHandler NewPelviRia.RemoveMe, AddressOf evtRemoveNewiPico
                                         AddHandler NewPelviRia.EditMe, AddressOf evtEditiPico
                                         NewiPicos.Add(NewPelviRia)
+                                    Case "remote"
+                                        Dim NewPelviRia As New mNewiPicoRemote(Settings.EventFolder, Me)
+                                        NewPelviRia.ReaderType = ReaderTypes.Remote
+                                        NewPelviRia.Name = rStr(1)
+                                        NewPelviRia.IPAddress = rStr(2)
+                                        NewPelviRia.Port = rStr(3)
+                                        NewPelviRia.CheckPoint = rStr(4)
+                                        AddHandler NewPelviRia.evtReceiveTag, AddressOf evtReceiveTag
+                                        AddHandler NewPelviRia.RemoveMe, AddressOf evtRemoveNewiPico
+                                        AddHandler NewPelviRia.EditMe, AddressOf evtEditiPico
+                                        NewiPicos.Add(NewPelviRia)
                                     Case "elite"
                                         Dim NewPelviRia As New mNewiPicoElite(Settings.EventFolder, Me)
                                         NewPelviRia.ReaderType = ReaderTypes.Elite
@@ -2212,6 +2226,7 @@ Partial Public Class vmMainWindow
             iCount = iCount + 1
         Next
         If bFound Then
+            If NewiPicos(iCount).IsConnected Then NewiPicos(iCount).Disconnect()
             NewiPicos.RemoveAt(iCount)
         End If
         SaveiPicos()

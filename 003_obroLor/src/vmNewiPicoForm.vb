@@ -105,6 +105,10 @@ Partial Public Class vmNewiPicoForm
                 pelviRiaReader = New mNewiPicoOctal(MyParent.Settings.EventFolder, MyParent)
                 AddHandler pelviRiaReader.IPChanged, AddressOf PingReader
                 SaveVisibility = Visibility.Visible
+            Case ReaderTypes.Remote
+                pelviRiaReader = New mNewiPicoRemote(MyParent.Settings.EventFolder, MyParent)
+                AddHandler pelviRiaReader.IPChanged, AddressOf PingReader
+                SaveVisibility = Visibility.Visible
             Case Else
 
 
@@ -163,6 +167,7 @@ Partial Public Class vmNewiPicoForm
                 IndexForReader += 1
             Next
             If ReaderFound Then
+                If MyParent.NewiPicos(IndexForReader).IsConnected Then MyParent.NewiPicos(IndexForReader).Disconnect()
                 MyParent.NewiPicos.RemoveAt(IndexForReader)
             End If
         End If

@@ -14,8 +14,8 @@ Public Class vmTagMap
     Private bgwIndexer As BackgroundWorker
     Private tmrIndexer As DispatcherTimer
     ''' <summary>
-    ''' Keyed by chip TagID and built only in bgw_LoadCompleted, so FindStartNo needs the load to
-    ''' have finished first.
+    ''' Keyed by chip TagID, built in bgw_LoadCompleted and extended by AddEntry, so FindStartNo
+    ''' needs the load to have finished first.
     ''' </summary>
     Dim tagMapDictionary As Dictionary(Of Int64, mTagMapObject)
     Private _iIndexCounter As Integer
@@ -165,6 +165,18 @@ Public Class vmTagMap
         Catch ex As Exception
             MyData.LogIt("AddTagToMap:Error" & BibNo, ex.Message, MessageState.NormalError)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Adds a bib for a chip on the UI thread (enter bib for an unknown tag): FindStartNo finds it
+    ''' from now on, and TagMap.txt is saved so the entry stays after a reload.
+    ''' </summary>
+    Public Sub AddEntry(BibNo As Integer, Tag As String)
+        Dim NewItem As New mTagMapObject(BibNo, Trim(Tag))
+        Items.Add(NewItem)
+        tagMapDictionary(NewItem.TagID) = NewItem
+        MyData.DataService.NewAddChipCode(Trim(Tag), BibNo)
+        SaveTagMap()
     End Sub
 
     ''' <summary>
