@@ -895,6 +895,7 @@ Partial Public Class mContestantObject
             If Dist.DistanceName = Me.Distance Then
                 DistanceIndex = iPos
                 CheckPoints.Clear()
+                CountedSlots.Clear()
                 For Each ChP In Dist.CheckPoints
                     CheckPoints.Add(New mCheckpointTimeObject(Me, ChP))
                 Next
@@ -1044,7 +1045,8 @@ Partial Public Class mContestantObject
         End If
         CheckPoints.Item(CheckPointIndex).EndTime = TimeObj.TagTime
         CheckPoints.Item(CheckPointIndex).isManual = TimeObj.IsManualTag
-        ' Each slot of a contestant counts once: a replay (SortTimesAndRecalc) does not count again.
+        ' Each slot of a contestant counts once: a replay (SortTimesAndRecalc) does not count again,
+        ' and a new distance (OnDistanceChanged) counts the slots afresh.
         Dim bCount As Boolean = CountedSlots.Add(CheckPointIndex)
         If bCount Then MyData.Distances.Items(DistanceIndex).IncreaseNoPassed(CheckPointIndex)
 

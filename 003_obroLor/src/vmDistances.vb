@@ -105,8 +105,10 @@ Public Class vmDistances
     Public Sub LoadDistances()
         LoadFilename = MyData.Settings.EventFolder & "\EventData.txt"
         Dim trCount As Integer
-        ' Items is cleared first, so a missing file leaves an empty list and a count of zero.
+        ' Items is cleared first, so a missing file leaves an empty list and a count of zero. The
+        ' header race clock stops until a distance of this event gets its gun time.
         Items.Clear()
+        HasStartTime = False
 
         If IO.File.Exists(LoadFilename) Then
             Try
