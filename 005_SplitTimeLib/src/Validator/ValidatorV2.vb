@@ -220,6 +220,8 @@ Namespace Validator
                 End If
                 Me.Warningtext = xResponse.WarningText
                 Select Case xResponse.LicenceState
+                    Case wsAmazon.LicenceStateList.NotChecked
+                        Me.LicenceState = ValidatorResponse.NotCheked
                     Case wsAmazon.LicenceStateList.LicenceDisabled
                         Me.LicenceState = ValidatorResponse.Hacked
                     Case wsAmazon.LicenceStateList.LicenceExpired
