@@ -9,4 +9,11 @@ Class MainWindow
         Me.DataContext = New vmMainWindow(Me)
     End Sub
 
+    ''' <summary>
+    ''' The chart statistics since the last reload are saved when the program closes.
+    ''' </summary>
+    Private Sub MainWindow_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+        CType(Me.DataContext, vmMainWindow).Distances.SaveStatData()
+    End Sub
+
 End Class

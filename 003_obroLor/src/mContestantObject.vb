@@ -1046,9 +1046,12 @@ Partial Public Class mContestantObject
         CheckPoints.Item(CheckPointIndex).EndTime = TimeObj.TagTime
         CheckPoints.Item(CheckPointIndex).isManual = TimeObj.IsManualTag
         ' Each slot of a contestant counts once: a replay (SortTimesAndRecalc) does not count again,
-        ' and a new distance (OnDistanceChanged) counts the slots afresh.
-        Dim bCount As Boolean = CountedSlots.Add(CheckPointIndex)
-        If bCount Then MyData.Distances.Items(DistanceIndex).IncreaseNoPassed(CheckPointIndex)
+        ' and a new distance (OnDistanceChanged) counts the slots afresh. A correction slot (Corr)
+        ' counts on nothing; any other slot counts on the distance's checkpoint at its index less
+        ' the correction slots before it.
+        Dim iDistSlot As Integer = CheckPointIndex - CheckPoints.Take(CheckPointIndex).Count(Function(xCp) xCp.isExtraCheckppoint)
+        Dim bCount As Boolean = Not CheckPoints.Item(CheckPointIndex).isExtraCheckppoint AndAlso CountedSlots.Add(iDistSlot)
+        If bCount Then MyData.Distances.Items(DistanceIndex).IncreaseNoPassed(iDistSlot)
 
         If CheckPoints.Item(CheckPointIndex).Type = CheckPointType.Start Then
             GridIcon = IconRunning

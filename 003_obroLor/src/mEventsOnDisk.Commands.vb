@@ -12,6 +12,7 @@ Partial Class mEventsOnDisk
             Return True
         End Function
         Public Overrides Sub Execute(ByVal parameter As Object)
+            MyData.MyData.MyData.Distances.SaveStatData()
             MyData.MyData.MyData.Settings.EventFolder = MyData.EventFolder
             MyData.MyData.LoadData()
         End Sub

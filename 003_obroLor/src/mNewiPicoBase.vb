@@ -1135,7 +1135,7 @@ Partial Public Class mNewiPicoBase
     ''' </summary>
     Private Sub evtTmrIdle_Tick(ByVal sender As Object, ByVal e As EventArgs)
         tmrIdle.Stop()
-        If Not bgwParse.IsBusy And Not TagBuffer = "" Then
+        If Not bgwParse.IsBusy And buffTag.Count > 0 Then
             Try
                 If Not bgwParse.IsBusy Then
                     bgwParse.RunWorkerAsync()

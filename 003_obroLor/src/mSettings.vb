@@ -788,10 +788,8 @@ Partial Public Class mSettings
             Return _WebServiceFilterList
         End Get
         Set(value As String)
-            ' Commas become semicolons and double quotes are dropped, because the settings file
-            ' splits each line on commas. Without this, "12,15" would be saved as
-            ' "WebServiceFilterList,12,15" and reload as just "12". After this step "12, 15" is
-            ' stored as "12; 15".
+            ' Commas become semicolons and double quotes are dropped, because SetWCFFilter splits
+            ' the list on semicolons. After this step "12, 15" is stored as "12; 15".
             _WebServiceFilterList = Replace(Replace(Trim(value), ",", ";", 1, -1, CompareMethod.Text), Chr(34), "", 1, -1, CompareMethod.Text)
             OnPropertyChanged("WebServiceFilterList")
             SaveSettings()
@@ -1836,10 +1834,10 @@ Partial Public Class mSettings
                     ' Each line has its own Try, so a malformed line skips only that one setting.
                     Try
 
-                        ' The line is split on every comma and only the second piece is used, so
-                        ' no stored value can hold a comma. For example "SMSURL,a,b" loads as "a".
-                        ' The message texts are kept in their own files.
-                        Dim Splits As String() = sLine.Split(",")
+                        ' The line is split at its first comma only: Splits(0) is the key and
+                        ' Splits(1) the whole rest, so a value may hold commas ("SMSURL,a,b"
+                        ' loads as "a,b"). The message texts are kept in their own files.
+                        Dim Splits As String() = sLine.Split(New Char() {","c}, 2)
                         Select Case Splits(0)
                             Case "UseJSONServer"
                                 If Splits(1).ToUpper = "TRUE" Then
@@ -2385,8 +2383,8 @@ Partial Public Class mSettings
 
     ''' <summary>
     ''' Rewrites all of Settings.txt from the current fields on every call, and nearly every setter
-    ''' calls it, so a change reaches disk at once. Values are written as "Key,Value" lines and must
-    ''' not contain commas.
+    ''' calls it, so a change reaches disk at once. Values are written as "Key,Value" lines;
+    ''' LoadSettings splits at the first comma only, so a value may contain commas.
     ''' </summary>
     Public Sub SaveSettings()
         Dim Reader As String = "'Settings files, make sure you know what you are doing!" & vbNewLine

@@ -361,7 +361,8 @@ Public Class vmDistances
 
     ''' <summary>
     ''' Each distance writes its chart data to Statistics\&lt;name&gt;.txt. Only for the event the
-    ''' distances were loaded from: when another event is opened, EventFolder has changed already.
+    ''' distances were loaded from: Open event and New event call this before they change
+    ''' EventFolder, and the main window calls it on closing.
     ''' </summary>
     Public Sub SaveStatData()
         If LoadFilename <> MyData.Settings.EventFolder & "\EventData.txt" Then Exit Sub

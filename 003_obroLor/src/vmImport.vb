@@ -1368,6 +1368,12 @@ Partial Public Class vmImport
                                             If Not csCont Is Nothing Then
                                                 If csCont.FullName <> "" And csCont.BibNumber > 0 And csCont.Distance <> "" Then
                                                     csCont.HasDistanceChanged = False
+                                                    '   As in CSV_DoWork: a new distance is added with a Finish checkpoint.
+                                                    If Not MyDF.Distances.Items.Any(Function(xDist) xDist.DistanceName = csCont.Distance) Then
+                                                        MyDF.MyForm.Dispatcher.Invoke(New Action(Sub() MyDF.Distances.AddDistance(csCont.Distance)), DispatcherPriority.Normal)
+                                                        csCont.DistanceIndex = MyDF.Distances.Items.Count - 1
+                                                        csCont.CheckPoints.Add(New mCheckpointTimeObject(csCont, "Finish", CheckPointType.Finish))
+                                                    End If
                                                     '   check to see if bib number already exists,
                                                     '   If So, we update, but keep the CP of the BarCode info.
                                                     CheckAndEditContestants(csCont, bgWorker)

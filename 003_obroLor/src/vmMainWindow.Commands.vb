@@ -231,6 +231,7 @@ Partial Class vmMainWindow
             NewEvent.ShowDialog()
             If Not NewEvent.MyData Is Nothing Then
                 If NewEvent.MyData.NewEventHasBeenCreated Then
+                    MyData.Distances.SaveStatData()
                     MyData.Settings.EventFolder = MyData.Settings.BaseFolder & "\" & NewEvent.MyData.EventName
                     MyData.ReloadData()
                 End If

@@ -1788,6 +1788,7 @@ Partial Public Class vmMainWindow
             FLAG_LOADINGTAGSDONE = False
             FLAG_SORTINGTAGSDONE = False
             FLAG_RECALCDONE = False
+            TagHandler.bLoadWasDone = False
 
             Distances.SaveStatData()
 

@@ -138,7 +138,8 @@ Public Class vmTagHandler
     Public RecalcNeeded As Boolean = False
     Public bbgwLoadWasRun As Boolean = False
     ''' <summary>
-    ''' LoadFromTagFile starts a load only while this is False.
+    ''' LoadFromTagFile starts a load only while this is False and sets it once the load has
+    ''' started; ReloadData clears it, so each event load reads the stored tags once.
     ''' </summary>
     Public bLoadWasDone As Boolean = False
 
@@ -245,6 +246,7 @@ Public Class vmTagHandler
             iNoTagsRead = 0
             Try
                 bgwFileLoader.RunWorkerAsync()
+                bLoadWasDone = True
             Catch ex As Exception
             End Try
         End If
