@@ -48,7 +48,7 @@ Partial Public Class mPanelRemoteEdit
         End Sub
     End Class
     ''' <summary>
-    ''' Needs a selected event, as the two image commands do.
+    ''' Needs a selected event, as the two image commands do, and that event's PageURL.
     ''' </summary>
     Public Class DoOpenWebPageCommand
         Inherits mBaseCommand
@@ -57,7 +57,7 @@ Partial Public Class mPanelRemoteEdit
             MyData = sVM
         End Sub
         Public Overrides Function CanExecute(parameter As Object) As Boolean
-            If MyData.SelectedEvent IsNot Nothing Then
+            If MyData.SelectedEvent IsNot Nothing AndAlso Not isNothingOrEmptyString(MyData.SelectedEvent.PageURL) Then
                 Return True
             Else
                 Return False
@@ -68,7 +68,7 @@ Partial Public Class mPanelRemoteEdit
         End Sub
     End Class
     ''' <summary>
-    ''' Gated on SelectedStation, not SelectedEvent; Execute calls DeleteStation.
+    ''' Gated on SelectedStation and SelectedEvent; Execute calls DeleteStation.
     ''' </summary>
     Public Class DoDeleteStationCommand
         Inherits mBaseCommand
@@ -77,7 +77,7 @@ Partial Public Class mPanelRemoteEdit
             MyData = sVM
         End Sub
         Public Overrides Function CanExecute(parameter As Object) As Boolean
-            If MyData.SelectedStation IsNot Nothing Then
+            If MyData.SelectedStation IsNot Nothing AndAlso MyData.SelectedEvent IsNot Nothing Then
                 Return True
             Else
                 Return False
@@ -89,7 +89,7 @@ Partial Public Class mPanelRemoteEdit
     End Class
 
     ''' <summary>
-    ''' Delete and save both need a SelectedReader; add does not.
+    ''' Delete and save both need a SelectedReader and a SelectedEvent; add needs only the event.
     ''' </summary>
     Public Class DoDeleteReaderCommand
         Inherits mBaseCommand
@@ -98,7 +98,7 @@ Partial Public Class mPanelRemoteEdit
             MyData = sVM
         End Sub
         Public Overrides Function CanExecute(parameter As Object) As Boolean
-            If MyData.SelectedReader IsNot Nothing Then
+            If MyData.SelectedReader IsNot Nothing AndAlso MyData.SelectedEvent IsNot Nothing Then
                 Return True
             Else
                 Return False
@@ -115,7 +115,7 @@ Partial Public Class mPanelRemoteEdit
             MyData = sVM
         End Sub
         Public Overrides Function CanExecute(parameter As Object) As Boolean
-            If MyData.SelectedReader IsNot Nothing Then
+            If MyData.SelectedReader IsNot Nothing AndAlso MyData.SelectedEvent IsNot Nothing Then
                 Return True
             Else
                 Return False
@@ -126,7 +126,7 @@ Partial Public Class mPanelRemoteEdit
         End Sub
     End Class
     ''' <summary>
-    ''' Always enabled: CanExecute never consults the selection, unlike delete and save.
+    ''' Enabled while an event is selected: unlike delete and save, no SelectedReader is needed.
     ''' </summary>
     Public Class DoAddReaderCommand
         Inherits mBaseCommand
@@ -135,7 +135,7 @@ Partial Public Class mPanelRemoteEdit
             MyData = sVM
         End Sub
         Public Overrides Function CanExecute(parameter As Object) As Boolean
-            Return True
+            Return MyData.SelectedEvent IsNot Nothing
         End Function
         Public Overrides Sub Execute(parameter As Object)
             MyData.AddReader()

@@ -722,6 +722,7 @@ Public Class mPanelRemoteEdit
     End Property
 
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     ''' <summary>
     ''' Shows the selected event's image as the server holds it (GetDisplayEventImage).
     ''' </summary>
@@ -747,6 +748,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     ''' <summary>
     ''' Async, so the UI stays responsive while the service upload is awaited.
@@ -858,6 +860,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoUploadEventImageCommand
         Implements ICommand
 
@@ -880,6 +883,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
 
     Private _DoSaveEvent As DoSaveEventCommand
@@ -892,6 +896,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoSaveEventCommand
         Implements ICommand
 
@@ -914,6 +919,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _DoSetActive As DoSetActiveCommand
     Public Property DoSetActive() As DoSetActiveCommand
@@ -925,6 +931,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoSetActiveCommand
         Implements ICommand
 
@@ -947,6 +954,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
 
     Private _DoUploadContestants As DoUploadContestantsCommand
@@ -959,6 +967,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoUploadContestantsCommand
         Implements ICommand
 
@@ -982,6 +991,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _AddRemoteStation As AddRemoteStationCommand
     Public Property AddRemoteStation() As AddRemoteStationCommand
@@ -993,6 +1003,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class AddRemoteStationCommand
         Implements ICommand
 
@@ -1015,6 +1026,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _DoClearConfig As DoClearConfigCommand
     Public Property DoClearConfig() As DoClearConfigCommand
@@ -1026,6 +1038,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoClearConfigCommand
         Implements ICommand
 
@@ -1050,6 +1063,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _DoUploadConfig As DoUploadConfigcommand
     Public Property DoUploadConfig() As DoUploadConfigcommand
@@ -1061,6 +1075,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoUploadConfigcommand
         Implements ICommand
 
@@ -1083,6 +1098,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _DoDownloadConfig As DoDownloadConfigCommand
     Public Property DoDownloadConfig() As DoDownloadConfigCommand
@@ -1094,6 +1110,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoDownloadConfigCommand
         Implements ICommand
 
@@ -1116,6 +1133,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _DoAddReader As DoAddReaderCommand
     Public Property DoAddReader() As DoAddReaderCommand
@@ -1127,6 +1145,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoAddReaderCommand
         Implements ICommand
 
@@ -1149,6 +1168,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _DoSaveReader As DoSaveReaderCommand
     Public Property DoSaveReader() As DoSaveReaderCommand
@@ -1160,6 +1180,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoSaveReaderCommand
         Implements ICommand
 
@@ -1182,6 +1203,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _DoDeleteReader As DoDeleteReaderCommand
     Public Property DoDeleteReader() As DoDeleteReaderCommand
@@ -1193,6 +1215,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoDeleteReaderCommand
         Implements ICommand
 
@@ -1215,6 +1238,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
     Private _DoDeleteStation As DoDeleteStationCommand
     Public Property DoDeleteStation() As DoDeleteStationCommand
@@ -1226,6 +1250,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoDeleteStationCommand
         Implements ICommand
 
@@ -1248,6 +1273,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
 
     Private _DoOpenWebPage As DoOpenWebPageCommand
@@ -1260,6 +1286,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoOpenWebPageCommand
         Implements ICommand
 
@@ -1282,6 +1309,7 @@ Public Class mPanelRemoteEdit
             RaiseEvent CanExecuteChanged(Me, e)
         End Sub
     End Class
+#End If
 
 #End Region
 

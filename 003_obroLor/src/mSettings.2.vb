@@ -191,7 +191,8 @@ Partial Public Class mSettings
 
 
                 ' The payload is every configured checkpoint as-is, plus each station that is
-                ' still Visible with its Checkpoints blanked.
+                ' still Visible with its Checkpoints blanked and its event -1, so a station taken
+                ' out of the config (Remove, Clear event) no longer belongs to this event.
                 Dim _validStations As New List(Of wsDPS.RemoteStationObject)
                 For Each _st In MyData.XMLConfig
                     _validStations.Add(_st.ToDPSObject)
@@ -201,6 +202,7 @@ Partial Public Class mSettings
                     If _st.StationVisibility = System.Windows.Visibility.Visible Then
                         Dim _newSt As wsDPS.RemoteStationObject = _st.ToDPSObject
                         _newSt.Checkpoints = ""
+                        _newSt.StationEventID = -1
                         _validStations.Add(_newSt)
                     End If
                 Next

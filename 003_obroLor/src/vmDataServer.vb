@@ -143,11 +143,11 @@ Partial Public Class vmDataServer
         sOut = Replace(sOut, "##LAPNO", CType(LapNo, String), , , CompareMethod.Text)
         sOut = Replace(sOut, "##TOTALDISTANCE", cs.TotalDistance, , , CompareMethod.Text)
         sOut = Replace(sOut, "##DISTANCE", cs.TotalDistance, , , CompareMethod.Text)
-        ' Unless useSplitTimeSMS is set, the whole text is trimmed and URL-escaped, because
-        ' SendSMSThreadProc puts it into SMSURL as a query value. GenerateMailMessage builds its
-        ' body through this same function, so the e-mail body is escaped too.
+        ' Unless useSplitTimeSMS is set, the whole text is trimmed. It is not URL-escaped here,
+        ' since the e-mail body (GenerateMailMessage) and the live-view text (SendToWCF) are built
+        ' through this same function; SendSMSThreadProc escapes it where it puts it into SMSURL.
         If Not MyData.Settings.useSplitTimeSMS Then
-            sOut = Uri.EscapeDataString(Trim(sOut))
+            sOut = Trim(sOut)
         End If
             Return sOut
     End Function
@@ -314,7 +314,7 @@ Partial Public Class vmDataServer
                     ' ##PHONE is replaced before ##TEXT, so text inside the message is never
                     ' treated as a tag.
                     Dim sURL As String = ParseURLToSend(Trim(MyData.Settings.SMSURL), sPhone)
-                    sURL = Replace(sURL, "##TEXT", sMesage, , , CompareMethod.Text)
+                    sURL = Replace(sURL, "##TEXT", Uri.EscapeDataString(sMesage), , , CompareMethod.Text)
                     If (Not Trim(sMesage) = "") And (Not sPhone = "") Then
                         Try
                             Dim MyWC As New Net.WebClient

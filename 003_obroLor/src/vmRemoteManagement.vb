@@ -479,6 +479,7 @@ Public Class vmRemoteManagement
                                                                    ' XMLSelectedEventID, is marked isCurrentEvent. The
                                                                    ' tick handler uses that flag to pick ActiveEvent.
                                                                    AllEvents.Clear()
+                                                                   MyParent.Settings.XMLAllEvents.Clear()
                                                                    For Each ev As wsDPS.EventObject In LoginObject.CurrentEvents
                                                                        Dim ee As mRemoteEventObject
                                                                        ee = New mRemoteEventObject(ev)
