@@ -927,6 +927,18 @@ Partial Public Class vmImport
 
 
     ''' <summary>
+    ''' As in CSV_DoWork: a distance the event doesn't have is added, and the contestant gets its
+    ''' index and a Finish checkpoint. Returns True when the distance was added.
+    ''' </summary>
+    Private Function AddMissingDistance(ByVal csCont As mContestantObject) As Boolean
+        If MyDF.Distances.Items.Any(Function(xDist) xDist.DistanceName = csCont.Distance) Then Return False
+        MyDF.MyForm.Dispatcher.Invoke(New Action(Sub() MyDF.Distances.AddDistance(csCont.Distance)), DispatcherPriority.Normal)
+        csCont.DistanceIndex = MyDF.Distances.Items.Count - 1
+        csCont.CheckPoints.Add(New mCheckpointTimeObject(csCont, "Finish", CheckPointType.Finish))
+        Return True
+    End Function
+
+    ''' <summary>
     ''' Adds a contestant, or overwrites every contestant with the same bib. All changes to the
     ''' shared lists run on the UI thread through Dispatcher.Invoke, because this is called from
     ''' worker threads.
@@ -1220,11 +1232,7 @@ Partial Public Class vmImport
                                     '   checkpoints; a new distance is added with a Finish checkpoint. Then the contestant
                                     '   goes into the event's contestants and tag map.
                                     If Trim(csCont.Distance) = "" Then csCont.Distance = MyDF.GetResource("lblUnused", "")
-                                    If Not MyDF.Distances.Items.Any(Function(xDist) xDist.DistanceName = csCont.Distance) Then
-                                        MyDF.MyForm.Dispatcher.Invoke(New Action(Sub() MyDF.Distances.AddDistance(csCont.Distance)), DispatcherPriority.Normal)
-                                        csCont.DistanceIndex = MyDF.Distances.Items.Count - 1
-                                        csCont.CheckPoints.Add(New mCheckpointTimeObject(csCont, "Finish", CheckPointType.Finish))
-                                    ElseIf MyDF.Distances.Items(csCont.DistanceIndex).Status = DistanceState.Started Or MyDF.Distances.Items(csCont.DistanceIndex).Status = DistanceState.Finished Then
+                                    If Not AddMissingDistance(csCont) AndAlso (MyDF.Distances.Items(csCont.DistanceIndex).Status = DistanceState.Started Or MyDF.Distances.Items(csCont.DistanceIndex).Status = DistanceState.Finished) Then
                                         csCont.AddGunTime(MyDF.Distances.Items(csCont.DistanceIndex).GunTime)
                                     End If
                                     csCont.HasDistanceChanged = False
@@ -1368,12 +1376,7 @@ Partial Public Class vmImport
                                             If Not csCont Is Nothing Then
                                                 If csCont.FullName <> "" And csCont.BibNumber > 0 And csCont.Distance <> "" Then
                                                     csCont.HasDistanceChanged = False
-                                                    '   As in CSV_DoWork: a new distance is added with a Finish checkpoint.
-                                                    If Not MyDF.Distances.Items.Any(Function(xDist) xDist.DistanceName = csCont.Distance) Then
-                                                        MyDF.MyForm.Dispatcher.Invoke(New Action(Sub() MyDF.Distances.AddDistance(csCont.Distance)), DispatcherPriority.Normal)
-                                                        csCont.DistanceIndex = MyDF.Distances.Items.Count - 1
-                                                        csCont.CheckPoints.Add(New mCheckpointTimeObject(csCont, "Finish", CheckPointType.Finish))
-                                                    End If
+                                                    AddMissingDistance(csCont)
                                                     '   check to see if bib number already exists,
                                                     '   If So, we update, but keep the CP of the BarCode info.
                                                     CheckAndEditContestants(csCont, bgWorker)
