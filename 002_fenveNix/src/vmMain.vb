@@ -257,14 +257,16 @@ Partial Public Class vmMain
                 LogIt("Unable to remove directory [" & MyPath & "\bin\" & iWebBuildNo & "\Skins].")
             End Try
         End If
-        For Each sImageFile In IO.Directory.GetFiles(Me.MyPath & "\bin\" & iWebBuildNo)
-            LogIt("removing file [" & sImageFile & "].")
-            Try
-                Kill(sImageFile)
-            Catch ex As Exception
+        If IO.Directory.Exists(Me.MyPath & "\bin\" & iWebBuildNo) Then
+            For Each sImageFile In IO.Directory.GetFiles(Me.MyPath & "\bin\" & iWebBuildNo)
+                LogIt("removing file [" & sImageFile & "].")
+                Try
+                    Kill(sImageFile)
+                Catch ex As Exception
 
-            End Try
-        Next
+                End Try
+            Next
+        End If
         Try
             IO.Directory.Delete(Me.MyPath & "\bin\" & iWebBuildNo)
         Catch ex As Exception
@@ -420,6 +422,7 @@ Partial Public Class vmMain
             Catch ex As Exception
                 LogIt("Error downloading file:" & vbCrLf & ex.Message)
             End Try
+            MyDownloader.Dispose()
             If IO.File.Exists(MyPath & "\Temp\Build" & iWebBuildNo & ".zip") Then
                 If Not IO.Directory.Exists(MyPath & "\bin\" & iWebBuildNo) Then
                     Try
@@ -442,22 +445,28 @@ Partial Public Class vmMain
                         LogIt("Extracting new version...")
                         System.IO.Compression.ZipFile.ExtractToDirectory(MyPath & "\Temp\Build" & iWebBuildNo & ".zip", MyPath & "\bin\" & iWebBuildNo)
                         UpdateOk("Update completed")
+                        My.Application.Dispatcher.Invoke(Sub()
+                                                             HighestBuildLocal = iWebBuildNo
+                                                         End Sub, System.Windows.Threading.DispatcherPriority.Normal)
+                        LogIt("Upgrade is successful!")
                     Catch ex As Exception
                         LogIt("Error extracting archive:" & vbCrLf & ex.Message)
                         Call UpdateFailed(iLocalBuildNo, iWebBuildNo)
                     End Try
-                    My.Application.Dispatcher.Invoke(Sub()
-                                                         HighestBuildLocal = iWebBuildNo
-                                                     End Sub, System.Windows.Threading.DispatcherPriority.Normal)
-                    LogIt("Upgrade is successful!")
                     MyEndTimer.Start()
                 Else
                     LogIt("Unable to create bin folder, upgrade cannot continue...")
                     Call UpdateFailed(iLocalBuildNo, iWebBuildNo)
+                    MyEndTimer.Start()
                 End If
+            Else
+                LogIt("Downloaded archive not found, upgrade cannot continue...")
+                Call UpdateFailed(iLocalBuildNo, iWebBuildNo)
+                MyEndTimer.Start()
             End If
             isUpdating = False
         Else
+            MyDownloader.Dispose()
             LogIt("Upgrade not needed!")
             UpdateOk("No update was needed.")
             MyEndTimer.Start()
@@ -503,6 +512,16 @@ Partial Public Class vmMain
             Else
                 If MsgBox("Unable to launch application, would you like to download again?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical, "Update failed") = MsgBoxResult.Yes Then
                     RestoreFolders(HighestBuildLocal)
+                    MyEndCounter = 3
+                    OkIconStep1Visibility = Windows.Visibility.Hidden
+                    OkIconStep2Visibility = Windows.Visibility.Hidden
+                    OkIconStep3Visibility = Windows.Visibility.Hidden
+                    OkIconStep4Visibility = Windows.Visibility.Hidden
+                    NotOkIconStep4Visibility = Windows.Visibility.Hidden
+                    TextStep1 = "Checking local resources..."
+                    TextStep2 = "Local build..."
+                    TextStep3 = "Server build..."
+                    TextStep4 = "Update..."
                     Try
                         xThread = Nothing
                     Catch ex As Exception
