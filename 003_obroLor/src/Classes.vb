@@ -224,8 +224,8 @@ Public Class InfoMessageObject
     End Property
 
     Private Function FormatTime() As String
-        ' Only minutes and seconds are padded. For 9:05:07 with 42 ms this gives "9:05:07.42".
-        Return Timestamp.Hour & ":" & Make2(Timestamp.Minute) & ":" & Make2(Timestamp.Second) & "." & Timestamp.Millisecond
+        ' Only the hour is not padded. For 9:05:07 with 42 ms this gives "9:05:07.042".
+        Return Timestamp.Hour & ":" & Make2(Timestamp.Minute) & ":" & Make2(Timestamp.Second) & "." & Timestamp.Millisecond.ToString("000")
     End Function
     ''' <summary>
     ''' The integer argument arrives as its string form, so 5 becomes "05" and 12 stays "12".
@@ -237,7 +237,7 @@ Public Class InfoMessageObject
     End Function
     ''' <summary>
     ''' Must stay above _TimeStampString, because field initializers run in order and FormatTime
-    ''' reads Timestamp. Swapped, the string would format the default Date as 0:00:00.0.
+    ''' reads Timestamp. Swapped, the string would format the default Date as 0:00:00.000.
     ''' </summary>
     Private _Timestamp As Date = Now
     ''' <summary>
