@@ -18,6 +18,7 @@ Public Class TcpServer
     Private tmrRun As Threading.Timer
     Private TimerDelegate As TimerCallback
     Dim threadSendData As Thread
+    Private ReadOnly sendLock As New Object
     ''' <summary>
     ''' This counts down in 100 ms timer ticks. 50 ticks means a keep-alive after about 5 s without
     ''' a contestant update.
@@ -43,6 +44,7 @@ Public Class TcpServer
             serverEndPoint = New System.Net.IPEndPoint(IPAddress.Any, ServerPort)
         Catch ex As ArgumentOutOfRangeException
             RaiseEvent ErrorDetected("Port number entered would seem to be invalid, should be between 1024 and 65000", ex.Message)
+            Return True
         End Try
 
         Try
@@ -120,6 +122,7 @@ Public Class TcpServer
     ''' delays every client after it.
     ''' </summary>
     Private Sub threadProcSendData()
+        Do
         While Me.Workload.Count > 0 And Me.MyConnections.Count > 0
             Dim work As String = ""
             Dim DeleteIndex As Integer = -1
@@ -144,6 +147,7 @@ Public Class TcpServer
                         Catch ex As Exception
                         End Try
                         Try
+                            Me.MyConnections(DeleteIndex).Socket.Close()
                             Me.MyConnections.RemoveAt(DeleteIndex)
                             ' Moves on to the next message. The Finally block still raises
                             ' ClientDisconnected first.
@@ -161,6 +165,13 @@ Public Class TcpServer
             End If
 
         End While
+            SyncLock sendLock
+                If Me.Workload.Count = 0 OrElse Me.MyConnections.Count = 0 Then
+                    threadSendData = Nothing
+                    Exit Do
+                End If
+            End SyncLock
+        Loop
     End Sub
     ''' <summary>
     ''' A contestant update resets the keep-alive countdown, so keep-alives only go out during quiet
@@ -181,6 +192,7 @@ Public Class TcpServer
 
                 ' A worker is started only when none is running, because a finished thread cannot
                 ' be restarted.
+                SyncLock sendLock
                 If threadSendData IsNot Nothing Then
                     If threadSendData.IsAlive = False Then
                         Try
@@ -204,6 +216,7 @@ Public Class TcpServer
                     End Try
 
                 End If
+                End SyncLock
 
             Else
                 RaiseEvent ErrorDetected("SendDataToAll: Unable to take item from queueue:", "")
