@@ -100,7 +100,11 @@ Partial Public Class vmAddNewXMLEvent
         objNewEvent.Description = ""
         ' Only a result above zero counts as success. Zero or a negative value leaves the licence
         ' count, event list and selection untouched, and the dialog stays open.
-        iEventnumber = objEvnt.UpdateEvent(Me.MyParent.Settings.XMLKeyToken, objNewEvent)
+        Try
+            iEventnumber = objEvnt.UpdateEvent(Me.MyParent.Settings.XMLKeyToken, objNewEvent)
+        Catch ex As Exception
+            iEventnumber = -1
+        End Try
 
         If iEventnumber > 0 Then 'yes create event succeeded
             objNewEvent.EventID = iEventnumber
@@ -115,14 +119,16 @@ Partial Public Class vmAddNewXMLEvent
         Else
             MsgBox("Unable to save the new event, server error.")
         End If
-        ' The client is closed only while it is Opened. Errors from Close are swallowed so the
+        ' The client is closed while it is Opened and aborted otherwise. Errors from Close are swallowed so the
         ' outcome already reported stands.
         Try
             If (objEvnt.State = ServiceModel.CommunicationState.Opened) Then
                 objEvnt.Close()
+            Else
+                objEvnt.Abort()
             End If
         Catch ex As Exception
-            'nop
+            objEvnt.Abort()
         End Try
 
     End Sub
