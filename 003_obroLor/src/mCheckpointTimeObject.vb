@@ -73,8 +73,8 @@ Partial Public Class mCheckpointTimeObject
             _StartTime = value
 
             OnPropertyChanged("StartTime")
-            ' Any change to the start or end time recomputes the lap and cumulative spans and the
-            ' state.
+            ' Once a parent is set, any change to the start or end time recomputes the lap and
+            ' cumulative spans and the state.
             Recalc()
         End Set
     End Property
@@ -235,6 +235,9 @@ Partial Public Class mCheckpointTimeObject
 
 #Region "Calculations"
     Private Sub Recalc()
+        ' An instance built by the parameterless constructor has no parent yet, so nothing is
+        ' recomputed.
+        If MyParent Is Nothing Then Exit Sub
         LapTimespan = EndTime - StartTime
         ' Cumulative time is measured from the contestant's gun start, not from this checkpoint's
         ' StartTime.
