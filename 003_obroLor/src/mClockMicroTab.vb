@@ -91,8 +91,8 @@ Partial Public Class mClockMicroTab
 	''' <remarks></remarks>
 	Private Sub SetTime_DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
 		' ''Set the Variables
+		Dim m_DisplayMng As Valvorix.DispBoard.Manager.DisplayBoardManager = Nothing
 		Try
-			Dim m_DisplayMng As Valvorix.DispBoard.Manager.DisplayBoardManager
 			' A new manager and connection are made for every send and are closed at the end.
 			m_DisplayMng = New DisplayBoardManager(technology:=Technology.Fibers,
 																						 model:=Me.ModelType,
@@ -140,6 +140,16 @@ Partial Public Class mClockMicroTab
 		Catch ex As Exception
 			' Errors are shown to the operator and not rethrown, so the completed handler still
 			' runs.
+			If m_DisplayMng IsNot Nothing Then
+				Try
+					m_DisplayMng.CloseConnection()
+				Catch
+				End Try
+				Try
+					m_DisplayMng.Dispose()
+				Catch
+				End Try
+			End If
 			MsgBox("Error updating MicroTab:" & vbCrLf & ex.Message)
 		End Try
 	End Sub
