@@ -376,13 +376,13 @@ Partial Public Class mDistanceObject
         ' of an hour, and every passing in the same minute gives the same value.
         Dim CurrHour As Double = Now.Hour + Now.Minute / 100
 
-        If CurrHour <> LastPointTime Then
+        If CurrHour <> LastPointTime OrElse ChartPointsOveral.Count = 0 Then
             'New entry.. Add from last time..
             If LastPointTime <> 0 Then
-                ' The number of fillers is the encoded gap times 100, so going from 14.07 to 14.10
+                ' The number of fillers is the gap in minutes, so going from 14.07 to 14.10
                 ' adds three zero points. Each filler carries the current X, not the skipped
                 ' minute.
-                For l As Integer = 1 To ((CurrHour - LastPointTime) * 100)
+                For l As Integer = 1 To (EncodedToMinutes(CurrHour) - EncodedToMinutes(LastPointTime))
                     ChartPointsOveral.Add(New DataPoint(CurrHour, 0))
                 Next
             End If
@@ -451,6 +451,11 @@ Partial Public Class mDistanceObject
         Return sOut
     End Function
 
+    Private Function EncodedToMinutes(ByVal encoded As Double) As Integer
+        Dim h As Integer = CInt(Math.Floor(encoded))
+        Return h * 60 + CInt(Math.Round((encoded - h) * 100))
+    End Function
+
     Public Sub SaveStatData()
 
         ' The file is named after DistanceName, so renaming a distance writes a new file and
@@ -509,8 +514,9 @@ Partial Public Class mDistanceObject
         Dim mFile As String = mys.FileName
         ' A cancelled dialog leaves FileName empty, so nothing is written.
         If mFile <> "" Then
+            Dim stream As Stream = Nothing
             Try
-                Dim stream As Stream = System.IO.File.Create(mFile)
+                stream = System.IO.File.Create(mFile)
                 Dim exporter As New OxyPlot.Wpf.PngExporter()
                 ' MyPlotView is only built by GeneratePlot. The image is 600 by 400 at 96 dpi on a
                 ' white background.
@@ -519,6 +525,8 @@ Partial Public Class mDistanceObject
                 stream = Nothing
             Catch ex As Exception
                 MsgBox(ex.Message)
+            Finally
+                If stream IsNot Nothing Then stream.Close()
             End Try
         End If
 
