@@ -359,6 +359,7 @@ Partial Public Class mNewiPicoOctal
             ResponseMessage = "Files were downloaded"
         Catch ex As Exception
             LogIt(ex.Message)
+            Exit Sub
         End Try
 
         Try
@@ -505,18 +506,23 @@ Partial Public Class mNewiPicoOctal
         Try
             Dim req As FtpWebRequest = WebRequest.Create(New Uri("ftp://" & Me.IPAddress & "/ttyS0.log"))
             req.Method = WebRequestMethods.Ftp.GetFileSize
-            iSize = req.GetResponse().ContentLength
+            Using resp As WebResponse = req.GetResponse()
+                iSize = resp.ContentLength
+            End Using
         Catch ex As Exception
 
         End Try
         ' A failed request leaves the size at 0. Example: 2048 bytes shows as "2 Kb".
         Me.ttyS0Size = Format(iSize / 1024, "#,##0") & " Kb"
+        iSize = 0
 
 
         Try
             Dim req As FtpWebRequest = WebRequest.Create(New Uri("ftp://" & Me.IPAddress & "/ttyS1.log"))
             req.Method = WebRequestMethods.Ftp.GetFileSize
-            iSize = req.GetResponse().ContentLength
+            Using resp As WebResponse = req.GetResponse()
+                iSize = resp.ContentLength
+            End Using
 
         Catch ex As Exception
 
@@ -659,8 +665,8 @@ Partial Public Class mNewiPicoOctal
         Me.TagCount = 0
         Me.Log = ""
 
-        Me.LogFileName = iM.LogFileName
-        Me.LogPath = iM.LogPath
+        If Not iM Is Nothing Then Me.LogFileName = iM.LogFileName
+        If Not iM Is Nothing Then Me.LogPath = iM.LogPath
 
         If Not iM Is Nothing Then Me.ReaderMode = iM.ReaderMode
         Me.Port = cs.Port
@@ -773,17 +779,19 @@ Partial Public Class mNewiPicoOctal
     End Function
 
     Private Sub SendDataToPelviria(ar As System.IAsyncResult)
+        Dim iStream As NetworkStream = Nothing
         Try
-            Dim iStream As NetworkStream = (CType(ar.AsyncState, NetworkStream))
+            iStream = (CType(ar.AsyncState, NetworkStream))
 
             iStream.EndWrite(ar)
-            ' The reply goes into myWriteBuffer. VB sizes it to 1025 bytes, but reads are limited
-            ' to BYTES_TO_READ.
-            iStream.BeginRead(myWriteBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf ParseTimeSyncResponse), ClientControl.GetStream())
+            ' The reply goes into a buffer of its own. VB sizes it to 1025 bytes, but reads are
+            ' limited to BYTES_TO_READ.
+            Dim iBuffer(BYTES_TO_READ) As Byte
+            iStream.BeginRead(iBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf ParseTimeSyncResponse), Tuple.Create(iStream, iBuffer))
 
 
         Catch ex As Exception
-
+            If iStream IsNot Nothing Then iStream.Close()
         End Try
     End Sub
 
@@ -793,9 +801,12 @@ Partial Public Class mNewiPicoOctal
     ''' </summary>
     Private Sub ParseTimeSyncResponse(ar As IAsyncResult)
         Dim iByte As Integer
-        Dim iStream As NetworkStream
+        Dim iStream As NetworkStream = Nothing
+        Dim iBuffer As Byte() = Nothing
         Try
-            iStream = CType(ar.AsyncState, NetworkStream)
+            Dim iState As Tuple(Of NetworkStream, Byte()) = CType(ar.AsyncState, Tuple(Of NetworkStream, Byte()))
+            iStream = iState.Item1
+            iBuffer = iState.Item2
             iByte = iStream.EndRead(ar)
         Catch ex As Exception
 
@@ -805,7 +816,7 @@ Partial Public Class mNewiPicoOctal
 
             Try
 
-                Dim sResponse As String = System.Text.Encoding.UTF8.GetString(myWriteBuffer, 0, iByte)
+                Dim sResponse As String = System.Text.Encoding.UTF8.GetString(iBuffer, 0, iByte)
 
                 If InStr(sResponse.ToLower, "history_cleared", vbTextCompare) <> 0 Then
                     Dim iAction As New Action(
@@ -850,6 +861,7 @@ Partial Public Class mNewiPicoOctal
 
 
         End If
+        If iStream IsNot Nothing Then iStream.Close()
 
     End Sub
 
@@ -884,6 +896,13 @@ Partial Public Class mNewiPicoOctal
 
     Private Sub ConnectStateClient()
         Me.bDisconnectClientState = False
+        ' A status thread that ended, for example because the reader closed the link, is replaced
+        ' with a fresh thread and connection.
+        If ClientStateThread IsNot Nothing AndAlso Not ClientStateThread.IsAlive Then
+            If ClientState IsNot Nothing Then ClientState.Close()
+            ClientState = Nothing
+            ClientStateThread = Nothing
+        End If
         ' Only one status thread runs per reader.
         If ClientStateThread Is Nothing Then
             ClientStateThread = New System.Threading.Thread(AddressOf ClientStateThreadProc)
@@ -893,8 +912,8 @@ Partial Public Class mNewiPicoOctal
 
     ''' <summary>
     ''' Status link on port 9997. Each chunk read is passed at once to ParseStateMessage on the UI
-    ''' thread, with no reassembly across reads. The loop ends when bDisconnectClientState is set or
-    ''' the stream throws.
+    ''' thread, with no reassembly across reads. The loop ends when bDisconnectClientState is set,
+    ''' the reader closes the link or the stream throws.
     ''' </summary>
     Private Sub ClientStateThreadProc()
         If ClientState Is Nothing Then
@@ -922,6 +941,10 @@ Partial Public Class mNewiPicoOctal
                                 Try
                                     numberOfBytesRead =
                                         ClientStateNetworkStream.Read(myReadBuffer, 0, myReadBuffer.Length)
+                                    If numberOfBytesRead = 0 Then
+                                        If Not Me.bDisconnectClientState Then Me.Log = Me.Log & vbNewLine & "State Stream: Connection closed by reader."
+                                        Exit Sub
+                                    End If
                                     myCompleteMessage.AppendFormat("{0}", System.Text.Encoding.ASCII.GetString(myReadBuffer, 0, numberOfBytesRead))
                                     ' Message has successfully been received.
                                     If myCompleteMessage.ToString.Length > 0 Then
@@ -1207,6 +1230,7 @@ Partial Public Class mNewiPicoOctal
         ' Leaving a full charge restarts the estimate window.
         If LastBattPerc >= 100 And Me.BatteryPerc < 100 Then
             Me.ChartStartDateTime = Now
+            Me.ChartStartPerc = Me.BatteryPerc
             Me.EstBattEmpty = ""
         ElseIf Me.ChartVoltagePerc.Count < 10 Or Me.ChargerConnected Then
             Me.EstBattEmpty = ""
@@ -1231,7 +1255,7 @@ Partial Public Class mNewiPicoOctal
                     Dim TimeLeft As New TimeSpan(0, 0, CLng(TimeLeftSec))
 
                     Me.EstBattEmpty = (Me.ChartStartDateTime.AddSeconds(CLng(TimeLeftSec))).ToShortTimeString _
-                        & " (" & TimeLeft.Hours & ":" & Make2(TimeLeft.Minutes) & ":" & Make2(TimeLeft.Seconds) & ")"
+                        & " (" & Math.Floor(TimeLeft.TotalHours) & ":" & Make2(TimeLeft.Minutes) & ":" & Make2(TimeLeft.Seconds) & ")"
 
                 End If
 
