@@ -164,9 +164,9 @@ Public Class mPanelRemoteEdit
             AllEvents.Add(Item.Clone())
 
             If Item.isCurrentEvent Then
-                ' SelectedEvent is set to the parent's item, not to the clone added to AllEvents.
-                ' Edits through SelectedEvent therefore change the parent's object.
-                SelectedEvent = Item
+                ' SelectedEvent is set to the clone just added to AllEvents, not to the parent's item.
+                ' Edits through SelectedEvent therefore change the listed clone.
+                SelectedEvent = AllEvents(AllEvents.Count - 1)
             End If
         Next
 
@@ -304,7 +304,9 @@ Public Class mPanelRemoteEdit
         ' starts at 0 and the upload command is already disabled.
         UploadNoCont = csUp.Count
         isUploading = True
+        CommandManager.InvalidateRequerySuggested()
         UploadCurrentCount = 0
+        iTotal = 0
 
         Dim t As New Threading.Thread(AddressOf Me.threadprocUploadContestants)
         t.Start()
@@ -787,6 +789,7 @@ Public Class mPanelRemoteEdit
                         Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(dialog.FileName)
                         iWidth = img.Width
                         iHeight = img.Height
+                        img.Dispose()
                         img = Nothing
 
 
@@ -834,6 +837,8 @@ Public Class mPanelRemoteEdit
 
             Catch ex As Exception
                 MyParent.SetMessage("Unable to save image!", MessageIcons.icError)
+            Finally
+                strStr.Dispose()
             End Try
 
             Try
