@@ -111,12 +111,17 @@ Partial Public Class mSettings
                 Dim _client As New wsDPS.MyDPSWebserviceClient
                 ' The local reader list changes only after the server reports success; the config
                 ' is then reloaded so it matches.
-                If _client.RemoteServices_SaveReaders(MyData.XMLKeyToken, _readerList.ToArray) Then
-                    MyData.XMLReaders.Add(New mXMLReaderObject(_newReaderObj, MyData))
-                    MyData.LoadXMLConfig()
-                Else
-                    MsgBox("Unable to save new reader.")
-                End If
+                Try
+                    If _client.RemoteServices_SaveReaders(MyData.XMLKeyToken, _readerList.ToArray) Then
+                        MyData.XMLReaders.Add(New mXMLReaderObject(_newReaderObj, MyData))
+                        MyData.LoadXMLConfig()
+                    Else
+                        MsgBox("Unable to save new reader.")
+                    End If
+                Catch
+                    _client.Abort()
+                    Throw
+                End Try
                 ' Closing has its own Try so a failed close is not reported as a failed save.
                 Try
                     If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close()
@@ -216,6 +221,15 @@ Partial Public Class mSettings
                     End If
                 Catch ex As Exception
                     MsgBox("Unable to save remote config:" & vbNewLine & ex.Message)
+                Finally
+                    Try
+                        If _client.State = ServiceModel.CommunicationState.Opened Then
+                            _client.Close()
+                        Else
+                            _client.Abort()
+                        End If
+                    Catch ex As Exception
+                    End Try
                 End Try
             Catch ex As Exception
                 MsgBox("outer exception: Unable to save remote config:" & vbNewLine & ex.Message)
