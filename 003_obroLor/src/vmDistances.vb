@@ -159,7 +159,7 @@ Public Class vmDistances
                             ' Lines with a checkpoint list are rebuilt from names. Older lines
                             ' have only the start flag and a count: "True;3" gives Start, Lap 1,
                             ' Lap 2, Lap 3, and no Finish is added.
-                            If lp.Length > 6 Then
+                            If lp.Length > 7 Then
                                 Dim cParts() As String = lp(7).Split(CChar("#"))
                                 For Each cpn As String In cParts
                                     If Trim(cpn) <> "" Then
@@ -223,9 +223,9 @@ Public Class vmDistances
                                 ' read as Cumulative. Anything unmatched or failing falls back to
                                 ' Laptimes.
                                 Select Case lp(5)
-                                    Case CInt(0)
+                                    Case "0"
                                         dist.LapType = LapTypes.Laptimes
-                                    Case CInt(1)
+                                    Case "1"
                                         dist.LapType = LapTypes.Cumulative
                                     Case "Laptimes"
                                         dist.LapType = LapTypes.Laptimes
@@ -313,7 +313,7 @@ Public Class vmDistances
         If IO.File.Exists(MyData.Settings.EventFolder & "\EventData.txt") Then
             Try
                 ' If deleting fails, the writer below still overwrites the file because append is
-                ' False. Neither step reports an error to the caller.
+                ' False. A failed delete is not reported; a failed write is logged below.
                 Kill(MyData.Settings.EventFolder & "\EventData.txt")
             Catch ex As Exception
 
@@ -329,7 +329,7 @@ Public Class vmDistances
             End Using
 
         Catch ex As Exception
-
+            MyData.LogIt("SaveDistances:WriteError", ex.Message, MessageState.CriticalError)
         End Try
 
     End Sub
@@ -485,7 +485,7 @@ Public Class vmDistances
                             Catch ex As Exception
 
                             End Try
-                            If lp.Length > 6 Then
+                            If lp.Length > 7 Then
                                 Dim cParts() As String = lp(7).Split(CChar("#"))
                                 For Each cpn As String In cParts
                                     If Trim(cpn) <> "" Then
@@ -528,9 +528,9 @@ Public Class vmDistances
                             End If
                             Try
                                 Select Case lp(5)
-                                    Case CInt(0)
+                                    Case "0"
                                         dist.LapType = LapTypes.Laptimes
-                                    Case CInt(1)
+                                    Case "1"
                                         dist.LapType = LapTypes.Cumulative
                                     Case "Laptimes"
                                         dist.LapType = LapTypes.Laptimes
