@@ -313,6 +313,7 @@ Partial Public Class vmExport
 							' DQ export off writes two rows.
 							SearchCount -= 1
 							If SearchCount = 0 Then
+								ExportLine += 1
 								Exit For
 							End If
 						End SyncLock
@@ -509,13 +510,13 @@ Partial Public Class vmExport
 
 	Private Sub SaveToFile(sFile As String, sSave As String)
 		Try
-			' If the old file cannot be deleted, the check below skips writing, so that export is
-			' lost without a message.
+			' If the old file cannot be deleted, the check below skips writing, and a message
+			' reports it.
 			If File.Exists(sFile) Then
 				Kill(sFile)
 			End If
 		Catch ex As Exception
-
+			MsgBox("Unable to save file to disk" & vbCrLf & ex.Message)
 		End Try
 
 		If Not (File.Exists(sFile)) Then
@@ -524,13 +525,14 @@ Partial Public Class vmExport
 			Try
 
 				' Encoding.UTF8 writes a byte order mark at the start of the file.
-				Dim sr As New System.IO.StreamWriter(sFile, False, System.Text.Encoding.UTF8)
+				Using sr As New System.IO.StreamWriter(sFile, False, System.Text.Encoding.UTF8)
 				' WriteLine adds one more line break after the last row, which already ends with
 				' vbCrLf.
 				sr.WriteLine(sSave)
 
 				sr.Flush()
 				sr.Close()
+				End Using
 			Catch ex As Exception
 				MsgBox("Unable to save file to disk" & vbCrLf & ex.Message)
 			End Try
