@@ -175,6 +175,7 @@ Partial Public Class vmImport
     ''' The first flag that is set wins, in the order Excel, CSV, XML, tag.
     ''' </summary>
     Public Sub DoImportExecute()
+        ImportMessages.Clear()
         If TypeContestantExcel Then
             ImportContestantsExcel()
             Exit Sub
@@ -444,8 +445,8 @@ Partial Public Class vmImport
                 Dim Element As String = ""
                 Dim csCont As mContestantObject = Nothing
                 ' And evaluates both sides, so Read is called even on the pass where RecNum has
-                ' reached 5.
-                While (csXR.Read() And RecNum < 5)
+                ' passed 5.
+                While (csXR.Read() And RecNum <= 5)
                     Try
                         Select Case csXR.NodeType
                             Case XmlNodeType.Element
@@ -516,6 +517,7 @@ Partial Public Class vmImport
                         MsgBox(ex.Message)
                     End Try
                 End While
+                csXR.Close()
             Catch ex As Exception
             End Try
         End If
@@ -693,9 +695,10 @@ Partial Public Class vmImport
             End If
 
         Catch ex As Exception
-
+            ImportMessages.Insert(0, New mInfoMessage(ex.Message, MessageState.CriticalError))
+            Exit Sub
         End Try
-        ' Reported even when reading the file failed, since that error is swallowed above.
+        ' Reported only when reading and writing the files succeeded.
         ImportMessages.Insert(0, New mInfoMessage("Import completed! " & RecNum & " imported.", MessageState.Info))
         MyDF.ReloadData()
     End Sub
@@ -1215,7 +1218,7 @@ Partial Public Class vmImport
                                                                     csCont.HasDistanceChanged = False
                                                                     If IsBirthDay Then
                                                                         '   Calculate the age group
-                                                                        csCont.Categorie = SetCat(csCont.ExtraData.Item(0).KeyValue, csCont.Categorie)
+                                                                        csCont.Categorie = SetCat(csCont.ExtraData.First(Function(k) k.KeyName.ToUpper = "BIRTHDAY" Or k.KeyName.ToUpper = "BIRTHDATE").KeyValue, csCont.Categorie)
                                                                     End If
 
                                                                     If MyDF.Contestants.Items(i).NeedMergeNAW(csCont) Then
@@ -1269,7 +1272,8 @@ Partial Public Class vmImport
                     End Try
 
                 Catch ex As Exception
-
+                    bgWorker.ReportProgress(-4, "VMExcelImport:ReadError" & vbNewLine & ex.Message)
+                    conx.Close()
                 End Try
 
             Else
@@ -1307,7 +1311,7 @@ Partial Public Class vmImport
                         ' characters from it. With default reader settings DTD processing is
                         ' prohibited, so a file with a DOCTYPE throws here and ends in the message
                         ' box below.
-                        Dim csXR As Xml.XmlReader = Xml.XmlReader.Create(New StreamReader(Filename, Encoding.GetEncoding("iso-8859-1")))
+                        Dim csXR As Xml.XmlReader = Xml.XmlReader.Create(New StreamReader(Filename, Encoding.GetEncoding("iso-8859-1")), New XmlReaderSettings With {.CloseInput = True})
                         Dim ElementNumber As Integer = 0
                         Dim Element As String = ""
                         While csXR.Read()
@@ -1396,6 +1400,7 @@ Partial Public Class vmImport
                                 MsgBox(ex.Message)
                             End Try
                         End While
+                        csXR.Close()
                     Catch ex As Exception
                         MsgBox(ex.Message)
                     End Try
