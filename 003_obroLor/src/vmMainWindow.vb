@@ -621,12 +621,13 @@ Partial Public Class vmMainWindow
         Dim MyNow As DateTime = Now
         Try
             If SaveDialog.FileName <> "" Then
-                Dim sRes As New StreamWriter(SaveDialog.FileName)
-                Dim sRs As New XmlSerializer(Contestants.Items.GetType)
-                sRs.Serialize(sRes, Contestants.Items)
-                sRes.Close()
+                Using sRes As New StreamWriter(SaveDialog.FileName)
+                    Dim sRs As New XmlSerializer(Contestants.Items.GetType)
+                    sRs.Serialize(sRes, Contestants.Items)
+                    sRes.Close()
+                End Using
+                MsgBox("Contestants exported to [" & SaveDialog.FileName & "]" & vbCrLf & "Time it took to export is " & (Now - MyNow).ToString)
             End If
-            MsgBox("Contestants exported to [" & SaveDialog.FileName & "]" & vbCrLf & "Time it took to export is " & (Now - MyNow).ToString)
         Catch ex As Exception
             MsgBox("Unable to export to XML:" & vbCrLf & ex.Message)
         End Try
@@ -829,8 +830,11 @@ Partial Public Class vmMainWindow
                 MyForm.Dispatcher.Invoke(GUI, DispatcherPriority.Normal)
 
                 ' Average time per contestant in ticks. For example, 2 s for 1000 contestants is
-                ' 20,000 ticks, or 2 ms. Count is at least 2 here because the list was not empty.
-                DebugData("[" & ResultFolder & "] Exported " & (Count - 1).ToString & " contestants in " & (Now - MyNow).ToString & ", that is " & New TimeSpan(CInt((Now - MyNow).Ticks / (Count - 1))).ToString & " per contestant.", True)
+                ' 20,000 ticks, or 2 ms. Count stays 1 when no contestant was written, and then this
+                ' line is skipped.
+                If Count > 1 Then
+                    DebugData("[" & ResultFolder & "] Exported " & (Count - 1).ToString & " contestants in " & (Now - MyNow).ToString & ", that is " & New TimeSpan(CInt((Now - MyNow).Ticks / (Count - 1))).ToString & " per contestant.", True)
+                End If
 
                 Try
                     If File.Exists(FilterFile) Then
@@ -888,7 +892,7 @@ Partial Public Class vmMainWindow
             If MyContestants.Count > 0 Then
                 Try
                     If Not File.Exists(FilterFile) Then
-                        Dim writer As StreamWriter = New StreamWriter(FilterFile, False, Encoding.UTF8)
+                        Using writer As StreamWriter = New StreamWriter(FilterFile, False, Encoding.UTF8)
                         ' A place column is added only when sorting on result; in other orders a
                         ' running count would not be a place.
                         If SortOrder = enumSortOrderType.OnResult Then
@@ -953,6 +957,7 @@ Partial Public Class vmMainWindow
                         writer.Flush()
                         writer.Close()
                         DebugData("Exported " & (Count - 1).ToString & " contestants in " & (Now - MyNow).ToString & ", that is " & New TimeSpan(CInt((Now - MyNow).Ticks / (Count - 1))).ToString & " per contestant.", True)
+                        End Using
                     End If
                 Catch ex As Exception
                     DebugData("Unable to export data." & vbCrLf & ex.Message, True)
@@ -994,7 +999,7 @@ Partial Public Class vmMainWindow
                 Try
                     If Not File.Exists(FilterFile & ".txt") Then
                         Dim MyEncoder As System.Text.Encoding = System.Text.Encoding.GetEncoding("ISO-8859-1")
-                        Dim writer As StreamWriter = New StreamWriter(FilterFile & ".txt", False, MyEncoder)
+                        Using writer As StreamWriter = New StreamWriter(FilterFile & ".txt", False, MyEncoder)
                         Dim Count As Integer = 1
                         For Each Contestant As mContestantObject In MyContestants
                             SyncLock Contestant
@@ -1016,6 +1021,7 @@ Partial Public Class vmMainWindow
                             DebugData("Nothing to export", True)
                         End If
 
+                        End Using
                     End If
                 Catch ex As Exception
                     DebugData("Unable to export data." & vbCrLf & ex.Message, True)
@@ -2067,12 +2073,14 @@ Partial Public Class vmMainWindow
     ''' </summary>
     Private Sub CheckWebservice_Proc()
         Dim newState As Boolean = False
+        Dim test As wsDPS.MyDPSWebserviceClient = Nothing
         Try
-            Dim test As New wsDPS.MyDPSWebserviceClient
+            test = New wsDPS.MyDPSWebserviceClient
             If test.Ping = "Pong" Then newState = True
             test.Close()
         Catch ex As Exception
             newState = False
+            If test IsNot Nothing Then test.Abort()
         End Try
 
 
@@ -2117,7 +2125,7 @@ Partial Public Class vmMainWindow
     ''' </summary>
     Private Sub UpdateTimeToExternalClock_DowWork(sender As Object, e As DoWorkEventArgs)
         Dim ExtClock As mClockObject = e.Argument
-        Dim bgwSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+        Using bgwSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Dim Port As Integer = Convert.ToInt16(ExtClock.Port, 10)
         Dim host As IPAddress = IPAddress.Parse(ExtClock.IPAdress)
         Dim Destination As IPEndPoint = New IPEndPoint(host, Port)
@@ -2141,6 +2149,7 @@ Partial Public Class vmMainWindow
                 End Try
             End Try
         End If
+        End Using
     End Sub
 
 #End Region
