@@ -183,9 +183,9 @@ Partial Public Class vmNewEvent
     End Function
 
     ''' <summary>
-    ''' Returns False when the file-name part is empty or holds any character from
-    ''' GetInvalidFileNameChars. If GetFileName throws, the name stays empty and the result is
-    ''' False.
+    ''' Returns False when the file-name part is empty, differs from the whole name (the name
+    ''' holds folder parts), or holds any character from GetInvalidFileNameChars. If GetFileName
+    ''' throws, the name stays empty and the result is False.
     ''' </summary>
     Private Function FilenameIsOK(ByVal fileNameAndPath As String) As Boolean
         Dim fileNameOnly As String = ""
@@ -194,7 +194,7 @@ Partial Public Class vmNewEvent
         Catch ex As Exception
 
         End Try
-        If fileNameOnly = "" Then
+        If fileNameOnly = "" OrElse fileNameOnly <> fileNameAndPath Then
             Return False
         End If
         Dim invalidChars() As Char = Path.GetInvalidFileNameChars()
@@ -260,8 +260,8 @@ Partial Public Class vmNewEvent
                             ' Bib counts accepted lines, so FirstTag comes from the first accepted
                             ' line only.
                             If Bib = 0 Then FirstTag = CInt(s(0))
-                            LastEntry = s(0)
                             MyTagMap.Add(New mTagMapObject(CInt(s(0)), s(1)))
+                            LastEntry = s(0)
                             Bib = Bib + 1
                         Catch ex As Exception
 
@@ -270,11 +270,11 @@ Partial Public Class vmNewEvent
                 Loop Until line Is Nothing
 
                 R.Close()
-                Temp = True
                 ' LastTag is the first field of the last accepted line, not the largest value. For
                 ' example, lines "1,A", "2,B" and "5,C" give FirstTag 1, LastTag 5 and NoTags 3.
                 LastTag = CInt(LastEntry)
                 NoTags = Bib
+                Temp = True
             Catch ex As Exception
 
             End Try
@@ -373,7 +373,7 @@ Partial Public Class vmNewEvent
                 NewEventHasBeenCreated = True
                 MyForm.CloseMe()
             Catch ex As Exception
-
+                MessageBox.Show(ex.Message)
             End Try
         End If
 
