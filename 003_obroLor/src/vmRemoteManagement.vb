@@ -27,7 +27,10 @@ Public Class vmRemoteManagement
 
     Public Sub StartService()
         If MyParent.Settings.XMLEnable And FLAGInitDone = False Then
-            threadInit.Start()
+            If Not threadInit.IsAlive Then
+                threadInit = New Thread(AddressOf threadprocInitService)
+                threadInit.Start()
+            End If
         End If
     End Sub
     Public Sub StopService()
@@ -231,10 +234,11 @@ Public Class vmRemoteManagement
         Dim retval As Boolean = False
 
         Try
-            Dim pingSender As New System.Net.NetworkInformation.Ping()
+            Using pingSender As New System.Net.NetworkInformation.Ping()
             ' The timeout is 3000 ms. Status 0 is IPStatus.Success. If Send throws, the internet
             ' icon stays grey.
             res2 = pingSender.Send("www.google.com", 3000)
+            End Using
             My.Application.Dispatcher.Invoke(New System.Action(Sub()
                                                                    If (res2.Status = 0) Then
                                                                        iconInetConn = IconGreen
@@ -347,7 +351,7 @@ Public Class vmRemoteManagement
                                                                            ' current visibility.
                                                                            If Not ParseAll Then Exit For
                                                                        Else
-                                                                           If ParseAll Then stat.isVisbile = True
+                                                                           If ParseAll AndAlso Not ReaderConfig.Any(Function(c) c.StationGUID = stat.StationGUID) Then stat.isVisbile = True
                                                                        End If
 
 
@@ -602,6 +606,7 @@ Public Class vmRemoteManagement
         tmrDefault.Stop()
         If Not FLAGInitDone Then
             Try
+                threadInit = New Thread(AddressOf threadprocInitService)
                 threadInit.Start()
             Catch
 
