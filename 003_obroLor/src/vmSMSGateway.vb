@@ -19,9 +19,11 @@ Public Class vmSMSGateway
     ''' </summary>
     Private MyWorkLoad As New BlockingCollection(Of mSMSMessage)
     Private MyWorkThread As Threading.Thread
+    Private MyWorkLock As New Object
     Public Sub SendSMS(ByVal GSMNumber As String, ByVal Message As String)
         Dim csMsg As New mSMSMessage(Message, GSMNumber)
         Me.MyWorkLoad.TryAdd(csMsg)
+        SyncLock MyWorkLock
         If MyWorkThread Is Nothing Then
             MyWorkThread = New Threading.Thread(AddressOf threadSendSMS)
             MyWorkThread.Start()
@@ -33,6 +35,7 @@ Public Class vmSMSGateway
                 MyWorkThread.Start()
             End If
         End If
+        End SyncLock
 
     End Sub
     Private Sub threadSendSMS()
@@ -40,7 +43,7 @@ Public Class vmSMSGateway
         Dim sStatus As String = ""
         ' The queue is checked again after each batch, so messages added while sending are
         ' handled before the thread exits.
-        While Me.MyWorkLoad.Count > 0
+        While HasMoreWork()
             work.Clear()
             ' Everything currently queued is moved into a local batch before any network call.
             While Me.MyWorkLoad.Count > 0
@@ -92,10 +95,22 @@ Public Class vmSMSGateway
                     ' with the next message.
                     sStatus &= vbNewLine & "ERROR:" & vbNewLine & ex.Message
                 Finally
+                    Try
+                        asistProxy.Close()
+                    Catch
+                        asistProxy.Abort()
+                    End Try
                     asistProxy = Nothing
 
                 End Try
             Next
         End While
     End Sub
+    Private Function HasMoreWork() As Boolean
+        SyncLock MyWorkLock
+            If Me.MyWorkLoad.Count > 0 Then Return True
+            MyWorkThread = Nothing
+            Return False
+        End SyncLock
+    End Function
 End Class
