@@ -49,12 +49,14 @@ Public Class vmTagHandler
         IncommmingBuffer.Add(Tag.Clone)
         Dim MaxThreads As Integer = MyData.Settings.NoThreads
 
-        If iNoThreads = 0 Or (iNoThreads < MaxThreads And IncommmingBuffer.Count > 100) Then
-            Dim t As New System.Threading.Thread(AddressOf Threadproc)
-            t.Start()
-            iNoThreads += 1
-            MyData.DebugToFile("TagHandler:Thread Started:" & iNoThreads)
-        End If
+        SyncLock ThreadCountLock
+            If iNoThreads = 0 Or (iNoThreads < MaxThreads And IncommmingBuffer.Count > 100) Then
+                Dim t As New System.Threading.Thread(AddressOf Threadproc)
+                t.Start()
+                iNoThreads += 1
+                MyData.DebugToFile("TagHandler:Thread Started:" & iNoThreads)
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -63,8 +65,9 @@ Public Class vmTagHandler
     ''' </summary>
     Private Sub Threadproc()
         Dim cnt As Integer = 0
-        Do Until IncommmingBuffer.Count = 0
-            Dim Tag As New mBaseTag(IncommmingBuffer.Take)
+        Dim NextTag As mBaseTag = Nothing
+        Do While IncommmingBuffer.TryTake(NextTag)
+            Dim Tag As New mBaseTag(NextTag)
             ' The checkpoint is cleared only on this thread's copy, so with OverwriteCheckpoint
             ' set every routed tag carries an empty checkpoint.
             If MyData.Settings.OverwriteCheckpoint Then
@@ -126,7 +129,16 @@ Public Class vmTagHandler
             System.Threading.Thread.Sleep(5)
         Loop
         UpdatetagParseCounter(cnt)
-        iNoThreads -= 1
+        SyncLock ThreadCountLock
+            iNoThreads -= 1
+            ' A tag queued after the loop found the queue empty saw this thread still counted, so
+            ' NewAddTag started none; the last thread to leave starts one for it.
+            If iNoThreads = 0 And IncommmingBuffer.Count > 0 Then
+                Dim t As New System.Threading.Thread(AddressOf Threadproc)
+                t.Start()
+                iNoThreads += 1
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -428,6 +440,7 @@ Public Class vmTagHandler
                                                                     ' derived from it.
                                                                     NoTagsHandled += 1
                                                                 Catch ex As Exception
+                                                                    MyData.DebugData("SendTagViaDispatcher:IndexError: " & MyData.Contestants.Items.Count & " : " & NewMessage.TargetIndex & vbCrLf & ex.Message, True)
                                                                 End Try
                                                             Else
                                                                 IndexErrorCount += 1
@@ -463,6 +476,7 @@ Public Class vmTagHandler
     ''' </summary>
     Private iNoTagsRead As Integer
     Private iNoThreads As Integer
+    Private ThreadCountLock As New Object
 
     ''' <summary>
     ''' NoTagsRead becomes the running count of data lines across all files, including lines that
@@ -604,6 +618,7 @@ Public Class vmTagHandler
                         End If
                     Next
                     UpdatetagParseCounter(iNoTagsHandled)
+                    iNoTagsHandled = 0
 
                 Catch ex As Exception
                     MyData.LogIt("vmTagHandler:Error ", ex.Message, MessageState.CriticalError)
@@ -669,6 +684,7 @@ Public Class vmTagHandler
                         Else
                             LoadedTags.Add(New mBaseTag(Trim(arrString(0))))
                         End If
+                        If isManualFile Then LoadedTags(LoadedTags.Count - 1).IsManualTag = True
 
                         If CheckDispatch <= 0 Then
                             Dim myAction As Action = Sub()
@@ -847,6 +863,7 @@ Public Class vmTagHandler
                                                                                         MyData.Contestants.Items(AddToContestantIndexNo).SilentAddTime(ClonedTag)
                                                                                         NoTagsHandled += 1
                                                                                     Catch ex As Exception
+                                                                                        MyData.DebugData("bgwFileTagRouter_DoWork:IndexError: " & MyData.Contestants.Items.Count & " : " & AddToContestantIndexNo & vbCrLf & ex.Message, True)
                                                                                     End Try
                                                                                 End Sub, System.Windows.Threading.DispatcherPriority.Normal)
 
@@ -894,6 +911,11 @@ Public Class vmTagHandler
             MyData.FLAG_SORTINGTAGSDONE = True
             MyData.Contestants.RecaldAfterFileLoad()
 
+        ElseIf WorkLoadFileRouter.Count > 0 Then
+            Try
+                bgwFileTagRouter.RunWorkerAsync()
+            Catch ex As Exception
+            End Try
         End If
 
     End Sub
