@@ -79,6 +79,10 @@ Public Class vmTagMap
     ''' entries twice.
     ''' </summary>
     Public Sub LoadTagMap()
+        If bgwLoad.IsBusy Then
+            MyData.LogIt("LoadTagMap:Error", "Tagmap load already running", MessageState.NormalError)
+            Exit Sub
+        End If
         Items.Clear()
         iIndexCounter = 0
         FailedIndexes.Clear()
@@ -86,7 +90,7 @@ Public Class vmTagMap
         Try
             bgwLoad.RunWorkerAsync()
         Catch ex As Exception
-
+            MyData.LogIt("LoadTagMap:Error", ex.Message, MessageState.NormalError)
         End Try
 
 
