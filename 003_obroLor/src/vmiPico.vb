@@ -123,9 +123,10 @@ Partial Public Class vmiPico
 
             ' DownloadFile is synchronous, so the caller waits for both files. If the first
             ' download throws, the second is never attempted.
-            Dim downloader As New WebClient()
-            downloader.DownloadFile("ftp://" & ServerIP & "/ttyS0.log", fn & "-1" & ext)
-            downloader.DownloadFile("ftp://" & ServerIP & "/ttyS1.log", fn & "-2" & ext)
+            Using downloader As New WebClient()
+                downloader.DownloadFile("ftp://" & ServerIP & "/ttyS0.log", fn & "-1" & ext)
+                downloader.DownloadFile("ftp://" & ServerIP & "/ttyS1.log", fn & "-2" & ext)
+            End Using
 
             ' ErrorLog carries the success message as well as errors.
             ErrorLog = "Files were downloaded"
@@ -146,12 +147,14 @@ Partial Public Class vmiPico
     Private PingTimer As DispatcherTimer
 
     ''' <summary>
-    ''' ServerIP doubles as the user token. Any exception from SendAsync is swallowed.
+    ''' ServerIP doubles as the user token. Any exception from SendAsync is swallowed and the
+    ''' timer is restarted so the ping cycle continues.
     ''' </summary>
     Private Sub DoPing()
         Try
             MyPing.SendAsync(ServerIP, ServerIP)
         Catch ex As Exception
+            PingTimer.Start()
         End Try
     End Sub
 
@@ -215,7 +218,8 @@ Partial Public Class vmiPico
 
 
     ''' <summary>
-    ''' The timer stops on every tick and is restarted only in Ping_Completed, so one ping at a
+    ''' The timer stops on every tick and is restarted in Ping_Completed, or in DoPing when the
+    ''' ping cannot start, so one ping at a
     ''' time is in flight. The first tick comes after 2 s; every later gap is 10 s plus the ping
     ''' time.
     ''' </summary>
