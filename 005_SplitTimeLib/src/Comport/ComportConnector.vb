@@ -6,6 +6,7 @@ Namespace Comport
 
         Dim MyComportWorker As New System.ComponentModel.BackgroundWorker
         Dim bGoOn As Boolean = True
+        Dim PortLock As New Object
 
         'Delegates and events
         Public Delegate Sub DataReceivedEventHandler(ByVal ComData As String)
@@ -92,6 +93,7 @@ Namespace Comport
             AddHandler MyComportWorker.ProgressChanged, AddressOf MyComportWorker_ProgressChanged
             AddHandler MyComportWorker.RunWorkerCompleted, AddressOf MyComportWorker_RunWorkerCompleted
             ComError = ""
+            bGoOn = True
             If MyComportWorker.IsBusy <> True Then
                 MyComportWorker.RunWorkerAsync()
             End If
@@ -111,27 +113,31 @@ Namespace Comport
             Dim bw As BackgroundWorker = CType(sender, BackgroundWorker)
             Dim strLastReadout As String = ""
             Try
-                Dim theCom As System.IO.Ports.SerialPort = My.Computer.Ports.OpenSerialPort(Comport, 9600, IO.Ports.Parity.None, 8, IO.Ports.StopBits.One)
-                theCom.ReadTimeout = 1000
-                bw.ReportProgress(98, "Connected." & vbNewLine)
-                RaiseEvent ConnectionStateChanged(ComConnState.Connected)
+                SyncLock PortLock
+                    Using theCom As System.IO.Ports.SerialPort = My.Computer.Ports.OpenSerialPort(Comport, 9600, IO.Ports.Parity.None, 8, IO.Ports.StopBits.One)
+                        theCom.ReadTimeout = 1000
+                        bw.ReportProgress(98, "Connected." & vbNewLine)
+                        RaiseEvent ConnectionStateChanged(ComConnState.Connected)
 
-                Do While bGoOn
-                    Try
-                        Dim indata As String = theCom.ReadLine
-                        Dim strTrimmed As String = Replace(Trim(indata), vbNewLine, "", 1, -1, CompareMethod.Text)
-                        Dim strCode As String = Mid(strTrimmed, 5, 12)
-                        If Len(Trim(strTrimmed)) >= 36 And strLastReadout <> strCode Then
-                            bw.ReportProgress(1, strCode)
-                            strLastReadout = strCode
-                        End If
-                    Catch ex As TimeoutException
-                        bw.ReportProgress(0, ".")
-                        strLastReadout = ""
-                    Catch ex As Exception
-                        bw.ReportProgress(99, "MyComportWorker_DoWork:InnerRing" & vbNewLine & ex.Message & vbNewLine)
-                    End Try
-                Loop
+                        Do While bGoOn AndAlso Not bw.CancellationPending
+                            Try
+                                Dim indata As String = theCom.ReadLine
+                                Dim strTrimmed As String = Replace(Trim(indata), vbNewLine, "", 1, -1, CompareMethod.Text)
+                                Dim strCode As String = Mid(strTrimmed, 5, 12)
+                                If Len(Trim(strTrimmed)) >= 36 And strLastReadout <> strCode Then
+                                    bw.ReportProgress(1, strCode)
+                                    strLastReadout = strCode
+                                End If
+                            Catch ex As TimeoutException
+                                bw.ReportProgress(0, ".")
+                                strLastReadout = ""
+                            Catch ex As Exception
+                                bw.ReportProgress(99, "MyComportWorker_DoWork:InnerRing" & vbNewLine & ex.Message & vbNewLine)
+                                Exit Do
+                            End Try
+                        Loop
+                    End Using
+                End SyncLock
             Catch ex As Exception
                 bw.ReportProgress(99, "MyComportWorker_DoWork:OuterRing" & vbNewLine & ex.Message & vbNewLine)
             End Try
