@@ -61,7 +61,9 @@ Namespace Connector
                 Return _UniqueTagList
             End Get
             Set(value As TagUniqueList)
+                If _UniqueTagList IsNot Nothing Then RemoveHandler _UniqueTagList.IncreaseUniqueTagCount, AddressOf evntIncreaseUniqueTagCount
                 _UniqueTagList = value
+                If _UniqueTagList IsNot Nothing Then AddHandler _UniqueTagList.IncreaseUniqueTagCount, AddressOf evntIncreaseUniqueTagCount
                 OnPropertyChanged("UniqueTagList")
             End Set
         End Property
@@ -88,10 +90,11 @@ Namespace Connector
         Public Sub LogTagToFile(strTag As String)
             If LogToFile Then
                 Try
-                    Dim myWriter As New IO.StreamWriter(LogFile, True)
-                    myWriter.WriteLine(strTag)
-                    myWriter.Flush()
-                    myWriter.Close()
+                    Using myWriter As New IO.StreamWriter(LogFile, True)
+                        myWriter.WriteLine(strTag)
+                        myWriter.Flush()
+                        myWriter.Close()
+                    End Using
                 Catch ex As Exception
 
                 End Try
