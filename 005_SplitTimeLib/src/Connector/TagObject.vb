@@ -33,7 +33,7 @@ Public Class TagObject
         Set(ByVal value As Date)
             _TagTime = value
             OnPropertyChanged("TagTime")
-            OnPropertyChanged("FormatTagTime")
+            OnPropertyChanged("TagTimeString")
         End Set
     End Property
 
@@ -73,7 +73,7 @@ Public Class TagObject
         Set(ByVal value As TagFormatStyle)
             _TagFormatOption = value
             OnPropertyChanged("TagFormatOption")
-            OnPropertyChanged("FormatTagTime")
+            OnPropertyChanged("TagTimeString")
         End Set
     End Property
 
