@@ -149,9 +149,9 @@ Public Class Contestant
         Me.LapCurrent = ParsedStrings(10)
         Me.LapsTotal = ParsedStrings(11)
         Dim CurrentLapTimes As String = ParsedStrings(12)
-        ' Splitting on "," leaves a leading space on every time after the first. An empty field
-        ' yields one empty entry.
-        Dim StringLapsParsed() As String = CurrentLapTimes.Split(New Char() {","c})
+        ' Splitting on ", " matches the joiner used by LapTimesString. An empty field yields no
+        ' entries.
+        Dim StringLapsParsed() As String = If(CurrentLapTimes = "", New String() {}, CurrentLapTimes.Split(New String() {", "}, StringSplitOptions.None))
         Me.LapTimes.Clear()
         For Each StringValue As String In StringLapsParsed
             Me.LapTimes.Add(StringValue)
