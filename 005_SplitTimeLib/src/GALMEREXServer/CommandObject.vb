@@ -34,10 +34,9 @@ Public Class CommandObject
             If Header = 0 Then Exit Sub
             Dim Total As String = ""
             Try
-                ' With the header at position 1 this keeps everything before the footer. For
-                ' example, "*#%UPDATECONTESTANT#Payload%*#" has its footer at 28, so 27 characters
-                ' are kept.
-                Total = Mid(StringPayload, Header, Footer - 1)
+                ' This keeps everything from the header up to the footer. For example,
+                ' "*#%UPDATECONTESTANT#Payload%*#" has its footer at 28, so 27 characters are kept.
+                Total = Mid(StringPayload, Header, Footer - Header)
                 Total = Mid(Total, 4) 'Remove header
                 ' Command ends at the first "#". Without one the length is -1, Mid throws, and the
                 ' catch records the error.
