@@ -115,9 +115,8 @@ Public Class RunningTimeObject
         If cTime.Days > 0 Then
             STime = STime & cTime.Days & "d "
         End If
-        ' With days but zero hours the hour field is dropped, so the days are followed straight by
-        ' the minutes.
-        If cTime.Hours > 0 Then
+        ' With days the hour field is always shown, even when the hours part is zero.
+        If cTime.Hours > 0 OrElse cTime.Days > 0 Then
             STime = STime & cTime.Hours & ":"
         End If
 
