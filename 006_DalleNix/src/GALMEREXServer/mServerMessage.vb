@@ -78,9 +78,9 @@ Public Class mServerMessage
                         Dim tmpCmd As String
 
                         Try
-                            ' The length end - 1 counts from the string start. With the header at
+                            ' The length end - start counts from the header. With the header at
                             ' position 1, a footer at 16 gives 15 chars, "*#%FULLSYNC#abc".
-                            tmpline = Mid(StringPayload, tmpStartPosition, tmpendPosition - 1)
+                            tmpline = Mid(StringPayload, tmpStartPosition, tmpendPosition - tmpStartPosition)
                             ' Drops the three-character header.
                             tmpline = Mid(tmpline, 4)
                             ' Splits at the first "#", so the payload may itself contain "#".
