@@ -199,11 +199,15 @@ Public Class vmGALMEREXServer
                     Select Case csMess.GALMEREXCommand
                         Case GALMEREXCommandType.FullSync
                             DispSendData(csMess.Socket, "*#%STARTSYNC#Nodata" & CommandFooter)
+                            Dim SyncStrings As New List(Of String)
                             SyncLock Contestants
                                 For Each lc As mContestantObject In Contestants
-                                    DispSendData(csMess.Socket, lc.ToAddString)
+                                    SyncStrings.Add(lc.ToAddString)
                                 Next
                             End SyncLock
+                            For Each SyncString As String In SyncStrings
+                                DispSendData(csMess.Socket, SyncString)
+                            Next
                             DispSendData(csMess.Socket, "*#%ENDSYNC#Nodata" & CommandFooter)
                         Case GALMEREXCommandType.Identification
                             Dim PayloadStrings() As String
@@ -262,13 +266,20 @@ Public Class vmGALMEREXServer
                                 csMess.Contestant = New mContestantObject(csMess.Payload)
                             End If
                             If Not csMess.Contestant Is Nothing Then
+                                Dim ClientSnapshot As New List(Of GALMEREXConnectionObject)
+                                Try
+                                    MyDispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Normal, New System.Action(Sub() ClientSnapshot.AddRange(GALMEREXClients)))
+                                Catch ex As Exception
+
+                                End Try
+                                Dim LivestreamSends As Integer = 0
                                 SyncLock Contestants
                                     For Each scCont As mContestantObject In Contestants
                                         If scCont.BibNumber = csMess.Contestant.BibNumber Then
                                             scCont.Merge(csMess.Contestant)
-                                            For Each sConn As GALMEREXConnectionObject In GALMEREXClients
+                                            For Each sConn As GALMEREXConnectionObject In ClientSnapshot
                                                 If sConn.GALMEREXType = TypeOfConnection.LiveStream Or sConn.GALMEREXType = TypeOfConnection.Unknown Then
-                                                    serverLogMessage(vbTab & "Send to Livestream.")
+                                                    LivestreamSends += 1
                                                     Dim newServerMessage As New mServerMessage(sConn.Socket(), scCont.ToSyncString)
                                                     newServerMessage.GALMEREXCommand = GALMEREXCommandType.UpdateContestantToDisplay
                                                     ReturnWorkload.Add(newServerMessage)
@@ -280,7 +291,7 @@ Public Class vmGALMEREXServer
                                     Next
                                     If ContFound = False Then
                                         Contestants.Add(csMess.Contestant)
-                                        For Each sConn As GALMEREXConnectionObject In GALMEREXClients
+                                        For Each sConn As GALMEREXConnectionObject In ClientSnapshot
                                             If sConn.GALMEREXType = TypeOfConnection.Scoreboard Or
                             sConn.GALMEREXType = TypeOfConnection.LiveStream Or
                             sConn.GALMEREXType = TypeOfConnection.SpeakerAid Or
@@ -292,6 +303,9 @@ Public Class vmGALMEREXServer
                                         Next
                                     End If
                                 End SyncLock
+                                For i As Integer = 1 To LivestreamSends
+                                    serverLogMessage(vbTab & "Send to Livestream.")
+                                Next
                             Else
                                 serverLogMessage("GALMEREX Error: ContestantObject is Empty")
                             End If
@@ -312,6 +326,20 @@ Public Class vmGALMEREXServer
                 ServerWorkload.Clear()
             End SyncLock
         End While
+    End Sub
+
+    Private Sub bgwGALMEREXWorker_RunWorkerCompleted(ByVal sender As Object, ByVal e As RunWorkerCompletedEventArgs)
+        Dim Pending As Boolean
+        SyncLock ServerWorkload
+            Pending = ServerWorkload.Count > 0
+        End SyncLock
+        If Pending AndAlso bgwGALMEREXWorker.IsBusy = False Then
+            Try
+                bgwGALMEREXWorker.RunWorkerAsync()
+            Catch ex As Exception
+
+            End Try
+        End If
     End Sub
 
     Private Sub handleServerdataSend(ByVal Socks As Integer, ByVal Message As String)
@@ -345,22 +373,24 @@ Public Class vmGALMEREXServer
     End Sub
 
     Private Sub handleServerDisconnected(ByVal Socks As Integer)
-        Dim ConnectionIndex As Integer = 0
-        Dim ConnFound As Boolean = False
-        For Each GALMEREXConn As GALMEREXConnectionObject In GALMEREXClients
-            If GALMEREXConn.Socket = Socks Then
-                ConnFound = True
-                Exit For
-            End If
-            ConnectionIndex += 1
-        Next
-        If ConnFound Then
-            Try
-                MyDispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Normal, New System.Action(Sub() GALMEREXClients.RemoveAt(ConnectionIndex)))
-            Catch ex As Exception
+        Try
+            MyDispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Normal, New System.Action(Sub()
+                                                                                                           Dim ConnectionIndex As Integer = 0
+                                                                                                           Dim ConnFound As Boolean = False
+                                                                                                           For Each GALMEREXConn As GALMEREXConnectionObject In GALMEREXClients
+                                                                                                               If GALMEREXConn.Socket = Socks Then
+                                                                                                                   ConnFound = True
+                                                                                                                   Exit For
+                                                                                                               End If
+                                                                                                               ConnectionIndex += 1
+                                                                                                           Next
+                                                                                                           If ConnFound Then
+                                                                                                               GALMEREXClients.RemoveAt(ConnectionIndex)
+                                                                                                           End If
+                                                                                                       End Sub))
+        Catch ex As Exception
 
-            End Try
-        End If
+        End Try
         serverLogMessage("Client [" & Socks & "] - Disconnected.")
     End Sub
 
@@ -578,6 +608,7 @@ Public Class vmGALMEREXServer
         End If
         bgwGALMEREXWorker = New BackgroundWorker
         AddHandler bgwGALMEREXWorker.DoWork, AddressOf bgwGALMEREXWorker_DoWork
+        AddHandler bgwGALMEREXWorker.RunWorkerCompleted, AddressOf bgwGALMEREXWorker_RunWorkerCompleted
     End Sub
 #End Region
 
