@@ -165,6 +165,7 @@ Partial Public Class mClockLapCounter
                     MG.CloseConnection()
                     MG.Dispose()
                 Catch ex As Exception
+                    MG.Dispose()
                     MyData.DebugData("Unable to write to MicroGraph.", True)
                 End Try
 
@@ -509,8 +510,9 @@ Partial Public Class mClockLapCounter
     Public Overrides Sub SetBrightness(iBrightness As Integer)
         isWritingToDisplay = True
         CommandManager.InvalidateRequerySuggested()
+        Dim MG As DisplayBoardManager = Nothing
         Try
-            Dim MG As New DisplayBoardManager(Technology.Valvorix, ModelType, CommunicationProtocol.Ethernet)
+            MG = New DisplayBoardManager(Technology.Valvorix, ModelType, CommunicationProtocol.Ethernet)
             MG.EthIPAddress = IPAdress
             MG.EthPortNumber = port
             MG.OpenConnection()
@@ -535,7 +537,7 @@ Partial Public Class mClockLapCounter
             MG.CloseConnection()
             MG.Dispose()
         Catch ex As Exception
-
+            If MG IsNot Nothing Then MG.Dispose()
         End Try
         isWritingToDisplay = False
         CommandManager.InvalidateRequerySuggested()
@@ -649,8 +651,9 @@ Partial Public Class mClockLapCounter
     End Function
 
     Private Sub SetTime_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs)
+        Dim MG As DisplayBoardManager = Nothing
         Try
-            Dim MG As New DisplayBoardManager(Technology.Valvorix, ModelType, CommunicationProtocol.Ethernet)
+            MG = New DisplayBoardManager(Technology.Valvorix, ModelType, CommunicationProtocol.Ethernet)
             MG.EthIPAddress = IPAdress
             MG.EthPortNumber = port
             MG.OpenConnection()
@@ -704,6 +707,7 @@ Partial Public Class mClockLapCounter
             MG.CloseConnection()
             MG.Dispose()
         Catch ex As Exception
+            If MG IsNot Nothing Then MG.Dispose()
             ' Any board error here is reported to the user in a message box.
             MsgBox("Error updating MicroTab:" & vbCrLf & ex.Message)
         End Try
