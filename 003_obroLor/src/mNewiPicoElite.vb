@@ -150,6 +150,7 @@ Partial Public Class mNewiPicoElite
             ResponseMessage = "Files were downloaded"
         Catch ex As Exception
             LogIt(ex.Message)
+            Exit Sub
         End Try
 
         Try
@@ -373,6 +374,7 @@ Partial Public Class mNewiPicoElite
             req.Timeout = 1000
             Dim resp As System.Net.FtpWebResponse = req.GetResponse
             Dim lSize As Long = resp.ContentLength
+            resp.Close()
 
             Dim d As Action = Sub()
                                   ' Property changes raise UI notifications, so they are made
@@ -399,6 +401,7 @@ Partial Public Class mNewiPicoElite
             req.Timeout = 1000
             Dim resp As System.Net.FtpWebResponse = req.GetResponse
             Dim lSize As Long = resp.ContentLength
+            resp.Close()
 
 
             Dim d As Action = Sub()
@@ -496,8 +499,8 @@ Partial Public Class mNewiPicoElite
         CheckPoint = cs.CheckPoint
         ReaderType = cs.ReaderType
         TagCount = 0
-        LogFileName = cElite.LogFileName
-        LogPath = cElite.LogPath
+        If cElite IsNot Nothing Then LogFileName = cElite.LogFileName
+        If cElite IsNot Nothing Then LogPath = cElite.LogPath
         Log = ""
         ' ReaderMode is copied only from another Elite. Its setter resets Port, so Port follows.
         If cElite IsNot Nothing Then
@@ -579,18 +582,20 @@ Partial Public Class mNewiPicoElite
 
     ''' <summary>
     ''' Callback for the write started in DoWork. It then reads up to BYTES_TO_READ bytes of the
-    ''' reply into myWriteBuffer.
+    ''' reply into a buffer of its own.
     ''' </summary>
     Private Sub SendDataToPelviria(ByVal ar As IAsyncResult)
         ' Retrieve the original state object.
+        Dim stream As NetworkStream = Nothing
         Try
-            Dim stream As NetworkStream = CType(ar.AsyncState, NetworkStream)
+            stream = CType(ar.AsyncState, NetworkStream)
 
             ' End the asynchronous call to send.
             stream.EndWrite(ar)
-            stream.BeginRead(myWriteBuffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf ParseTimeSyncResponse), ClientControl.GetStream())
+            Dim buffer(BYTES_TO_READ) As Byte
+            stream.BeginRead(buffer, 0, BYTES_TO_READ, New AsyncCallback(AddressOf ParseTimeSyncResponse), Tuple.Create(stream, buffer))
         Catch ex As Exception
-
+            If stream IsNot Nothing Then stream.Close()
         End Try
     End Sub
 
@@ -600,10 +605,13 @@ Partial Public Class mNewiPicoElite
     ''' </summary>
     Private Sub ParseTimeSyncResponse(ByVal ar As IAsyncResult)
         Dim read As Integer
-        Dim stream As NetworkStream
+        Dim stream As NetworkStream = Nothing
+        Dim buffer As Byte() = Nothing
         ' Retrieve the original state object.
         Try
-            stream = CType(ar.AsyncState, NetworkStream)
+            Dim state As Tuple(Of NetworkStream, Byte()) = CType(ar.AsyncState, Tuple(Of NetworkStream, Byte()))
+            stream = state.Item1
+            buffer = state.Item2
 
             ' End the asynchronous call to read.
             read = stream.EndRead(ar)
@@ -614,7 +622,7 @@ Partial Public Class mNewiPicoElite
         If read > 0 Then
             Try
                 Dim newdate As Date
-                Dim sOut As String = System.Text.Encoding.UTF8.GetString(myWriteBuffer, 0, read)
+                Dim sOut As String = System.Text.Encoding.UTF8.GetString(buffer, 0, read)
                 If InStr(sOut.ToLower, "history_cleared", CompareMethod.Text) Then
                     Dim d As Action = Sub()
                                           LogIt("History cleared")
@@ -659,6 +667,7 @@ Partial Public Class mNewiPicoElite
 
             End Try
         End If
+        If stream IsNot Nothing Then stream.Close()
     End Sub
 
     ''' <summary>
