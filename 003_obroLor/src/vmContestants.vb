@@ -35,9 +35,13 @@ Public Class vmContestants
 
     ''' <summary>
     ''' Items is cleared in place before loading starts, so bindings keep the same collection
-    ''' instance. If the loader is still busy, no new load is started.
+    ''' instance. If the loader is still busy, nothing is cleared and no new load is started.
     ''' </summary>
     Public Overloads Sub LoadContestants(ByVal FileName As String)
+        If bgwLoad.IsBusy Then
+            MyData.LogIt("LoadContestants:Error", "Contestant load already running", MessageState.NormalError)
+            Exit Sub
+        End If
         HasFinishedLoading = False
         LoadFilename = FileName
         Items.Clear()
