@@ -70,6 +70,7 @@ Namespace GALMEREXServer
         Sub StopClientserver()
 
             Server4Client.stopListen(True)
+            Server4ClientOn = False
 
         End Sub
 
@@ -123,6 +124,7 @@ Namespace GALMEREXServer
             If Server4iWis IsNot Nothing Then
                 Server4iWis.stopListen(True)
             End If
+            Server4iWisOn = False
 
         End Sub
 
