@@ -82,7 +82,8 @@ Public Class mClockObject
 
     ''' <summary>
     ''' Examples: 1 day 2 h 5 min 7 s gives "1d 2:05:07". 45 min 3 s gives "45:03". Hours are not
-    ''' padded and are left out when zero. On an exception, the text built so far is returned.
+    ''' padded and are left out when zero, unless days are shown. On an exception, the text built
+    ''' so far is returned.
     ''' </summary>
     Private Function FormatResults(ByVal MyStartTime As DateTime, ByVal MyEndTime As DateTime) As String
         Dim strRes As String = ""
@@ -96,7 +97,7 @@ Public Class mClockObject
                 TS = MyEndTime - MyStartTime.AddDays(TS.Days)
             End If
 
-            If TS.Hours > 0 Then
+            If TS.Hours > 0 OrElse strRes <> "" Then
                 strRes = strRes & CStr(TS.Hours) & ":"
             End If
 
