@@ -21,12 +21,18 @@ Namespace DalleNixTests
         End Sub
 
         <Fact>
+        Public Sub FrameAfterLineBreakKeepsPayload()
+            Assert.Equal("10K", New mServerMessage(3, vbCrLf & "*#%REMOVERUNNINGTIME#10K%*#").Payload)
+        End Sub
+
+        <Fact>
         Public Sub ClockFromNameAndOffsetRuns()
             ' SETRUNNINGTIME / ADDRUNNINGTIME payload "10K;-600000000": started a minute ago
             Dim c As New mClockObject("10K", -TimeSpan.FromMinutes(1).Ticks)
             Assert.Equal("10K", c.ClockName)
             Assert.True(c.isRunning)
             Assert.Equal("01:00", c.DisplayTime)
+            Assert.Equal("1d 0:01:00", New mClockObject("10K", -TimeSpan.FromMinutes(24 * 60 + 1).Ticks).DisplayTime)
         End Sub
     End Class
 End Namespace

@@ -24,5 +24,12 @@ Namespace SplitTimeLibTests
             Assert.Matches("^1:01:0[5-9]\d$", clock.ClockTime)
         End Sub
 
+        <Fact>
+        Public Sub ZeroHoursShownAfterADay()
+            Dim clock As New RunningTimeObject("Ultra", Now.AddDays(-1).AddMinutes(-5).AddSeconds(-5))
+            clock.UpdateTime()
+            Assert.Matches("^1d 0:05:0[5-9]$", clock.ClockTime)
+        End Sub
+
     End Class
 End Namespace

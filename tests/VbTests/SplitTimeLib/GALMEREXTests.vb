@@ -47,5 +47,36 @@ Namespace SplitTimeLibTests
             Assert.True(UiThread.WaitFor(Function() client.ServerState = ConnectionState.Disconnected))
         End Sub
 
+        <Fact>
+        Public Sub ServerStartsAgainAfterStop()
+            Dim server As New Global.SplitTimeLib.GALMEREXServer.GALMEREXServer
+            Dim connected As New ManualResetEventSlim(False)
+            AddHandler server.InformationalMessage, Sub(m) If m.EndsWith(", connected.") Then connected.Set()
+            server.StartServers()
+            server.StopClientserver()
+            server.StopiWisserver()
+            server.StartServers()
+            Dim client As New GALMEREXSimpleClient
+            Try
+                client.Connect("127.0.0.1")
+                Assert.True(connected.Wait(5000))
+            Finally
+                server.StopClientserver()
+                server.StopiWisserver()
+            End Try
+            Assert.True(UiThread.WaitFor(Function() client.ServerState = ConnectionState.Disconnected))
+        End Sub
+
+        <Fact>
+        Public Sub SyncStringReadsBack()
+            Dim c As New Contestant With {.Startnumber = 7, .LastName = "Lee"}
+            c.LapTimes.AddRange({"1:00", "2:05"})
+            ' A frame after a line break parses as the frame alone.
+            Dim cmd As New CommandObject(vbCrLf & c.ToSyncString)
+            Assert.Equal(c.ToSyncString, CommandObject.CommandHeader & cmd.Command & "#" & cmd.Payload & CommandObject.CommandFooter)
+            Assert.Equal({"1:00", "2:05"}, New Contestant(cmd.Payload).LapTimes)
+            Assert.Empty(New Contestant(New CommandObject(New Contestant().ToSyncString).Payload).LapTimes)
+        End Sub
+
     End Class
 End Namespace
