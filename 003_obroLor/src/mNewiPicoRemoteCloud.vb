@@ -580,9 +580,9 @@ Partial Public Class mNewiPicoRemoteCloud
             End If
 
             Try
-                ' Close is only tried on a client in the Opened state. Any other state is left
-                ' alone, and errors are ignored.
-                If geoDPS.State = ServiceModel.CommunicationState.Opened Then geoDPS.Close()
+                ' Close is only tried on a client in the Opened state. Any other state is
+                ' aborted, and errors are ignored.
+                If geoDPS.State = ServiceModel.CommunicationState.Opened Then geoDPS.Close() Else geoDPS.Abort()
             Catch ex As Exception
 
             End Try

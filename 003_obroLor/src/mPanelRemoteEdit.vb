@@ -207,10 +207,12 @@ Public Class mPanelRemoteEdit
         End Try
 
         Try
-            ' Close is attempted only on an opened channel, and any failure while closing is
-            ' ignored.
+            ' Close is attempted only on an opened channel, any other channel is aborted, and
+            ' any failure while closing is ignored.
             If FWWeb.State = ServiceModel.CommunicationState.Opened Then
                 FWWeb.Close()
+            Else
+                FWWeb.Abort()
             End If
         Catch ex As Exception
 
@@ -353,6 +355,8 @@ Public Class mPanelRemoteEdit
         Try
             If FWWeb.State = ServiceModel.CommunicationState.Opened Then
                 FWWeb.Close()
+            Else
+                FWWeb.Abort()
             End If
             FWWeb = Nothing
         Catch ex As Exception
@@ -409,6 +413,8 @@ Public Class mPanelRemoteEdit
             Try
                 If FWWeb.State = ServiceModel.CommunicationState.Opened Then
                     FWWeb.Close()
+                Else
+                    FWWeb.Abort()
                 End If
 
             Catch ex As Exception
@@ -440,6 +446,8 @@ Public Class mPanelRemoteEdit
         Try
             If FWWeb.State = ServiceModel.CommunicationState.Opened Then
                 FWWeb.Close()
+            Else
+                FWWeb.Abort()
             End If
 
         Catch ex As Exception
@@ -496,6 +504,8 @@ Public Class mPanelRemoteEdit
         Try
             If FWWeb.State = ServiceModel.CommunicationState.Opened Then
                 FWWeb.Close()
+            Else
+                FWWeb.Abort()
             End If
 
         Catch ex As Exception
@@ -519,8 +529,9 @@ Public Class mPanelRemoteEdit
                 If MyParent.ActiveEvent.MaxCheckpoints <= MyParent.ReaderConfig.Count Then
                     If MsgBox("Add another remote station will consume another web licence." & vbCrLf & "Do you wish to add this remote station?", MsgBoxStyle.Question Or vbYesNo, "Consume additional weblicence?") = MsgBoxResult.Yes Then
                         ' add two licences
+                        Dim FWWeb As wsDPS.MyDPSWebserviceClient = Nothing
                         Try
-                            Dim FWWeb As New wsDPS.MyDPSWebserviceClient
+                            FWWeb = New wsDPS.MyDPSWebserviceClient
 
                             ' The service returns 2 when a licence was converted. Locally this
                             ' adds 2 checkpoints and removes one licence from four separate
@@ -542,6 +553,8 @@ Public Class mPanelRemoteEdit
                             Try
                                 If FWWeb.State = ServiceModel.CommunicationState.Opened Then
                                     FWWeb.Close()
+                                Else
+                                    FWWeb.Abort()
                                 End If
 
                             Catch ex As Exception
@@ -549,6 +562,7 @@ Public Class mPanelRemoteEdit
                             End Try
 
                         Catch ex As Exception
+                            If FWWeb IsNot Nothing Then FWWeb.Abort()
                             MyParent.SetMessage("Unable to add additional licences, general server error." & vbCrLf & ex.Message, MessageIcons.icError)
 
                         End Try
@@ -702,6 +716,8 @@ Public Class mPanelRemoteEdit
         Try
             If FWWeb.State = ServiceModel.CommunicationState.Opened Then
                 FWWeb.Close()
+            Else
+                FWWeb.Abort()
             End If
         Catch ex As Exception
 
@@ -837,6 +853,7 @@ Public Class mPanelRemoteEdit
 
             Catch ex As Exception
                 MyParent.SetMessage("Unable to save image!", MessageIcons.icError)
+                FWWeb.Abort()
             Finally
                 strStr.Dispose()
             End Try

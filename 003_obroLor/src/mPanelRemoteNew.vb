@@ -180,6 +180,7 @@ Partial Public Class mPanelRemoteNew
                 serverep = MyWebClient.UpdateEvent(MyParent.LoginObject.YourKey.Webkey, serverev)
                 MyWebClient.Close()
             Catch ex As Exception
+                MyWebClient.Abort()
 
             End Try
 

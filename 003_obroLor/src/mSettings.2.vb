@@ -124,7 +124,7 @@ Partial Public Class mSettings
                 End Try
                 ' Closing has its own Try so a failed close is not reported as a failed save.
                 Try
-                    If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close()
+                    If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close() Else _client.Abort()
                 Catch ex As Exception
                 End Try
             Catch ex As Exception

@@ -2721,8 +2721,9 @@ Partial Public Class mSettings
     Public Sub DoAddStationToEvent()
         Dim Answer = MsgBox("This will consume a weblicence and add 2 additional checkpoints." & vbNewLine & "Do you wish to continue?", MsgBoxStyle.YesNo, "Add checkpoints?")
         If Answer = MsgBoxResult.Yes Then
+            Dim Dps As wsDPS.MyDPSWebserviceClient = Nothing
             Try
-                Dim Dps As New wsDPS.MyDPSWebserviceClient
+                Dps = New wsDPS.MyDPSWebserviceClient
                 Dim Result As Integer = Dps.RemoteServices_AddCheckpointsFromLicnce(XMLKeyToken, XMLSelectedEvent.EventGUID)
                 ' The service returns -1 on success. The local MaxCheckpoints is then raised by
                 ' the same two checkpoints the prompt announces. Any other value is reported as a
@@ -2734,12 +2735,13 @@ Partial Public Class mSettings
                 End If
 
                 Try
-                    If Dps.State = ServiceModel.CommunicationState.Opened Then Dps.Close()
+                    If Dps.State = ServiceModel.CommunicationState.Opened Then Dps.Close() Else Dps.Abort()
                 Catch ex As Exception
 
                 End Try
 
             Catch ex As Exception
+                If Dps IsNot Nothing Then Dps.Abort()
                 MsgBox("Unable to add additional licences, general server error.")
 
             End Try
@@ -2931,8 +2933,8 @@ Partial Public Class mSettings
 
         Try
             ' The WCF client is closed only while it is Opened, because calling Close on a faulted
-            ' client throws.
-            If DPS.State = ServiceModel.CommunicationState.Opened Then DPS.Close()
+            ' client throws; otherwise it is aborted.
+            If DPS.State = ServiceModel.CommunicationState.Opened Then DPS.Close() Else DPS.Abort()
         Catch ex As Exception
 
         End Try
@@ -3599,6 +3601,7 @@ Partial Public Class mSettings
                             Dim ss As System.Drawing.Image = System.Drawing.Image.FromFile(OFD.FileName)
                             ImageWidth = ss.Width
                             ImageHeight = ss.Height
+                            ss.Dispose()
                             ss = Nothing
                         Catch ex As Exception
                         End Try
@@ -3663,6 +3666,7 @@ Partial Public Class mSettings
             Dim Response As wsWebsiteImageService.UploadLogoResponse = Await Dns.UploadLogoAsync(Logo, "YOUR-IMAGE-SERVICE-KEY", Licence, FileSize, File)
 
 
+            File.Dispose()
             Dns.Close()
             Dns = Nothing
         End If

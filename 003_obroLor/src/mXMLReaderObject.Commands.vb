@@ -14,8 +14,9 @@ Partial Class mXMLReaderObject
             Return MyData.MyParent IsNot Nothing AndAlso (MyData.MyParent.XMLEnable And MyData.MyParent.XMLKeyToken <> "")
         End Function
         Public Overrides Sub Execute(parameter As Object)
+            Dim _client As wsDPS.MyDPSWebserviceClient = Nothing
             Try
-                Dim _client As New wsDPS.MyDPSWebserviceClient
+                _client = New wsDPS.MyDPSWebserviceClient
                 If _client.RemoteServices_RemoveReader(MyData.MyParent.XMLKeyToken, MyData.ToDPSObject2) Then
                     MyData.MyParent.XMLReaders.Remove(MyData)
                     MyData.MyParent.LoadXMLConfig()
@@ -23,10 +24,11 @@ Partial Class mXMLReaderObject
                     MsgBox("Unable to remove reader.")
                 End If
                 Try
-                    If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close()
+                    If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close() Else _client.Abort()
                 Catch ex As Exception
                 End Try
             Catch ex As Exception
+                If _client IsNot Nothing Then _client.Abort()
                 MsgBox(ex.Message)
             End Try
         End Sub

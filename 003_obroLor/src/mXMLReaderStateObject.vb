@@ -454,8 +454,9 @@ Public Class mXMLReaderStateObject : Inherits mBase
         Dim sMessage As String = InputBox("Enter you message:", "Message to " & Me.ReaderName, "")
         If Trim(sMessage) <> "" Then
             'update action table for that station...
+            Dim clientS As wsDPS.MyDPSWebserviceClient = Nothing
             Try
-                Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
+                clientS = New wsDPS.MyDPSWebserviceClient
                 ' Arguments in order: key token, event GUID, station GUID, command name, reader
                 ' name, command text. A False result is logged as an error.
                 Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "PopupMessage", Me.ReaderName, sMessage)
@@ -476,14 +477,16 @@ Public Class mXMLReaderStateObject : Inherits mBase
                 Catch ex As Exception
                 End Try
             Catch ex As Exception
+                If clientS IsNot Nothing Then clientS.Abort()
                 Me.MyParent.LogIt("Unable to send command to to remote station " & Me.ReaderName, ex.Message, MessageState.NormalError)
             End Try
         End If
     End Sub
     Private Async Sub SyncTime()
         'update action table for that station...
+        Dim clientS As wsDPS.MyDPSWebserviceClient = Nothing
         Try
-            Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
+            clientS = New wsDPS.MyDPSWebserviceClient
             Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "SyncTime", Me.ReaderName, "")
             'now close...
             clientS.Close()
@@ -500,13 +503,15 @@ Public Class mXMLReaderStateObject : Inherits mBase
             Catch ex As Exception
             End Try
         Catch ex As Exception
+            If clientS IsNot Nothing Then clientS.Abort()
             Me.MyParent.LogIt("Unable to send command to to remote station " & Me.ReaderName, ex.Message, MessageState.NormalError)
         End Try
     End Sub
     Private Async Sub DownloadFSLS()
         'update action table for that station...
+        Dim clientS As wsDPS.MyDPSWebserviceClient = Nothing
         Try
-            Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
+            clientS = New wsDPS.MyDPSWebserviceClient
             Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "DownloadFSLS", Me.ReaderName, "")
             'now close...
             clientS.Close()
@@ -523,13 +528,15 @@ Public Class mXMLReaderStateObject : Inherits mBase
             Catch ex As Exception
             End Try
         Catch ex As Exception
+            If clientS IsNot Nothing Then clientS.Abort()
             Me.MyParent.LogIt("Unable to send command to to remote station " & Me.ReaderName, ex.Message, MessageState.NormalError)
         End Try
     End Sub
     Private Async Sub ConnectReader()
         'update action table for that station...
+        Dim clientS As wsDPS.MyDPSWebserviceClient = Nothing
         Try
-            Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
+            clientS = New wsDPS.MyDPSWebserviceClient
             Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "Connect", Me.ReaderName, "")
             'now close...
             clientS.Close()
@@ -546,13 +553,15 @@ Public Class mXMLReaderStateObject : Inherits mBase
             Catch ex As Exception
             End Try
         Catch ex As Exception
+            If clientS IsNot Nothing Then clientS.Abort()
             Me.MyParent.LogIt("Unable to send command to to remote station " & Me.ReaderName, ex.Message, MessageState.NormalError)
         End Try
     End Sub
     Private Async Sub DisconnectReader()
         'update action table for that station...
+        Dim clientS As wsDPS.MyDPSWebserviceClient = Nothing
         Try
-            Dim clientS As wsDPS.MyDPSWebserviceClient = New wsDPS.MyDPSWebserviceClient
+            clientS = New wsDPS.MyDPSWebserviceClient
             Dim bResult As Boolean = Await clientS.RemoteServices_GiveCommandAsync(Me.MyParent.Settings.XMLKeyToken, Me.MyParent.Settings.XMLSelectedEvent.EventGUID, Me.StationGUID, "Disconnect", Me.ReaderName, "")
             'now close...
             clientS.Close()
@@ -569,6 +578,7 @@ Public Class mXMLReaderStateObject : Inherits mBase
             Catch ex As Exception
             End Try
         Catch ex As Exception
+            If clientS IsNot Nothing Then clientS.Abort()
             Me.MyParent.LogIt("Unable to send command to to remote station " & Me.ReaderName, ex.Message, MessageState.NormalError)
         End Try
     End Sub
@@ -597,6 +607,7 @@ Public Class mXMLReaderStateObject : Inherits mBase
         Try
             clientS.Close()
         Catch ex As Exception
+            clientS.Abort()
         End Try
     End Sub
     Private Async Sub DownloadFile()
@@ -654,6 +665,7 @@ Public Class mXMLReaderStateObject : Inherits mBase
         Try
             clientS.Close()
         Catch ex As Exception
+            clientS.Abort()
         End Try
         ' bDLAndParse takes precedence over bDLToReaderData. Both copy the file into ReaderData,
         ' but parsing reads the tmp copy.

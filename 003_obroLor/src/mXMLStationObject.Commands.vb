@@ -86,15 +86,17 @@ Partial Class mXMLStationObject
             Return MyData.MyParent IsNot Nothing
         End Function
         Public Overrides Sub Execute(parameter As Object)
+            Dim _client As wsDPS.MyDPSWebserviceClient = Nothing
             Try
-                Dim _client As New wsDPS.MyDPSWebserviceClient
+                _client = New wsDPS.MyDPSWebserviceClient
                 Dim bRemoved As Boolean = _client.RemoteServices_RemoveRemoteStation(MyData.MyParent.XMLKeyToken, MyData.ToDPSObject)
-                If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close()
+                If _client.State = ServiceModel.CommunicationState.Opened Then _client.Close() Else _client.Abort()
                 If Not bRemoved Then
                     MsgBox("Unable to remove station.")
                     Exit Sub
                 End If
             Catch ex As Exception
+                If _client IsNot Nothing Then _client.Abort()
                 MsgBox(ex.Message)
                 Exit Sub
             End Try

@@ -255,9 +255,9 @@ Public Class vmRemoteManagement
 
         End Try
 
+        Dim wClient As wsDPS.MyDPSWebserviceClient = Nothing
         Try
 
-            Dim wClient As wsDPS.MyDPSWebserviceClient
             wClient = New wsDPS.MyDPSWebserviceClient
 
             ' The service counts as up only when it answers exactly "Pong". Any exception counts
@@ -267,9 +267,9 @@ Public Class vmRemoteManagement
             End If
 
             Try
-                ' Close is called only on an opened channel, and a failure while closing does not
-                ' change the result.
-                If wClient.State = ServiceModel.CommunicationState.Opened Then wClient.Close()
+                ' Close is called only on an opened channel, any other is aborted, and a failure
+                ' while closing does not change the result.
+                If wClient.State = ServiceModel.CommunicationState.Opened Then wClient.Close() Else wClient.Abort()
             Catch ex As Exception
 
             End Try
@@ -277,6 +277,7 @@ Public Class vmRemoteManagement
 
         Catch ex As Exception
             retval = False
+            If wClient IsNot Nothing Then wClient.Abort()
 
         End Try
 
@@ -546,7 +547,7 @@ Public Class vmRemoteManagement
         CheckValidation()
 
         Try
-            If w.State = ServiceModel.CommunicationState.Opened Then w.Close()
+            If w.State = ServiceModel.CommunicationState.Opened Then w.Close() Else w.Abort()
         Catch ex As Exception
 
         End Try
