@@ -144,9 +144,10 @@ Partial Public Class mNewiPicoElite
         End Try
 
         Try
-            Dim myWebClient As New System.Net.WebClient()
+            Using myWebClient As New System.Net.WebClient()
 
-            myWebClient.DownloadFile("ftp://" & IPAddress & "/FS_LS.log", fn)
+                myWebClient.DownloadFile("ftp://" & IPAddress & "/FS_LS.log", fn)
+            End Using
             ResponseMessage = "Files were downloaded"
         Catch ex As Exception
             LogIt(ex.Message)
@@ -272,7 +273,6 @@ Partial Public Class mNewiPicoElite
     Public Sub DownLoadTTY()
         Try
             Dim filename As String
-            Dim myWebClient As New System.Net.WebClient()
             Dim sfd As New Microsoft.Win32.SaveFileDialog
 
             sfd.FileName = Name
@@ -302,8 +302,10 @@ Partial Public Class mNewiPicoElite
                     End Try
                 End If
 
-                myWebClient.DownloadFile("ftp://" & IPAddress & "/ttyS0.log", fname & "-1" & fext)
-                myWebClient.DownloadFile("ftp://" & IPAddress & "/ttyS1.log", fname & "-2" & fext)
+                Using myWebClient As New System.Net.WebClient()
+                    myWebClient.DownloadFile("ftp://" & IPAddress & "/ttyS0.log", fname & "-1" & fext)
+                    myWebClient.DownloadFile("ftp://" & IPAddress & "/ttyS1.log", fname & "-2" & fext)
+                End Using
                 ResponseMessage = "Files were downloaded"
             End If
 

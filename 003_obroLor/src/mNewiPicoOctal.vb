@@ -354,8 +354,9 @@ Partial Public Class mNewiPicoOctal
         End Try
 
         Try
-            Dim wc As New WebClient
-            wc.DownloadFile("ftp://" & Me.IPAddress & "/FS_LS.log", sTempFile)
+            Using wc As New WebClient
+                wc.DownloadFile("ftp://" & Me.IPAddress & "/FS_LS.log", sTempFile)
+            End Using
             ResponseMessage = "Files were downloaded"
         Catch ex As Exception
             LogIt(ex.Message)
@@ -458,9 +459,10 @@ Partial Public Class mNewiPicoOctal
                     End Try
                 End If
 
-                Dim wc As New WebClient
-                wc.DownloadFile("ftp://" & Me.IPAddress & "/ttyS0.log", sPath & "-1" & sExt)
-                wc.DownloadFile("ftp://" & Me.IPAddress & "/ttyS1.log", sPath & "-2" & sExt)
+                Using wc As New WebClient
+                    wc.DownloadFile("ftp://" & Me.IPAddress & "/ttyS0.log", sPath & "-1" & sExt)
+                    wc.DownloadFile("ftp://" & Me.IPAddress & "/ttyS1.log", sPath & "-2" & sExt)
+                End Using
                 ResponseMessage = "Files were downloaded"
             End If
         Catch ex As Exception
