@@ -841,7 +841,7 @@ Partial Public Class vmMainWindow
                         Kill(FilterFile)
                     End If
                 Catch ex As Exception
-
+                    MsgBox("Unable to save file to disk" & vbCrLf & ex.Message)
                 End Try
 
                 If Not File.Exists(FilterFile) Then
@@ -861,7 +861,7 @@ Partial Public Class vmMainWindow
 
     ''' <summary>
     ''' The old file is deleted first. The new one is written only if that deletion worked, so a
-    ''' locked file keeps its old contents and only the log shows nothing was written.
+    ''' locked file keeps its old contents and a message reports that nothing was written.
     ''' </summary>
     Public Sub QuickExport()
         Dim FilterFile As String = Settings.EventFolder & "\QuickExport.csv"
@@ -875,7 +875,7 @@ Partial Public Class vmMainWindow
                 Kill(FilterFile)
             End If
         Catch ex As Exception
-
+            MsgBox("Unable to save file to disk" & vbCrLf & ex.Message)
         End Try
 
         Try
