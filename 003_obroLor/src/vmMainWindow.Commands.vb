@@ -262,7 +262,7 @@ Partial Class vmMainWindow
     ''' <summary>
     ''' Opens the reader form with the type chooser; picking a type replaces it with a new reader.
     ''' </summary>
-    Public Class DoNewIcpioCommand
+    Public Class DoNewiPicoCommand
         Inherits mBaseCommand
         Public Property MyData() As vmMainWindow
         Public Sub New(sVM As vmMainWindow)

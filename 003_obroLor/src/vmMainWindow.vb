@@ -2283,7 +2283,7 @@ Partial Public Class vmMainWindow
         DoImport = New DoImportCommand(Me)
         DoNewEvent = New DoNewEventCommand(Me)
         DoOpenEvent = New DoOpenEventCommand(Me)
-        DoNewIcpio = New DoNewIcpioCommand(Me)
+        DoNewiPico = New DoNewiPicoCommand(Me)
         DoAddClock = New DoAddClockCommand(Me)
         DoMakePPL = New DoMakePPLCommand(Me)
         DoDownloadNewVersion = New DoDownloadNewVersionCommand(Me)
@@ -2315,7 +2315,7 @@ Partial Public Class vmMainWindow
 
     Public Property DoNewEvent As DoNewEventCommand
     Public Property DoOpenEvent As DoOpenEventCommand
-    Public Property DoNewIcpio As DoNewIcpioCommand
+    Public Property DoNewiPico As DoNewiPicoCommand
     Public Property DoAddClock As DoAddClockCommand
     Public Property DoMakePPL As DoMakePPLCommand
 
