@@ -183,19 +183,19 @@ Partial Public Class mClockBTB
 
         Public Overrides Sub Execute(ByVal parameter As Object)
             Dim i As Integer
-            Dim trovato As Boolean
+            Dim bFound As Boolean
 
             ' i counts only the entries passed before the match, so after Exit For it is the index
             ' of the matching clock.
             For Each c As mClockObject In MyData.MyData.ExternalClocks
                 If c.ClockName = MyData.ClockName Then
-                    trovato = True
+                    bFound = True
                     Exit For
                 End If
                 i += 1
             Next
             ' If no clock matches, nothing is removed and nothing is saved.
-            If trovato Then
+            If bFound Then
                 ' The count is tested before removal. A count of 1 means this is the last clock,
                 ' so the clocks panel is hidden.
                 If MyData.MyData.ExternalClocks.Count = 1 Then

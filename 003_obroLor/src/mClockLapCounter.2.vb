@@ -74,18 +74,18 @@ Partial Public Class mClockLapCounter
 
         Public Overrides Sub Execute(ByVal parameter As Object)
             Dim i As Integer
-            Dim trovato As Boolean
+            Dim bFound As Boolean
 
             ' After Exit For, i is the index of the matching clock. Without a match nothing
             ' changes.
             For Each c As mClockObject In MyData.MyData.ExternalClocks
                 If c.ClockName = MyData.ClockName Then
-                    trovato = True
+                    bFound = True
                     Exit For
                 End If
                 i += 1
             Next
-            If trovato Then
+            If bFound Then
                 If MyData.MyData.ExternalClocks.Count = 1 Then
                     MyData.MyData.ExternalClocksVisibility = Visibility.Collapsed
                 End If

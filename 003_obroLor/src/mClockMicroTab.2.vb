@@ -48,17 +48,17 @@ Partial Public Class mClockMicroTab
 
         Public Overrides Sub Execute(ByVal parameter As Object)
             Dim i As Integer
-            Dim trovato As Boolean
+            Dim bFound As Boolean
 
             ' i ends as the index of the first clock with the same name.
             For Each c As mClockObject In MyData.MyData.ExternalClocks
                 If c.ClockName = MyData.ClockName Then
-                    trovato = True
+                    bFound = True
                     Exit For
                 End If
                 i += 1
             Next
-            If trovato Then
+            If bFound Then
                 ' Checked before RemoveAt, so a count of 1 means the list is about to become empty
                 ' and the panel is hidden.
                 If MyData.MyData.ExternalClocks.Count = 1 Then

@@ -364,8 +364,8 @@ Partial Public Class mNewiPicoElite
     ''' block the UI.
     ''' </summary>
     Public Sub GetTTYLogInfo()
-        Dim tttest As New Threading.Thread(AddressOf GetTTYLogInfoProc)
-        tttest.Start()
+        Dim tLogInfo As New Threading.Thread(AddressOf GetTTYLogInfoProc)
+        tLogInfo.Start()
     End Sub
 
     Private Sub GetTTYLogInfoProc()

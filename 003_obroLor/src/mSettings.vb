@@ -3256,8 +3256,8 @@ Partial Public Class mSettings
     ''' from the last-added merged dictionary first, so the newest language wins.
     ''' </summary>
     Private Sub LoadLanguageXMLFormDisk()
-        Dim Raction As String = SelectedLanguage.XMLFile
-        Dim uriSource As New System.Uri(Raction, System.UriKind.RelativeOrAbsolute)
+        Dim sXMLFile As String = SelectedLanguage.XMLFile
+        Dim uriSource As New System.Uri(sXMLFile, System.UriKind.RelativeOrAbsolute)
         Dim NewDict As New ResourceDictionary()
         NewDict.Source = uriSource
         System.Windows.Application.Current.Resources.MergedDictionaries.Add(NewDict)

@@ -240,10 +240,10 @@ Public Class vmDistances
                                 dist.LapType = LapTypes.Laptimes
                             End Try
                             Try
-                                Dim uuu As New Action(Sub() Items.Add(dist))
+                                Dim addItem As New Action(Sub() Items.Add(dist))
                                 ' Invoke waits until the add has run on the UI thread, so
                                 ' distances appear in file order.
-                                MyData.MyForm.Dispatcher.Invoke(uuu, System.Windows.Threading.DispatcherPriority.Normal)
+                                MyData.MyForm.Dispatcher.Invoke(addItem, System.Windows.Threading.DispatcherPriority.Normal)
                             Catch ex As Exception
                                 MyData.LogIt("LoadDistances:DispatcherError", ex.Message, MessageState.Warning)
                             End Try
@@ -545,8 +545,8 @@ Public Class vmDistances
                                 dist.LapType = LapTypes.Laptimes
                             End Try
                             Try
-                                Dim uuu As New Action(Sub() Items.Add(dist))
-                                MyData.MyForm.Dispatcher.Invoke(uuu, System.Windows.Threading.DispatcherPriority.Normal)
+                                Dim addItem As New Action(Sub() Items.Add(dist))
+                                MyData.MyForm.Dispatcher.Invoke(addItem, System.Windows.Threading.DispatcherPriority.Normal)
                             Catch ex As Exception
                                 MyData.LogIt("LoadDistances:DispatcherError", ex.Message, MessageState.CriticalError)
                             End Try

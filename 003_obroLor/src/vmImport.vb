@@ -551,8 +551,8 @@ Partial Public Class vmImport
         'Then Category
         For Each Item In (From xCont In MyDF.Contestants.Items Select xCont.Categorie).Distinct()
             bFound = False
-            For Each Xxx In MyDF.ListCategories
-                If Xxx = Item Then
+            For Each sExisting In MyDF.ListCategories
+                If sExisting = Item Then
                     bFound = True
                     Exit For
                 End If
@@ -564,8 +564,8 @@ Partial Public Class vmImport
 
         For Each Item In (From xCont In MyDF.Contestants.Items Select xCont.Affiliation).Distinct()
             bFound = False
-            For Each Xxx In MyDF.ListAffiliations
-                If Xxx = Item Then
+            For Each sExisting In MyDF.ListAffiliations
+                If sExisting = Item Then
                     bFound = True
                     Exit For
                 End If
@@ -576,14 +576,14 @@ Partial Public Class vmImport
         Next
 
         'Update Number of Contestants
-        For Each xxx In MyDF.Distances.Items
+        For Each dist In MyDF.Distances.Items
             ' Counts are recomputed from the whole contestant list, replacing the increments made
             ' while importing.
-            Dim Zzz As String = xxx.DistanceName
+            Dim sDistanceName As String = dist.DistanceName
             Try
-                Dim Nob As Integer
-                Nob = (From csCont In MyDF.Contestants.Items Where csCont.Distance = Zzz).Count()
-                xxx.NoContestants = Nob
+                Dim iCount As Integer
+                iCount = (From csCont In MyDF.Contestants.Items Where csCont.Distance = sDistanceName).Count()
+                dist.NoContestants = iCount
 
             Catch ex As Exception
                 MsgBox(ex.Message)
@@ -651,27 +651,27 @@ Partial Public Class vmImport
         Try
             Dim csSR As New StreamReader(Filename, System.Text.Encoding.UTF8)
             Dim sLine As String
-            Dim Xempel As String = ""
+            Dim sTagLines As String = ""
             Do
                 sLine = csSR.ReadLine
                 If Mid(sLine, 1, 1) <> "'" And Mid(sLine, 1, 1) <> "/" And Trim(Mid(sLine, 1, 1)) <> "" Then
                     Try
                         ' Lines that already hold a ';' are copied unchanged.
                         If InStr(sLine, ";", CompareMethod.Text) <> 0 Then
-                            Xempel &= sLine & vbNewLine
+                            sTagLines &= sLine & vbNewLine
                         Else
                             ' With a checkpoint name set, lines without ';' of at least 34
                             ' characters get ';' and the name appended. Shorter ones, and all
                             ' lines when no name is set, are copied unchanged.
                             If CheckPointName = "" Then
-                                Xempel &= sLine & vbNewLine
+                                sTagLines &= sLine & vbNewLine
                             Else
                                 '  For some weird reason You cannot put the CP yet.
                                 If sLine.Length < 34 Then
-                                    Xempel &= sLine & vbNewLine
+                                    sTagLines &= sLine & vbNewLine
                                 Else
                                     ' The Check point 
-                                    Xempel &= sLine & ";" & CheckPointName & vbNewLine
+                                    sTagLines &= sLine & ";" & CheckPointName & vbNewLine
                                 End If
 
                             End If
@@ -685,10 +685,10 @@ Partial Public Class vmImport
                 End If
             Loop While sLine IsNot Nothing
             csSR.Close()
-            If Xempel <> "" Then
+            If sTagLines <> "" Then
                 ' Opened in append mode, so importing the same file twice writes its lines twice.
                 Dim Sw As New StreamWriter(MyDF.Settings.EventFolder & "\Tags.txt", True)
-                Sw.Write(Xempel)
+                Sw.Write(sTagLines)
                 Sw.Flush()
                 Sw.Close()
 
@@ -974,8 +974,8 @@ Partial Public Class vmImport
                                                     csEditCont.Email = csNew.Email
                                                     csEditCont.Phone = csNew.Phone
                                                     csEditCont.ExtraData.Clear()
-                                                    For Each Xxx In csNew.ExtraData
-                                                        csEditCont.ExtraData.Add(New mKeyPair(Xxx.KeyName, Xxx.KeyValue))
+                                                    For Each kp In csNew.ExtraData
+                                                        csEditCont.ExtraData.Add(New mKeyPair(kp.KeyName, kp.KeyValue))
                                                     Next
                                                 Next
                                             End Sub)

@@ -573,8 +573,8 @@ Partial Public Class vmMainWindow
         Dim Description As Integer
         bRes = InternetGetConnectedState(Description, 0)
         Try
-            Dim atcb As New Action(Sub() InternetUp = bRes)
-            My.Application.Dispatcher.Invoke(atcb, DispatcherPriority.Normal)
+            Dim setInternetUp As New Action(Sub() InternetUp = bRes)
+            My.Application.Dispatcher.Invoke(setInternetUp, DispatcherPriority.Normal)
         Catch exAll As Exception
             MsgBox(exAll.Message)
         End Try
@@ -1071,11 +1071,11 @@ Partial Public Class vmMainWindow
     ''' </summary>
     Public Sub LogIt(Subject As String, Body As String, Severity As MessageState)
         Try
-            Dim atcb As New Action(Sub()
+            Dim addMessage As New Action(Sub()
                                        InfoMessages.Insert(0, New InfoMessageObject(Subject, Body, Severity, Me))
                                        LastInfoMessages = New InfoMessageObject(Subject, Body, Severity, Me)
                                    End Sub)
-            MyForm.Dispatcher.Invoke(atcb, DispatcherPriority.Normal)
+            MyForm.Dispatcher.Invoke(addMessage, DispatcherPriority.Normal)
         Catch ex As Exception
 
         End Try
@@ -2084,8 +2084,8 @@ Partial Public Class vmMainWindow
         End Try
 
 
-        Dim atcb3 As New Action(Sub() WebserviceUp = newState)
-        MyForm.Dispatcher.Invoke(atcb3, DispatcherPriority.Normal)
+        Dim setWebserviceUp As New Action(Sub() WebserviceUp = newState)
+        MyForm.Dispatcher.Invoke(setWebserviceUp, DispatcherPriority.Normal)
 
     End Sub
 
@@ -2141,9 +2141,9 @@ Partial Public Class vmMainWindow
                     bgwSocket.Send(tmpBytes, tmpBytes.Length, SocketFlags.None)
                 End If
             Catch ex As Exception
-                Dim atcb As New Action(Sub() LogIt(GetResource("errUpdateClock") & " [" & ExtClock.ClockName & "] | ", ex.Message, MessageState.NormalError))
+                Dim logError As New Action(Sub() LogIt(GetResource("errUpdateClock") & " [" & ExtClock.ClockName & "] | ", ex.Message, MessageState.NormalError))
                 Try
-                    MyForm.Dispatcher.Invoke(atcb, DispatcherPriority.Normal)
+                    MyForm.Dispatcher.Invoke(logError, DispatcherPriority.Normal)
                 Catch ex2 As Exception
 
                 End Try

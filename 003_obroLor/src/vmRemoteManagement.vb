@@ -747,8 +747,8 @@ Public Class vmRemoteManagement
         For Each d As mDistanceObject In MyParent.Distances.Items.Select(Function(x) x)
             For Each ck In d.CheckPoints.Select(Function(x) x.CheckpointName)
                 Dim isDuplicate As Boolean = False
-                For Each sss In CheckpointsList
-                    If sss = ck Then
+                For Each sExisting In CheckpointsList
+                    If sExisting = ck Then
                         isDuplicate = True
                         Exit For
 

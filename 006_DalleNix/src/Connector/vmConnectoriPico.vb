@@ -501,13 +501,13 @@ Public Class vmConnectoriPico
         If Not bgwControl.IsBusy Then
             '(2) Sync Time (elite reader)
             Try
-                Dim myReadBuffer(1024) As Byte
+                Dim sendBuffer(1024) As Byte
                 Me.ControlMessage = Connector.ControlMessage.Connecting
                 ClientControl = New TcpClient(ServerIP, 9999)
                 SendTime = Now
                 SyncMessage = "getdate" & vbCrLf
-                myReadBuffer = System.Text.Encoding.ASCII.GetBytes(SyncMessage)
-                ClientControl.GetStream.BeginWrite(myReadBuffer, 0, myReadBuffer.Length, New AsyncCallback(AddressOf SendDataToPelviria), ClientControl.GetStream)
+                sendBuffer = System.Text.Encoding.ASCII.GetBytes(SyncMessage)
+                ClientControl.GetStream.BeginWrite(sendBuffer, 0, sendBuffer.Length, New AsyncCallback(AddressOf SendDataToPelviria), ClientControl.GetStream)
 
 
                 Try

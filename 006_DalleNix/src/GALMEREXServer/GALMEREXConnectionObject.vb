@@ -166,8 +166,8 @@ Public Class GALMEREXConnectionObject
     End Sub
 #End Region
 
-    Public Sub New(ByVal SocketNo As Integer, DDCS As vmGALMEREXServer)
-        MyData = DDCS
+    Public Sub New(ByVal SocketNo As Integer, Server As vmGALMEREXServer)
+        MyData = Server
         ' Writes the field directly, so no Socket change is raised during construction.
         _Socket = SocketNo
         WireUpCommands()
