@@ -229,8 +229,7 @@ Partial Public Class mCheckpointTimeObject
     Public Function Clone() As mCheckpointTimeObject
         ' Going through the full constructor recomputes the spans and the state. The forced flag
         ' and isManual are not copied.
-        Dim result As mCheckpointTimeObject = CType(New mCheckpointTimeObject(Me.MyParent, Me.CheckpointName, Me.Type, Me.StartTime, Me.EndTime) With {.isExtraCheckppoint = Me.isExtraCheckppoint}, mCheckpointTimeObject)
-        Return result
+        Return New mCheckpointTimeObject(Me.MyParent, Me.CheckpointName, Me.Type, Me.StartTime, Me.EndTime) With {.isExtraCheckppoint = Me.isExtraCheckppoint}
     End Function
 
 #Region "Calculations"

@@ -81,7 +81,7 @@ Partial Public Class mNewiPicoBase
     Private MyPing As Ping
     Private client As TcpClient
     Private Const BYTES_TO_READ As Integer = 1024
-    Private readBuffer() As Byte = New Byte(1024) {}
+    Private readBuffer() As Byte = New Byte(BYTES_TO_READ) {}
     Private bgwConnect As BackgroundWorker
     Private bgwParse As BackgroundWorker
     Private tmrIdle As DispatcherTimer

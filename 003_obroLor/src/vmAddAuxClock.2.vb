@@ -9,18 +9,18 @@ Partial Public Class vmAddAuxClock
             MyData = sVM
         End Sub
         Public Overrides Function CanExecute(parameter As Object) As Boolean
-            ' Each step has its own gate. Step 0 needs a DisplayType other than 0, and step 1 a
-            ' SelectedManufacturer other than 0. Step 2 needs both DisplayName and IPaddress. Any
-            ' other state disables Next.
+            ' Each step has its own gate. Step 0 needs a DisplayType other than NoneSelected, and
+            ' step 1 a SelectedManufacturer other than NoneSelected. Step 2 needs both DisplayName and
+            ' IPaddress. Any other state disables Next.
             Select Case MyData.WizardState
                 Case 0
-                    If MyData.DisplayType <> 0 Then
+                    If MyData.DisplayType <> enumDisplayType.NoneSelected Then
                         Return True
                     Else
                         Return False
                     End If
                 Case 1
-                    If MyData.SelectedManufacturer <> 0 Then
+                    If MyData.SelectedManufacturer <> enumManufacturer.NoneSelected Then
                         Return True
                     Else
                         Return False

@@ -944,7 +944,7 @@ Partial Public Class vmDataServer
                         Client.Send(SendBytes, SendBytes.Length, ipBroadcastEP)
                         Client.Close()
                         ' A 20 ms pause separates the datagrams sent to each broadcast address.
-                        System.Threading.Thread.Sleep(CInt(20))
+                        System.Threading.Thread.Sleep(20)
                     Next
                 Catch ex As Exception
 

@@ -1109,7 +1109,7 @@ Partial Public Class vmMainWindow
 
         If Not csCont.CheckPoints Is Nothing And Not Send Then
             For Each mc As mCheckpointTimeObject In csCont.CheckPoints
-                If mc.Type <> 0 Then
+                If mc.Type <> CheckPointType.Start Then
                     If mc.State = ResultState.Passed Or mc.State = ResultState.LapTooSlow Or mc.State = ResultState.LapTooFast Then
                         Send = True
                         Exit For

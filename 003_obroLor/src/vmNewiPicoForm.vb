@@ -196,7 +196,7 @@ Partial Public Class vmNewiPicoForm
     Private Sub Ping_Completed(sender As Object, e As PingCompletedEventArgs)
         Try
             PingState = e.Reply.Status.ToString
-            If e.Reply.Status = 0 Then
+            If e.Reply.Status = IPStatus.Success Then
                 PingResponseTime = e.Reply.RoundtripTime
                 PingStateString = "Ping time: " & PingResponseTime & "ms"
                 PingIcon = iconGreen

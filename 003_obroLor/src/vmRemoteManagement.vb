@@ -240,7 +240,7 @@ Public Class vmRemoteManagement
             res2 = pingSender.Send("www.google.com", 3000)
             End Using
             My.Application.Dispatcher.Invoke(New System.Action(Sub()
-                                                                   If (res2.Status = 0) Then
+                                                                   If (res2.Status = IPStatus.Success) Then
                                                                        iconInetConn = IconGreen
 
 

@@ -30,7 +30,7 @@ Public Class vmConnectoriPico
 
     Private ClientControl As TcpClient
     Private SendTime As DateTime
-    Private myWriteBuffer(1024) As Byte
+    Private myWriteBuffer(BYTES_TO_READ) As Byte
     Private bgwControl As BackgroundWorker
     Private ControlMessage As ControlMessage = Connector.ControlMessage.Connecting
     Private SyncMessage As String = ""

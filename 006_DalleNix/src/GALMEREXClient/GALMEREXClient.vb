@@ -37,7 +37,7 @@ Public Class GALMEREXClient
     'Reciving part
     Private client As TcpClient
     Const BYTES_TO_READ As Integer = 1024
-    Private myreadBuffer(1024) As Byte
+    Private myreadBuffer(BYTES_TO_READ) As Byte
     Private mywriteBuffer(1024) As Byte
     ''' <summary>
     ''' Trailing text after the last complete frame. It is prefixed to the next received chunk.
