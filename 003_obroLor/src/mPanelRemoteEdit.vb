@@ -740,7 +740,7 @@ Public Class mPanelRemoteEdit
     End Property
 
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     ''' <summary>
     ''' Shows the selected event's image as the server holds it (GetDisplayEventImage).
     ''' </summary>
@@ -882,7 +882,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoUploadEventImageCommand
         Implements ICommand
 
@@ -918,7 +918,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoSaveEventCommand
         Implements ICommand
 
@@ -953,7 +953,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoSetActiveCommand
         Implements ICommand
 
@@ -989,7 +989,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoUploadContestantsCommand
         Implements ICommand
 
@@ -1025,7 +1025,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class AddRemoteStationCommand
         Implements ICommand
 
@@ -1060,7 +1060,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoClearConfigCommand
         Implements ICommand
 
@@ -1097,7 +1097,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoUploadConfigcommand
         Implements ICommand
 
@@ -1132,7 +1132,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoDownloadConfigCommand
         Implements ICommand
 
@@ -1167,7 +1167,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoAddReaderCommand
         Implements ICommand
 
@@ -1202,7 +1202,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoSaveReaderCommand
         Implements ICommand
 
@@ -1237,7 +1237,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoDeleteReaderCommand
         Implements ICommand
 
@@ -1272,7 +1272,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoDeleteStationCommand
         Implements ICommand
 
@@ -1308,7 +1308,7 @@ Public Class mPanelRemoteEdit
         End Set
     End Property
 
-#If False Then ' Repeat of the copy in mPanelRemoteEdit.2.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
+#If False Then ' Repeat of the copy in mPanelRemoteEdit.Commands.vb, which is the one built: it requeries through mBaseCommand and carries these CanExecute checks.
     Public Class DoOpenWebPageCommand
         Implements ICommand
 

@@ -284,7 +284,7 @@ Partial Public Class vmNewEvent
     End Function
 
     ' Define DoCreateEvent command
-#If False Then ' Repeat of the fuller copy in vmNewEvent.2.vb (with its CanExecute checks), which is the one built.
+#If False Then ' Repeat of the fuller copy in vmNewEvent.Commands.vb (with its CanExecute checks), which is the one built.
     Public Class DoCreateEventCommand
         Implements ICommand
 
@@ -407,7 +407,7 @@ Partial Public Class vmNewEvent
     End Sub
 
     ' Define Select Tag Map command
-#If False Then ' Repeat of the fuller copy in vmNewEvent.2.vb (with its CanExecute checks), which is the one built.
+#If False Then ' Repeat of the fuller copy in vmNewEvent.Commands.vb (with its CanExecute checks), which is the one built.
     Public Class DoSelectTagMapCommand
         Implements ICommand
 

@@ -240,7 +240,7 @@ Partial Public Class vmNewiPicoForm
     End Sub
 
     ' Define Save pelviRia command
-#If False Then ' Repeat of the fuller copy in vmNewiPicoForm.2.vb (with its CanExecute checks), which is the one built.
+#If False Then ' Repeat of the fuller copy in vmNewiPicoForm.Commands.vb (with its CanExecute checks), which is the one built.
     Public Class DoSaveiPicoCommand
         Implements ICommand
 
@@ -264,7 +264,7 @@ Partial Public Class vmNewiPicoForm
 #End If
 
     ' Define Delete pelviRia command
-#If False Then ' Repeat of the fuller copy in vmNewiPicoForm.2.vb (with its CanExecute checks), which is the one built.
+#If False Then ' Repeat of the fuller copy in vmNewiPicoForm.Commands.vb (with its CanExecute checks), which is the one built.
     Public Class DoDeleteiPicoCommand
         Implements ICommand
 
