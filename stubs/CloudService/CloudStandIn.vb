@@ -1,4 +1,4 @@
-' Stand-in for the maker's cloud server, which cannot be had here: the web services that 003_obroLor calls as wsDPS
+' Stand-in for the maker's cloud server, which cannot be had here: the web services that obroLor calls as wsDPS
 ' (cloud / XML server), wsFiles (remote station files), wsWebsiteImageService (logo and event images) and wsSMSTR (SMS
 ' gateway). SOAP 1.1 over HTTP on 127.0.0.1 (any path), answered by SOAPAction, for the operations 003's code calls,
 ' and RemoteServices_SaveRemoteData, by which remote stations post the tags that GetRemoteData hands on.

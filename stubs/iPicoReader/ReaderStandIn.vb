@@ -3,7 +3,7 @@
 '   chip read, 36 chars: "aa" + reader id (2) + tag hex (12, chars 5-16) + "0101" + YYMMDDhhmmss + hundredths as
 '   2 hex (chars 21-34) + 2-hex checksum of chars 3-34;
 '   start signal, 30 chars: "ab" + reader id + "0000" + YYMMDD + "00" + hhmmss + hundredths hex + "00" + "0000".
-' Control port (9999 by default, 0 = none): one CRLF command per line, as 006_DalleNix's vmConnectoriPico sends:
+' Control port (9999 by default, 0 = none): one CRLF command per line, as DalleNix's vmConnectoriPico sends:
 '   getdate                 -> "ab" + reader id + "02 " + "MMM dd HH:mm:ss UTC yyyy" (the reader clock)
 '   setdate.YYMMDDhh:mm:ss  -> sets the reader clock, answers with the new date as getdate does
 '   clear_history           -> empties the stored lines, answers "history_cleared"

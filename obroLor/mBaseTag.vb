@@ -1,6 +1,6 @@
 Imports System.Windows
 
-' The one tag class of the suite: built into 006_DalleNix (DalleNix.vbproj links this file) as
+' The one tag class of the suite: built into DalleNix (DalleNix.vbproj links this file) as
 ' DalleNix.Common.mBaseTag, which obroLor uses through its DalleNix.Common import.
 Namespace Common
 ''' <summary>
