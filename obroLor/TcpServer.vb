@@ -123,48 +123,48 @@ Public Class TcpServer
     ''' </summary>
     Private Sub threadProcSendData()
         Do
-        While Me.Workload.Count > 0 And Me.MyConnections.Count > 0
-            Dim work As String = ""
-            Dim DeleteIndex As Integer = -1
-            If Me.Workload.TryTake(work) = True Then
-                Dim DataToSend As Byte() = System.Text.Encoding.UTF8.GetBytes(work)
-                For i = 0 To MyConnections.Count - 1
-                    Try
-                        Me.MyConnections(i).Socket.Send(DataToSend, SocketFlags.None)
-                    Catch ex As SocketException
-                        ' Only the last failing index from this pass is kept. Other failed
-                        ' connections stay in the list until a later message.
-                        DeleteIndex = i
-                    Catch ex As Exception
-                        RaiseEvent ErrorDetected("threadProcSendData: General Exception:", ex.Message)
-                    End Try
-                Next
-                If DeleteIndex > -1 Then
-                    Dim removedIP As String = ""
-                    SyncLock MyConnections
+            While Me.Workload.Count > 0 And Me.MyConnections.Count > 0
+                Dim work As String = ""
+                Dim DeleteIndex As Integer = -1
+                If Me.Workload.TryTake(work) = True Then
+                    Dim DataToSend As Byte() = System.Text.Encoding.UTF8.GetBytes(work)
+                    For i = 0 To MyConnections.Count - 1
                         Try
-                            removedIP = Me.MyConnections(DeleteIndex).RemoteIP
+                            Me.MyConnections(i).Socket.Send(DataToSend, SocketFlags.None)
+                        Catch ex As SocketException
+                            ' Only the last failing index from this pass is kept. Other failed
+                            ' connections stay in the list until a later message.
+                            DeleteIndex = i
                         Catch ex As Exception
+                            RaiseEvent ErrorDetected("threadProcSendData: General Exception:", ex.Message)
                         End Try
-                        Try
-                            Me.MyConnections(DeleteIndex).Socket.Close()
-                            Me.MyConnections.RemoveAt(DeleteIndex)
-                            ' Moves on to the next message. The Finally block still raises
-                            ' ClientDisconnected first.
-                            Continue While
-                        Catch ex As Exception
-                            RaiseEvent ErrorDetected("threadProcSendData: Unable to remove connection from list:", ex.Message)
-                        Finally
-                            RaiseEvent ClientDisconnected(removedIP)
-                        End Try
-                    End SyncLock
+                    Next
+                    If DeleteIndex > -1 Then
+                        Dim removedIP As String = ""
+                        SyncLock MyConnections
+                            Try
+                                removedIP = Me.MyConnections(DeleteIndex).RemoteIP
+                            Catch ex As Exception
+                            End Try
+                            Try
+                                Me.MyConnections(DeleteIndex).Socket.Close()
+                                Me.MyConnections.RemoveAt(DeleteIndex)
+                                ' Moves on to the next message. The Finally block still raises
+                                ' ClientDisconnected first.
+                                Continue While
+                            Catch ex As Exception
+                                RaiseEvent ErrorDetected("threadProcSendData: Unable to remove connection from list:", ex.Message)
+                            Finally
+                                RaiseEvent ClientDisconnected(removedIP)
+                            End Try
+                        End SyncLock
+                    End If
+
+                Else
+                    Threading.Thread.Sleep(20)
                 End If
 
-            Else
-                Threading.Thread.Sleep(20)
-            End If
-
-        End While
+            End While
             SyncLock sendLock
                 If Me.Workload.Count = 0 OrElse Me.MyConnections.Count = 0 Then
                     threadSendData = Nothing
@@ -193,29 +193,29 @@ Public Class TcpServer
                 ' A worker is started only when none is running, because a finished thread cannot
                 ' be restarted.
                 SyncLock sendLock
-                If threadSendData IsNot Nothing Then
-                    If threadSendData.IsAlive = False Then
-                        Try
-                            threadSendData = Nothing
-                        Catch ex As Exception
-                            RaiseEvent ErrorDetected("SendDataToAll: Unable to dispose of worker thread:", ex.Message)
-                        End Try
+                    If threadSendData IsNot Nothing Then
+                        If threadSendData.IsAlive = False Then
+                            Try
+                                threadSendData = Nothing
+                            Catch ex As Exception
+                                RaiseEvent ErrorDetected("SendDataToAll: Unable to dispose of worker thread:", ex.Message)
+                            End Try
+                            Try
+                                threadSendData = New Threading.Thread(AddressOf threadProcSendData)
+                                threadSendData.Start()
+                            Catch ex As Exception
+                                RaiseEvent ErrorDetected("SendDataToAll: Cannot start workthread:", ex.Message)
+                            End Try
+                        End If
+                    Else
                         Try
                             threadSendData = New Threading.Thread(AddressOf threadProcSendData)
                             threadSendData.Start()
                         Catch ex As Exception
                             RaiseEvent ErrorDetected("SendDataToAll: Cannot start workthread:", ex.Message)
                         End Try
-                    End If
-                Else
-                    Try
-                        threadSendData = New Threading.Thread(AddressOf threadProcSendData)
-                        threadSendData.Start()
-                    Catch ex As Exception
-                        RaiseEvent ErrorDetected("SendDataToAll: Cannot start workthread:", ex.Message)
-                    End Try
 
-                End If
+                    End If
                 End SyncLock
 
             Else

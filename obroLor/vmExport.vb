@@ -526,12 +526,12 @@ Partial Public Class vmExport
 
 				' Encoding.UTF8 writes a byte order mark at the start of the file.
 				Using sr As New System.IO.StreamWriter(sFile, False, System.Text.Encoding.UTF8)
-				' WriteLine adds one more line break after the last row, which already ends with
-				' vbCrLf.
-				sr.WriteLine(sSave)
+					' WriteLine adds one more line break after the last row, which already ends with
+					' vbCrLf.
+					sr.WriteLine(sSave)
 
-				sr.Flush()
-				sr.Close()
+					sr.Flush()
+					sr.Close()
 				End Using
 			Catch ex As Exception
 				MsgBox("Unable to save file to disk" & vbCrLf & ex.Message)

@@ -893,70 +893,70 @@ Partial Public Class vmMainWindow
                 Try
                     If Not File.Exists(FilterFile) Then
                         Using writer As StreamWriter = New StreamWriter(FilterFile, False, Encoding.UTF8)
-                        ' A place column is added only when sorting on result; in other orders a
-                        ' running count would not be a place.
-                        If SortOrder = enumSortOrderType.OnResult Then
-                            sExport = "Pl;" & GetResource("prmptQuickExport")
-                        Else
-                            sExport = GetResource("prmptQuickExport")
-                        End If
-                        If Settings.ExpandedQuickExport Then
+                            ' A place column is added only when sorting on result; in other orders a
+                            ' running count would not be a place.
+                            If SortOrder = enumSortOrderType.OnResult Then
+                                sExport = "Pl;" & GetResource("prmptQuickExport")
+                            Else
+                                sExport = GetResource("prmptQuickExport")
+                            End If
+                            If Settings.ExpandedQuickExport Then
+                                Try
+                                    For Each Extra As mKeyPair In MyContestants(0).ExtraData
+                                        sExport = sExport & ";" & Extra.KeyName
+                                        ExtraFields = ExtraFields + 1
+                                    Next
+                                Catch ex As Exception
+
+                                End Try
+
+                            End If
+
                             Try
-                                For Each Extra As mKeyPair In MyContestants(0).ExtraData
-                                    sExport = sExport & ";" & Extra.KeyName
-                                    ExtraFields = ExtraFields + 1
+                                For Each checkpoint As mCheckpointTimeObject In MyContestants(0).CheckPoints
+                                    sExport = sExport & ";" & checkpoint.CheckpointName
                                 Next
                             Catch ex As Exception
 
                             End Try
 
-                        End If
-
-                        Try
-                            For Each checkpoint As mCheckpointTimeObject In MyContestants(0).CheckPoints
-                                sExport = sExport & ";" & checkpoint.CheckpointName
+                            writer.WriteLine(sExport)
+                            sExport = ""
+                            writer.Flush()
+                            DebugData("Starting on contestant at " & (Now - MyNow).ToString & ".", True)
+                            Count = 1
+                            Dim ProgressCount As Integer = 1000
+                            Dim TopNCount As Integer = 15
+                            For Each Contestant As mContestantObject In MyContestants
+                                SyncLock Contestant
+                                    If SortOrder = enumSortOrderType.OnResult Then
+                                        sExport = CStr(Count) & ";" & Contestant.ToQuickExportString(ExtraFields)
+                                    Else
+                                        sExport = Contestant.ToQuickExportString(ExtraFields)
+                                    End If
+                                    Count = Count + 1
+                                    writer.WriteLine(sExport)
+                                    sExport = ""
+                                    ProgressCount = ProgressCount - 1
+                                    If ProgressCount <= 0 Then
+                                        Dim GUI As New Action(Sub() ExportCount = Count)
+                                        MyForm.Dispatcher.Invoke(GUI, DispatcherPriority.Normal)
+                                        ProgressCount = 1000
+                                    End If
+                                End SyncLock
+                                ' Top-N stops after 15 contestants; the countdown runs after each row
+                                ' is written.
+                                If isTopNExport Then
+                                    TopNCount = TopNCount - 1
+                                    If TopNCount <= 0 Then Exit For
+                                End If
                             Next
-                        Catch ex As Exception
+                            Dim GUI2 As New Action(Sub() ExportCount = Count)
+                            MyForm.Dispatcher.Invoke(GUI2, DispatcherPriority.Normal)
 
-                        End Try
-
-                        writer.WriteLine(sExport)
-                        sExport = ""
-                        writer.Flush()
-                        DebugData("Starting on contestant at " & (Now - MyNow).ToString & ".", True)
-                        Count = 1
-                        Dim ProgressCount As Integer = 1000
-                        Dim TopNCount As Integer = 15
-                        For Each Contestant As mContestantObject In MyContestants
-                            SyncLock Contestant
-                                If SortOrder = enumSortOrderType.OnResult Then
-                                    sExport = CStr(Count) & ";" & Contestant.ToQuickExportString(ExtraFields)
-                                Else
-                                    sExport = Contestant.ToQuickExportString(ExtraFields)
-                                End If
-                                Count = Count + 1
-                                writer.WriteLine(sExport)
-                                sExport = ""
-                                ProgressCount = ProgressCount - 1
-                                If ProgressCount <= 0 Then
-                                    Dim GUI As New Action(Sub() ExportCount = Count)
-                                    MyForm.Dispatcher.Invoke(GUI, DispatcherPriority.Normal)
-                                    ProgressCount = 1000
-                                End If
-                            End SyncLock
-                            ' Top-N stops after 15 contestants; the countdown runs after each row
-                            ' is written.
-                            If isTopNExport Then
-                                TopNCount = TopNCount - 1
-                                If TopNCount <= 0 Then Exit For
-                            End If
-                        Next
-                        Dim GUI2 As New Action(Sub() ExportCount = Count)
-                        MyForm.Dispatcher.Invoke(GUI2, DispatcherPriority.Normal)
-
-                        writer.Flush()
-                        writer.Close()
-                        DebugData("Exported " & (Count - 1).ToString & " contestants in " & (Now - MyNow).ToString & ", that is " & New TimeSpan(CInt((Now - MyNow).Ticks / (Count - 1))).ToString & " per contestant.", True)
+                            writer.Flush()
+                            writer.Close()
+                            DebugData("Exported " & (Count - 1).ToString & " contestants in " & (Now - MyNow).ToString & ", that is " & New TimeSpan(CInt((Now - MyNow).Ticks / (Count - 1))).ToString & " per contestant.", True)
                         End Using
                     End If
                 Catch ex As Exception
@@ -1000,26 +1000,26 @@ Partial Public Class vmMainWindow
                     If Not File.Exists(FilterFile & ".txt") Then
                         Dim MyEncoder As System.Text.Encoding = System.Text.Encoding.GetEncoding("ISO-8859-1")
                         Using writer As StreamWriter = New StreamWriter(FilterFile & ".txt", False, MyEncoder)
-                        Dim Count As Integer = 1
-                        For Each Contestant As mContestantObject In MyContestants
-                            SyncLock Contestant
-                                writer.WriteLine(Contestant.ToQuickExportString(0))
-                            End SyncLock
-                            Count = Count + 1
-                        Next
+                            Dim Count As Integer = 1
+                            For Each Contestant As mContestantObject In MyContestants
+                                SyncLock Contestant
+                                    writer.WriteLine(Contestant.ToQuickExportString(0))
+                                End SyncLock
+                                Count = Count + 1
+                            Next
 
-                        Dim GUI2 As New Action(Sub() ExportCount = Count)
-                        MyForm.Dispatcher.Invoke(GUI2, DispatcherPriority.Normal)
+                            Dim GUI2 As New Action(Sub() ExportCount = Count)
+                            MyForm.Dispatcher.Invoke(GUI2, DispatcherPriority.Normal)
 
-                        writer.Flush()
-                        writer.Close()
-                        ZipFile(FilterFile & ".txt", Settings.EventFolder & "\ExportUNL.zip")
-                        SendZipToUNL(Settings.EventFolder & "\ExportUNL.zip")
-                        If Count > 1 Then
-                            DebugData("Exported " & (Count - 1).ToString & " contestants in " & (Now - MyNow).ToString & ", that is " & New TimeSpan(CInt((Now - MyNow).Ticks / (Count - 1))).ToString & " per contestant.", True)
-                        Else
-                            DebugData("Nothing to export", True)
-                        End If
+                            writer.Flush()
+                            writer.Close()
+                            ZipFile(FilterFile & ".txt", Settings.EventFolder & "\ExportUNL.zip")
+                            SendZipToUNL(Settings.EventFolder & "\ExportUNL.zip")
+                            If Count > 1 Then
+                                DebugData("Exported " & (Count - 1).ToString & " contestants in " & (Now - MyNow).ToString & ", that is " & New TimeSpan(CInt((Now - MyNow).Ticks / (Count - 1))).ToString & " per contestant.", True)
+                            Else
+                                DebugData("Nothing to export", True)
+                            End If
 
                         End Using
                     End If
@@ -2126,29 +2126,29 @@ Partial Public Class vmMainWindow
     Private Sub UpdateTimeToExternalClock_DowWork(sender As Object, e As DoWorkEventArgs)
         Dim ExtClock As mClockObject = e.Argument
         Using bgwSocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        Dim Port As Integer = Convert.ToInt16(ExtClock.Port, 10)
-        Dim host As IPAddress = IPAddress.Parse(ExtClock.IPAdress)
-        Dim Destination As IPEndPoint = New IPEndPoint(host, Port)
+            Dim Port As Integer = Convert.ToInt16(ExtClock.Port, 10)
+            Dim host As IPAddress = IPAddress.Parse(ExtClock.IPAdress)
+            Dim Destination As IPEndPoint = New IPEndPoint(host, Port)
 
-        Dim ExtClockBTB As mClockBTB = TryCast(ExtClock, mClockBTB)
-        If Not ExtClockBTB Is Nothing Then
-            Try
-                bgwSocket.Connect(Destination)
-
-                Dim tmpBytes() As Byte = ExtClockBTB.TCPMessage
-                bgwSocket.Send(tmpBytes, tmpBytes.Length, SocketFlags.None)
-                If tmpBytes.Length > 4 Then
-                    bgwSocket.Send(tmpBytes, tmpBytes.Length, SocketFlags.None)
-                End If
-            Catch ex As Exception
-                Dim logError As New Action(Sub() LogIt(GetResource("errUpdateClock") & " [" & ExtClock.ClockName & "] | ", ex.Message, MessageState.NormalError))
+            Dim ExtClockBTB As mClockBTB = TryCast(ExtClock, mClockBTB)
+            If Not ExtClockBTB Is Nothing Then
                 Try
-                    MyForm.Dispatcher.Invoke(logError, DispatcherPriority.Normal)
-                Catch ex2 As Exception
+                    bgwSocket.Connect(Destination)
 
+                    Dim tmpBytes() As Byte = ExtClockBTB.TCPMessage
+                    bgwSocket.Send(tmpBytes, tmpBytes.Length, SocketFlags.None)
+                    If tmpBytes.Length > 4 Then
+                        bgwSocket.Send(tmpBytes, tmpBytes.Length, SocketFlags.None)
+                    End If
+                Catch ex As Exception
+                    Dim logError As New Action(Sub() LogIt(GetResource("errUpdateClock") & " [" & ExtClock.ClockName & "] | ", ex.Message, MessageState.NormalError))
+                    Try
+                        MyForm.Dispatcher.Invoke(logError, DispatcherPriority.Normal)
+                    Catch ex2 As Exception
+
+                    End Try
                 End Try
-            End Try
-        End If
+            End If
         End Using
     End Sub
 

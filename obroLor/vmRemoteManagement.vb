@@ -235,9 +235,9 @@ Public Class vmRemoteManagement
 
         Try
             Using pingSender As New System.Net.NetworkInformation.Ping()
-            ' The timeout is 3000 ms. Status 0 is IPStatus.Success. If Send throws, the internet
-            ' icon stays grey.
-            res2 = pingSender.Send("www.google.com", 3000)
+                ' The timeout is 3000 ms. Status 0 is IPStatus.Success. If Send throws, the internet
+                ' icon stays grey.
+                res2 = pingSender.Send("www.google.com", 3000)
             End Using
             My.Application.Dispatcher.Invoke(New System.Action(Sub()
                                                                    If (res2.Status = IPStatus.Success) Then

@@ -24,17 +24,17 @@ Public Class vmSMSGateway
         Dim csMsg As New mSMSMessage(Message, GSMNumber)
         Me.MyWorkLoad.TryAdd(csMsg)
         SyncLock MyWorkLock
-        If MyWorkThread Is Nothing Then
-            MyWorkThread = New Threading.Thread(AddressOf threadSendSMS)
-            MyWorkThread.Start()
-        Else
-            ' A finished thread cannot be restarted, so a fresh one is created.
-            If MyWorkThread.IsAlive = False Then
-                MyWorkThread = Nothing
+            If MyWorkThread Is Nothing Then
                 MyWorkThread = New Threading.Thread(AddressOf threadSendSMS)
                 MyWorkThread.Start()
+            Else
+                ' A finished thread cannot be restarted, so a fresh one is created.
+                If MyWorkThread.IsAlive = False Then
+                    MyWorkThread = Nothing
+                    MyWorkThread = New Threading.Thread(AddressOf threadSendSMS)
+                    MyWorkThread.Start()
+                End If
             End If
-        End If
         End SyncLock
 
     End Sub
