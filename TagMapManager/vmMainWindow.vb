@@ -454,11 +454,11 @@ Partial Class vmMainWindow
         ' left as it was.
         If Not System.IO.File.Exists(FileName) Then
             Try
-                Dim sw As System.IO.StreamWriter
-                sw = New System.IO.StreamWriter(FileName, Append)
-                sw.WriteLine(sLine)
-                sw.Flush()
-                sw.Close()
+                Using sw As System.IO.StreamWriter = New System.IO.StreamWriter(FileName, Append)
+                    sw.WriteLine(sLine)
+                    sw.Flush()
+                    sw.Close()
+                End Using
             Catch ex As Exception
             End Try
         End If

@@ -769,10 +769,11 @@ Partial Public Class mNewiPicoBase
         Else
             If Directory.Exists(LogPath) Then
                 Try
-                    Dim SWBadTagReads = New StreamWriter(LogPath & "\" & "BadTagReads" & ".txt", True)
-                    SWBadTagReads.WriteLine(Tag)
-                    SWBadTagReads.Flush()
-                    SWBadTagReads.Close()
+                    Using SWBadTagReads = New StreamWriter(LogPath & "\" & "BadTagReads" & ".txt", True)
+                        SWBadTagReads.WriteLine(Tag)
+                        SWBadTagReads.Flush()
+                        SWBadTagReads.Close()
+                    End Using
                 Catch exp As Exception
                     LogIt("SaveTagToFile : Unable to save tag to BadTagReads.txt" & vbCrLf & exp.Message)
                 End Try

@@ -805,10 +805,11 @@ Public Class vmContestants
         ' stays unchanged.
         Try
             If Not System.IO.File.Exists(LoadFilename) Then
-                Dim _File As New System.IO.StreamWriter(LoadFilename, False, Encoding.UTF8)
-                _File.Write(FileData)
-                _File.Flush()
-                _File.Close()
+                Using _File As New System.IO.StreamWriter(LoadFilename, False, Encoding.UTF8)
+                    _File.Write(FileData)
+                    _File.Flush()
+                    _File.Close()
+                End Using
             End If
         Catch ex As Exception
 

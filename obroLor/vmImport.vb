@@ -687,10 +687,11 @@ Partial Public Class vmImport
             csSR.Close()
             If sTagLines <> "" Then
                 ' Opened in append mode, so importing the same file twice writes its lines twice.
-                Dim Sw As New StreamWriter(MyDF.Settings.EventFolder & "\Tags.txt", True)
-                Sw.Write(sTagLines)
-                Sw.Flush()
-                Sw.Close()
+                Using Sw As New StreamWriter(MyDF.Settings.EventFolder & "\Tags.txt", True)
+                    Sw.Write(sTagLines)
+                    Sw.Flush()
+                    Sw.Close()
+                End Using
 
             End If
 

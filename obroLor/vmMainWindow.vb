@@ -677,10 +677,11 @@ Partial Public Class vmMainWindow
         End Try
 
         If Not File.Exists(FilterFile) Then
-            Dim writer As StreamWriter = New StreamWriter(FilterFile, False, Encoding.UTF8)
-            writer.WriteLine(sExport)
-            writer.Flush()
-            writer.Close()
+            Using writer As StreamWriter = New StreamWriter(FilterFile, False, Encoding.UTF8)
+                writer.WriteLine(sExport)
+                writer.Flush()
+                writer.Close()
+            End Using
             DebugData("Exported to [" & FilterFile & "].", True)
         End If
     End Sub
@@ -693,10 +694,11 @@ Partial Public Class vmMainWindow
         Dim FilterFile As String = Settings.EventFolder & "\Results\" & sCat & ".csv"
 
         Try
-            Dim writer As StreamWriter = New StreamWriter(FilterFile, True, Encoding.UTF8)
-            writer.WriteLine(sLine)
-            writer.Flush()
-            writer.Close()
+            Using writer As StreamWriter = New StreamWriter(FilterFile, True, Encoding.UTF8)
+                writer.WriteLine(sLine)
+                writer.Flush()
+                writer.Close()
+            End Using
         Catch ex As Exception
 
         End Try
@@ -715,10 +717,11 @@ Partial Public Class vmMainWindow
 
         Try
             If Not File.Exists(ResultFolder & "\" & sFile & ".csv") Then
-                Dim writer As StreamWriter = New StreamWriter(ResultFolder & "\" & sFile & ".csv", False, Encoding.UTF8)
-                writer.WriteLine(sHeader)
-                writer.Flush()
-                writer.Close()
+                Using writer As StreamWriter = New StreamWriter(ResultFolder & "\" & sFile & ".csv", False, Encoding.UTF8)
+                    writer.WriteLine(sHeader)
+                    writer.Flush()
+                    writer.Close()
+                End Using
             End If
         Catch ex As Exception
 
@@ -845,10 +848,11 @@ Partial Public Class vmMainWindow
                 End Try
 
                 If Not File.Exists(FilterFile) Then
-                    Dim writer As StreamWriter = New StreamWriter(FilterFile, False, Encoding.UTF8)
-                    writer.WriteLine(sHead)
-                    writer.Flush()
-                    writer.Close()
+                    Using writer As StreamWriter = New StreamWriter(FilterFile, False, Encoding.UTF8)
+                        writer.WriteLine(sHead)
+                        writer.Flush()
+                        writer.Close()
+                    End Using
                 End If
             Else
                 DebugData("Nothing to export.", True)
@@ -1494,10 +1498,11 @@ Partial Public Class vmMainWindow
     Public Sub SaveTagToFile(ByVal Tag As String)
         If Directory.Exists(Settings.EventFolder) Then
             Try
-                Dim sr As New StreamWriter(Settings.EventFolder & "\Tags.txt", True)
-                sr.Write(Tag & vbCrLf)
-                sr.Flush()
-                sr.Close()
+                Using sr As New StreamWriter(Settings.EventFolder & "\Tags.txt", True)
+                    sr.Write(Tag & vbCrLf)
+                    sr.Flush()
+                    sr.Close()
+                End Using
             Catch ex As Exception
                 DebugData("SaveTagToFile:SaveError:" & vbCrLf & ex.Message, True)
             End Try

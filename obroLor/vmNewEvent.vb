@@ -360,13 +360,14 @@ Partial Public Class vmNewEvent
                 Next
                 ' An existing Contestants.txt is left untouched.
                 If Not File.Exists(FolderName + "\Contestants.txt") Then
-                    Dim sr As New System.IO.StreamWriter(FolderName + "\Contestants.txt", False, System.Text.Encoding.UTF8)
-                    ' Write to the file.
-                    sr.WriteLine(Participants)
-                    ' Flush the stream.
-                    sr.Flush()
-                    ' Close the writer.
-                    sr.Close()
+                    Using sr As New System.IO.StreamWriter(FolderName + "\Contestants.txt", False, System.Text.Encoding.UTF8)
+                        ' Write to the file.
+                        sr.WriteLine(Participants)
+                        ' Flush the stream.
+                        sr.Flush()
+                        ' Close the writer.
+                        sr.Close()
+                    End Using
                 End If
                 ' The caller can read this flag after the form closes to tell whether the event
                 ' was created.

@@ -940,10 +940,11 @@ Public Class vmConnectoriPico
                 Try
                     ' The log file is opened for appending on every call. If LogPath does not
                     ' exist, nothing is written and no error is logged.
-                    Dim sw As New IO.StreamWriter(LogPath & "\" & LogFileName, True)
-                    sw.Write(Tag & vbCrLf)
-                    sw.Flush()
-                    sw.Close()
+                    Using sw As New IO.StreamWriter(LogPath & "\" & LogFileName, True)
+                        sw.Write(Tag & vbCrLf)
+                        sw.Flush()
+                        sw.Close()
+                    End Using
                 Catch ex As Exception
                     LogIt("SaveTagToFile:SaveError:" & vbCrLf & ex.Message)
                 End Try
@@ -955,10 +956,11 @@ Public Class vmConnectoriPico
         '  Logging False Tagcodes to analyze Errors
         If IO.Directory.Exists(LogPath) Then
             Try
-                Dim sw As New IO.StreamWriter(LogPath & "\StartTimes.txt", True)
-                sw.Write(Tag & vbCrLf)
-                sw.Flush()
-                sw.Close()
+                Using sw As New IO.StreamWriter(LogPath & "\StartTimes.txt", True)
+                    sw.Write(Tag & vbCrLf)
+                    sw.Flush()
+                    sw.Close()
+                End Using
             Catch ex As Exception
                 LogIt("LogStartError:SaveError:" & vbCrLf & ex.Message)
             End Try

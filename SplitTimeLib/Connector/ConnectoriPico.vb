@@ -23,10 +23,11 @@ Public Class ConnectoriPico
     Private Sub LogIt(StrLog As String)
         If DebugOn Then
             Try
-                Dim FileW As StreamWriter = New StreamWriter(DebugLogFile, True)
-                FileW.WriteLine(StrLog)
-                FileW.Flush()
-                FileW.Close()
+                Using FileW As StreamWriter = New StreamWriter(DebugLogFile, True)
+                    FileW.WriteLine(StrLog)
+                    FileW.Flush()
+                    FileW.Close()
+                End Using
             Catch ex As Exception
 
             End Try

@@ -372,10 +372,11 @@ Namespace GALMEREXServer
             Try
 
 
-                Dim LogWriter = New IO.StreamWriter(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\GALMEREXServer\GALMEREXLog.txt", True)
-                LogWriter.WriteLine(strMessage)
-                LogWriter.Flush()
-                LogWriter.Close()
+                Using LogWriter = New IO.StreamWriter(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\GALMEREXServer\GALMEREXLog.txt", True)
+                    LogWriter.WriteLine(strMessage)
+                    LogWriter.Flush()
+                    LogWriter.Close()
+                End Using
             Catch e As Exception
                 LogError("Error saving logfile." & vbCrLf & e.Message)
             End Try
