@@ -71,8 +71,9 @@ Partial Public Class mNewiPicoRemoteCloud
     Public Sub UpdateConfig()
         If isServerUp And Not MyParent.Settings.XMLSelectedEvent Is Nothing Then
 
+            Dim DPS As MyDPSWebserviceClient = Nothing
             Try
-                Dim DPS As New MyDPSWebserviceClient
+                DPS = New MyDPSWebserviceClient
                 Dim bList As New List(Of RemoteStationStateObject)
                 bList = DPS.RemoteServices_GetRemoteStationState(MyParent.Settings.XMLKeyToken).ToList
                 For Each remoteStation In bList
@@ -158,9 +159,11 @@ Partial Public Class mNewiPicoRemoteCloud
 
                     End If
                 Next
+                If DPS.State = ServiceModel.CommunicationState.Opened Then DPS.Close() Else DPS.Abort()
 
 
             Catch ex As Exception
+                If DPS IsNot Nothing Then DPS.Abort()
                 ' The first exception ends the whole update, so stations later in the list are
                 ' left unchanged until the next run.
                 MyParent.DebugData("Error opening connection to DPS webservice:" & vbNewLine & ex.Message, True)
@@ -242,14 +245,16 @@ Partial Public Class mNewiPicoRemoteCloud
     Private Sub CheckServer()
         'Check own webservice
         Dim bSuccess As Boolean = False
+        Dim DPS As MyDPSWebserviceClient = Nothing
         Try
-            Dim DPS As New MyDPSWebserviceClient
+            DPS = New MyDPSWebserviceClient
             ' The server counts as up only if the reply is exactly "Pong". Any exception,
             ' including a failed client construction, marks it down.
             If DPS.Ping = "Pong" Then bSuccess = True
             DPS.Close()
         Catch ex As Exception
             bSuccess = False
+            If DPS IsNot Nothing Then DPS.Abort()
         End Try
         SetServerStat(bSuccess)
 

@@ -2577,7 +2577,9 @@ Partial Public Class mSettings
                     ' The new station set is pushed to the cloud reader only when the service
                     ' returned at least one station.
                     If XMLStations.Count > 0 Then CheckXMLStations()
+                    If Dps.State = ServiceModel.CommunicationState.Opened Then Dps.Close() Else Dps.Abort()
                 Catch ex As Exception
+                    Dps.Abort()
 
                     MsgBox("Unable to read station data from webservice:" & vbNewLine & ex.Message)
                 End Try
@@ -3548,6 +3550,7 @@ Partial Public Class mSettings
         Try
             Dns.Close()
         Catch ex As Exception
+            Dns.Abort()
 
         End Try
 

@@ -428,8 +428,9 @@ Partial Public Class vmDataServer
 
     Private Sub SendXML(cs As mContestantObject)
         Dim bDidCommit As Boolean = False
+        Dim MyDPSClient As wsDPS.MyDPSWebserviceClient = Nothing
         Try
-            Dim MyDPSClient As New wsDPS.MyDPSWebserviceClient
+            MyDPSClient = New wsDPS.MyDPSWebserviceClient
             Dim CurrentLapName As String = cs.LastLapName
             'Do we need to convert to Cumulative Lap time?
             Dim LapTimeTypeOfCurrentLap As LapTypes = LapTypes.Cumulative
@@ -445,6 +446,7 @@ Partial Public Class vmDataServer
             bDidCommit = True
             MyDPSClient.Close()
         Catch ex As Exception
+            If MyDPSClient IsNot Nothing Then MyDPSClient.Abort()
             MyData.DebugData("SendXML:Unable to update contestant (re-queue-ed): " & vbCrLf & ex.Message, True)
         End Try
 
@@ -459,6 +461,7 @@ Partial Public Class vmDataServer
         Dim DPSList As New List(Of wsDPS.ContestantObject)
         Dim LapTimeTypeOfCurrentLap As LapTypes = LapTypes.Cumulative
         Dim ILastIndexDist As Integer = -1
+        Dim MyDPSClient As wsDPS.MyDPSWebserviceClient = Nothing
         Try
 
             For Each cs In csList
@@ -476,13 +479,14 @@ Partial Public Class vmDataServer
 
                 DPSList.Add(cs.ToDPSObject(LapTimeTypeOfCurrentLap, FullnameTypes.LastnameCommaFirstname))
             Next
-            Dim MyDPSClient As New wsDPS.MyDPSWebserviceClient
+            MyDPSClient = New wsDPS.MyDPSWebserviceClient
             MyDPSClient.UpdateContestants(MyData.Settings.XMLKeyToken, MyData.Settings.XMLSelectedEventID, DPSList.ToArray)
             AddToXMLCounter(csList.Count)
             bDidCommit = True
 
             MyDPSClient.Close()
         Catch ex As Exception
+            If MyDPSClient IsNot Nothing Then MyDPSClient.Abort()
             MyData.DebugData("SendXML(List):Unable to update contestants (re-queue-ed): " & vbCrLf & "Listsize: " & CType(DPSList.Count, String) & vbCrLf & vbCrLf & ex.Message, True)
         End Try
 
@@ -513,11 +517,13 @@ Partial Public Class vmDataServer
         If Not Trim(sTextToSend) = "" Then
             If MyData.Settings.WSEnable Then
                 If Not FLAG_ISLOADING Then
+                    Dim MyDPSClient As wsDPS.MyDPSWebserviceClient = Nothing
                     Try
-                        Dim MyDPSClient As New wsDPS.MyDPSWebserviceClient
+                        MyDPSClient = New wsDPS.MyDPSWebserviceClient
                         MyDPSClient.SendLiveViewMessage(MyData.Settings.Validator.Webkey, MyData.Settings.EventWebID, sTextToSend)
                         MyDPSClient.Close()
                     Catch ex As Exception
+                        If MyDPSClient IsNot Nothing Then MyDPSClient.Abort()
                         MsgBox("SendTextToWCFLiveView:Error:" & vbCrLf & ex.Message)
                     End Try
                 End If
@@ -547,8 +553,9 @@ Partial Public Class vmDataServer
         If bSendFinalOrLap Then
 
             Dim iMyRaceDBiD As Integer
+            Dim MyDPSClient As wsDPS.MyDPSWebserviceClient = Nothing
             Try
-                Dim MyDPSClient As New wsDPS.MyDPSWebserviceClient
+                MyDPSClient = New wsDPS.MyDPSWebserviceClient
                 iMyRaceDBiD = MyData.Settings.RaceDBiD
                 ' A RaceDBiD of zero or less means it is not known yet. It is then resolved from
                 ' EventWebID and written back to the settings on the UI thread.
@@ -565,6 +572,7 @@ Partial Public Class vmDataServer
                 MyDPSClient.UpdateContestant(MyData.Settings.Validator.Webkey, iMyRaceDBiD, cs.ToDPSObject(LapTypes.Cumulative, FullnameTypes.FirstnameThenLastname))
                 MyDPSClient.Close()
             Catch ex As Exception
+                If MyDPSClient IsNot Nothing Then MyDPSClient.Abort()
                 MsgBox("SendToWCF:Error:" & vbCrLf & ex.Message)
             End Try
         End If
@@ -720,9 +728,10 @@ Partial Public Class vmDataServer
         Dim iRacedBID As Integer
         Dim iNoWebLics As Integer
         If MyData.InternetUp Then
+            Dim MyDPSClient As wsDPS.MyDPSWebserviceClient = Nothing
             Try
 
-                Dim MyDPSClient As New wsDPS.MyDPSWebserviceClient
+                MyDPSClient = New wsDPS.MyDPSWebserviceClient
                 sPong = MyDPSClient.Ping
                 ' The event ID and licence count are fetched only after a "Pong" reply and while
                 ' RaceDBiD is still unknown.
@@ -750,6 +759,7 @@ Partial Public Class vmDataServer
 
 
             Catch ex As Exception
+                If MyDPSClient IsNot Nothing Then MyDPSClient.Abort()
 
             End Try
         End If

@@ -2723,11 +2723,13 @@ Partial Public Class vmMainWindow
                 mEvent.RaceInfo = ListData.ToArray
                 mEvent.CurrentClockTime = Distances.SelectedRunningTimeDate.ToUniversalTime.Ticks
 
+                Dim CloudWebservice As MyDPSWebserviceClient = Nothing
                 Try
-                    Dim CloudWebservice As New MyDPSWebserviceClient
+                    CloudWebservice = New MyDPSWebserviceClient
                     Await CloudWebservice.UpdateRaceProgressionAsync(Settings.XMLKeyToken, Settings.XMLSelectedEventID, mEvent)
                     CloudWebservice.Close()
                 Catch ex As Exception
+                    If CloudWebservice IsNot Nothing Then CloudWebservice.Abort()
 
                 End Try
             End If
