@@ -13,7 +13,6 @@ Partial Public Class mNewiPicoElite
     Dim ClientControl As System.Net.Sockets.TcpClient
     Private SendTime As Date
     Private SyncMessage As String = ""
-    Dim myWriteBuffer(1024) As [Byte]
 
     Private _TimeSyncOk As Boolean = False
 
@@ -501,11 +500,11 @@ Partial Public Class mNewiPicoElite
         CheckPoint = cs.CheckPoint
         ReaderType = cs.ReaderType
         TagCount = 0
-        If cElite IsNot Nothing Then LogFileName = cElite.LogFileName
-        If cElite IsNot Nothing Then LogPath = cElite.LogPath
         Log = ""
         ' ReaderMode is copied only from another Elite. Its setter resets Port, so Port follows.
         If cElite IsNot Nothing Then
+            LogFileName = cElite.LogFileName
+            LogPath = cElite.LogPath
             ReaderMode = cElite.ReaderMode
         End If
         Port = cs.Port

@@ -32,7 +32,6 @@ Partial Public Class mNewiPicoOctal
     Private bDisconnectClientState As Boolean = False
     Private SendTime As DateTime
     Private SyncMessage As String = ""
-    Private myWriteBuffer(BYTES_TO_READ) As Byte
 
 #Region "Properties"
 

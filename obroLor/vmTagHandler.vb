@@ -722,11 +722,6 @@ Public Class vmTagHandler
                 End If
             Loop Until strLine Is Nothing
             sr.Close()
-            If isManualFile Then
-                For Each tag As mBaseTag In LoadedTags
-                    tag.IsManualTag = True
-                Next
-            End If
             Try
                 MyData.MyForm.Dispatcher.Invoke(Sub()
                                                     If LoadedTags.Count > 0 Then iNoTagsRead += 1
