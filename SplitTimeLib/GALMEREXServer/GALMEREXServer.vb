@@ -378,7 +378,7 @@ Namespace GALMEREXServer
                     LogWriter.Close()
                 End Using
             Catch e As Exception
-                LogError("Error saving logfile." & vbCrLf & e.Message)
+                RaiseEvent ErrorDetected("Error saving logfile." & vbCrLf & e.Message)
             End Try
         End Sub
 
