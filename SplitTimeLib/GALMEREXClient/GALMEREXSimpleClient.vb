@@ -29,11 +29,15 @@ Namespace GALMEREXClient
         ''' the next chunk.
         ''' </summary>
         Private RestBuffer As String = ""
+        ''' <summary>
+        ''' Keeps the bytes of a multi-byte character split across two reads for the next read.
+        ''' </summary>
+        Private myDecoder As Decoder = Encoding.UTF8.GetDecoder()
 
 
         ''' <summary>
-        ''' Server ticks minus local ticks, set by a TIMESYNC reply and added to every running-time
-        ''' start.
+        ''' Server ticks minus local ticks, set by a TIMESYNC reply and taken off every running-time
+        ''' start sent in server ticks.
         ''' </summary>
         Private _TimeDiff As Int64 = 0
 
@@ -321,15 +325,15 @@ Namespace GALMEREXClient
                             Try
                                 DistName = b(0)
 
+                                ' The start is raised in local ticks: server ticks less TimeDiff.
+                                ' For example, a start of 1000 with TimeDiff 200 gives 800. Without
+                                ' ticks the start is the local now.
                                 If IsNumeric(b(1)) Then
-                                    Startt = CLng(b(1))
+                                    Startt = CLng(b(1)) - TimeDiff
                                 Else
                                     Startt = Now().Ticks
                                 End If
 
-                                ' TimeDiff is added in both branches. For example, a start of 1000
-                                ' with TimeDiff -200 gives 800.
-                                Startt = Startt + TimeDiff
                                 RaiseEvent RunningTimeOn(DistName, Startt)
                             Catch ex As Exception
 
@@ -385,12 +389,12 @@ Namespace GALMEREXClient
 
             Dim strSingleMsg As String = ""
 
-            ' Cleared before the marker check, so a chunk holding neither marker is discarded
-            ' together with any carried-over text.
+            ' Cleared before the marker check; the check looks at the joined text, so carried-over
+            ' text is discarded only when neither it nor the new chunk holds a marker.
             RestBuffer = ""
 
-            If InStr(strData, CommandFooter, CompareMethod.Text) <> 0 _
-                Or InStr(strData, CommandHeader, CompareMethod.Text) <> 0 Then
+            If InStr(tmpBuffer, CommandFooter, CompareMethod.Text) <> 0 _
+                Or InStr(tmpBuffer, CommandHeader, CompareMethod.Text) <> 0 Then
 
                 Try
                     ' Drops text before the first header. With no header, InStr gives 0, Mid
@@ -438,17 +442,21 @@ Namespace GALMEREXClient
 
             Dim rc As Integer
             Try
-                ' If EndRead throws, rc stays 0. A count of 0 means the stream is closed: the
-                ' client disconnects and the read is not re-armed.
+                ' If EndRead throws, rc stays 0; a stream error such as a reset is kept in
+                ' ErrorMessage. A count of 0 means the stream is closed: the client disconnects
+                ' and the read is not re-armed.
                 rc = client.GetStream().EndRead(ar)
+            Catch ex As System.IO.IOException
+                ErrorMessage = ex.Message
             Catch ex As Exception
 
             End Try
 
             If rc > 0 Then
-                ' Each chunk is decoded on its own, so a multi-byte character split across two
-                ' reads decodes to replacement characters.
-                Dim strReceived As String = Encoding.UTF8.GetString(myreadBuffer, 0, rc)
+                ' The decoder holds back a multi-byte character split across two reads until
+                ' its last byte arrives.
+                Dim chars(myDecoder.GetCharCount(myreadBuffer, 0, rc)) As Char
+                Dim strReceived As String = New String(chars, 0, myDecoder.GetChars(myreadBuffer, 0, rc, chars, 0))
                 ' Raised with the raw chunk before framing, so it may hold partial or several
                 ' frames.
                 RaiseEvent DebugInfo(strReceived)
