@@ -43,6 +43,11 @@ Public Class GALMEREXClient
     ''' Trailing text after the last complete frame. It is prefixed to the next received chunk.
     ''' </summary>
     Private RestBuffer As String = ""
+    ''' <summary>
+    ''' Decodes the reads as one UTF-8 stream, so a character whose bytes straddle two reads is
+    ''' kept whole.
+    ''' </summary>
+    Private ReadDecoder As Decoder = Encoding.UTF8.GetDecoder()
 
 
     Public Event ConnectionStateChanged(ByVal NewState As ConnectionState)
@@ -879,7 +884,7 @@ Public Class GALMEREXClient
         Dim strTemp As String = RestBuffer & strData
         Dim strPayLoad As String = ""
         RestBuffer = ""
-        If (InStr(strData, CommandFooter, CompareMethod.Text) <> 0) Or (InStr(strData, CommandHeader, CompareMethod.Text) <> 0) Then
+        If (InStr(strTemp, CommandFooter, CompareMethod.Text) <> 0) Or (InStr(strTemp, CommandHeader, CompareMethod.Text) <> 0) Then
 
             Try
                 ' Text before the first header is dropped. With no header, InStr returns 0 and Mid
@@ -964,7 +969,8 @@ Public Class GALMEREXClient
         End Try
 
         If numberOfByteRead > 0 Then
-            strData = Encoding.UTF8.GetString(myreadBuffer, 0, numberOfByteRead)
+            Dim chars(ReadDecoder.GetCharCount(myreadBuffer, 0, numberOfByteRead)) As Char
+            strData = New String(chars, 0, ReadDecoder.GetChars(myreadBuffer, 0, numberOfByteRead, chars, 0))
             FixBuffers(strData)
         Else
             ' Nothing read: the server closed the stream (or the read failed), so no new read.
