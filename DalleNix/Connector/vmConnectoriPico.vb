@@ -54,6 +54,10 @@ Public Class vmConnectoriPico
     Private bWriteToFirstCache As Boolean = True
     Private strBuffer1 As String = ""
     Private strBuffer2 As String = ""
+    ''' <summary>
+    ''' Lock for both caches; the cache strings themselves are reassigned on every append and drain.
+    ''' </summary>
+    Private ReadOnly CacheLock As New Object
 
     ''' <summary>
     ''' Runs 50 ms after each parse completes. Data that arrives while a parse is running does not
@@ -427,15 +431,15 @@ Public Class vmConnectoriPico
 
     ''' <summary>
     ''' Adding the CRLF makes the manual entry a complete line. The parser forwards it only if it is
-    ''' 36 or 30 characters long.
+    ''' 36 characters long, or 30 starting with "ab".
     ''' </summary>
     Public Sub AddManualTag(ByVal TAG As String)
         If bWriteToFirstCache Then
-            SyncLock strBuffer1
+            SyncLock CacheLock
                 strBuffer1 &= TAG & vbCrLf
             End SyncLock
         Else
-            SyncLock strBuffer2
+            SyncLock CacheLock
                 strBuffer2 &= TAG & vbCrLf
             End SyncLock
         End If
@@ -601,12 +605,12 @@ Public Class vmConnectoriPico
 
             Dim strReceived As String = System.Text.Encoding.UTF8.GetString(readBuffer, 0, numberOfBytesRead)
             If bWriteToFirstCache Then
-                SyncLock strBuffer1
+                SyncLock CacheLock
                     strBuffer1 &= strReceived
                 End SyncLock
 
             Else
-                SyncLock strBuffer2
+                SyncLock CacheLock
                     strBuffer2 &= strReceived
                 End SyncLock
             End If
@@ -722,8 +726,8 @@ Public Class vmConnectoriPico
     Private Function ConvertiPicoDateToDate(ByVal receivedString As String) As DateTime
         ' Fields are cut by position after the first space. The month is the next 3 letters and
         ' the day the next 2 characters. Hours, minutes and seconds are 2 characters each, with
-        ' one separator skipped between them. The year is whatever remains 7 characters after the
-        ' start of the seconds field. A non-numeric field is skipped and stays at its minimum.
+        ' one separator skipped between them. The year is the text after the last space, with or
+        ' without a time zone before it. A non-numeric field is skipped and stays at its minimum.
         receivedString = Trim(Mid(receivedString, InStr(receivedString, " ", CompareMethod.Text)))
         Dim myDate As New DateTime
         ' Builds the date by adding to 0001-01-01. Month m adds m-1 months, day d adds d-1 days,
@@ -759,7 +763,7 @@ Public Class vmConnectoriPico
             myDate = myDate.AddSeconds(DateTemp)
         End If
 
-        receivedString = Trim(Mid(receivedString, 8))
+        receivedString = Trim(Mid(receivedString, InStrRev(receivedString, " ", -1, CompareMethod.Text) + 1))
         DatePart = Trim(receivedString)
         If IsNumeric(DatePart) Then
             Dim DateTemp As Integer = CInt(DatePart) - 1
@@ -1034,9 +1038,9 @@ Public Class vmConnectoriPico
                     If Len(m) = 36 Then
                         sendList.Add(m)
                     ElseIf Len(m) = 30 Then
-                        ' Unlike bgwParse_DoWork, a 30-character line is forwarded only if it
-                        ' starts with "ab". Otherwise it goes to StartTimes.txt marked with
-                        ' "****".
+                        ' As in bgwParse_DoWork, a 30-character line is forwarded only if it
+                        ' starts with "ab". Unlike there, any other goes to StartTimes.txt marked
+                        ' with "****".
                         If Mid(m, 1, 2) = "ab" Then
                             sendList.Add(m)
                         Else
@@ -1075,9 +1079,9 @@ Public Class vmConnectoriPico
 
     ''' <summary>
     ''' Drains the cache that is no longer being written and puts the leftover partial line from the
-    ''' previous run in front of it. It then splits on CRLF and keeps only lines of exactly 36 or 30
-    ''' characters. Anything else is dropped, except the last piece, which is held back as the
-    ''' remainder.
+    ''' previous run in front of it. It then splits on CRLF and keeps only lines of exactly 36
+    ''' characters or of 30 starting with "ab". Anything else is dropped, except the last piece,
+    ''' which is held back as the remainder: a 36-character line cut after 30 characters is held.
     ''' </summary>
     Private Sub bgwParse_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
 
@@ -1085,12 +1089,12 @@ Public Class vmConnectoriPico
         isWriteToFirstCache = bWriteToFirstCache
         Dim _RestBuffer As String
         If isWriteToFirstCache Then
-            SyncLock strBuffer2
+            SyncLock CacheLock
                 _RestBuffer = strRestbuffer & strBuffer2
                 strBuffer2 = ""
             End SyncLock
         Else
-            SyncLock strBuffer1
+            SyncLock CacheLock
                 _RestBuffer = strRestbuffer & strBuffer1
                 strBuffer1 = ""
             End SyncLock
@@ -1112,7 +1116,7 @@ Public Class vmConnectoriPico
                 strRest = m
                 If m <> "" Then
                     'It's more deleving cause delevingcode is added twice!!! Zeitform: label;time;vg/aG? [qrcode]; [biocode]
-                    If Len(m) = 36 Or Len(m) = 30 Then
+                    If Len(m) = 36 Or (Len(m) = 30 And Mid(m, 1, 2) = "ab") Then
                         sendList.Add(m)
                     End If
                 End If
@@ -1131,7 +1135,7 @@ Public Class vmConnectoriPico
             End If
 
             'Falls das letzte element, des gelesenen text stückes, keine ganze Zeile entspricht...
-            If Not (Len(strRest) = 36 Or Len(strRest) = 30) Then
+            If Not (Len(strRest) = 36 Or (Len(strRest) = 30 And Mid(strRest, 1, 2) = "ab")) Then
                 If Len(strRest) = 30 And Not Mid(strRest, 1, 2) = "ab" Then
                     LogIt("Wow you are unlucky!" & vbCrLf & "--> " & strRest)
                     strRestbuffer = Trim(strRest)
