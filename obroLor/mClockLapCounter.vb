@@ -221,46 +221,52 @@ Partial Public Class mClockLapCounter
                 ' re-evaluate command CanExecute, so buttons see the busy state.
                 isWritingToDisplay = True
                 CommandManager.InvalidateRequerySuggested()
-                Dim MG As New DisplayBoardManager(Technology.Valvorix, ModelType, CommunicationProtocol.Ethernet)
-                MG.EthIPAddress = IPAdress
-                MG.EthPortNumber = port
-                MG.OpenConnection()
-                MG.WeakReset()
-                ' TAB receives the whole string in one call, unsplit.
-                If ModelType = Model.TAB Then
-                    MG.WriteString(LastRunner)
-                Else
-                    iCount = 0
-                    ' An empty history means this is the first graphic write, so the font is set
-                    ' once and the board is reset and paused 200 ms before any line goes out.
-                    If MyDisplayLines.Count = 0 Then
-                        MG.SetEmulationTextFont(Valvorix.DispBoard.Manager.GraphFont.DisplayTextFont_Font2)
-                        MG.WeakReset()
-                        Threading.Thread.Sleep(200)
+                Dim MG As DisplayBoardManager = Nothing
+                Try
+                    MG = New DisplayBoardManager(Technology.Valvorix, ModelType, CommunicationProtocol.Ethernet)
+                    MG.EthIPAddress = IPAdress
+                    MG.EthPortNumber = port
+                    MG.OpenConnection()
+                    MG.WeakReset()
+                    ' TAB receives the whole string in one call, unsplit.
+                    If ModelType = Model.TAB Then
+                        MG.WriteString(LastRunner)
+                    Else
+                        iCount = 0
+                        ' An empty history means this is the first graphic write, so the font is set
+                        ' once and the board is reset and paused 200 ms before any line goes out.
+                        If MyDisplayLines.Count = 0 Then
+                            MG.SetEmulationTextFont(Valvorix.DispBoard.Manager.GraphFont.DisplayTextFont_Font2)
+                            MG.WeakReset()
+                            Threading.Thread.Sleep(200)
+                        End If
+                        ' Both CRLF and "#" act as row breaks here.
+                        Dim aCr As String() = Replace(LastRunner, vbCrLf, "#", 1, -1, CompareMethod.Text).Split(New [Char]() {"#"c})
+
+                        ' Each segment goes in at the top and the oldest is dropped past NoLines,
+                        ' but never a row of this entry. A two-row entry "A#B" inserts A, then B,
+                        ' so B ends above A. Example: NoLines 3, history [X, Y], entry "A#B" gives
+                        ' [B, A, X]; NoLines 1 gives [B, A].
+                        For Each sLine In aCr
+                            MyDisplayLines.Insert(0, sLine)
+                            If MyDisplayLines.Count > Math.Max(NoLines, aCr.Length) Then MyDisplayLines.RemoveAt(MyDisplayLines.Count - 1)
+                        Next
+                        ' The whole history is redrawn on every update, newest at y 0, then 11, 22
+                        ' and so on.
+                        For Each sLine In MyDisplayLines
+                            Dim iLineN As UShort = iCount * 11
+                            MG.WriteString(0, iLineN, sLine)
+                            iCount += 1
+                        Next
+                        MG.DrawArea(0, 20, 128, 1)
+                        MG.DrawArea(0, 42, 128, 1)
+
                     End If
-                    ' Both CRLF and "#" act as row breaks here.
-                    Dim aCr As String() = Replace(LastRunner, vbCrLf, "#", 1, -1, CompareMethod.Text).Split(New [Char]() {"#"c})
-
-                    ' Each segment goes in at the top and the oldest is dropped past NoLines. A
-                    ' two-row entry "A#B" inserts A, then B, so B ends above A. Example: NoLines
-                    ' 3, history [X, Y], entry "A#B" gives [B, A, X].
-                    For Each sLine In aCr
-                        MyDisplayLines.Insert(0, sLine)
-                        If MyDisplayLines.Count > NoLines Then MyDisplayLines.RemoveAt(MyDisplayLines.Count - 1)
-                    Next
-                    ' The whole history is redrawn on every update, newest at y 0, then 11, 22 and
-                    ' so on.
-                    For Each sLine In MyDisplayLines
-                        Dim iLineN As UShort = iCount * 11
-                        MG.WriteString(0, iLineN, sLine)
-                        iCount += 1
-                    Next
-                    MG.DrawArea(0, 20, 128, 1)
-                    MG.DrawArea(0, 42, 128, 1)
-
-                End If
-                MG.CloseConnection()
-                MG.Dispose()
+                    MG.CloseConnection()
+                    MG.Dispose()
+                Catch ex As Exception
+                    If MG IsNot Nothing Then MG.Dispose()
+                End Try
                 isWritingToDisplay = False
                 CommandManager.InvalidateRequerySuggested()
 
