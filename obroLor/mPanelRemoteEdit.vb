@@ -262,9 +262,10 @@ Public Class mPanelRemoteEdit
             'Getting the Web Response.
             Dim response = TryCast(request.GetResponse(), System.Net.HttpWebResponse)
             'Returns TRUE if the Status code == 200
+            Dim bExists As Boolean = (response.StatusCode = System.Net.HttpStatusCode.OK)
             response.Close()
             ' Only status 200 counts as existing.
-            Return (response.StatusCode = System.Net.HttpStatusCode.OK)
+            Return bExists
         Catch
             'Any exception will returns false.
             Return False
