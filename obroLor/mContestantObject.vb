@@ -1270,7 +1270,7 @@ Partial Public Class mContestantObject
     Private Sub FixTooSlow()
         Dim Part = InputBox("Enter the number of laps this should have been:", "Split Lap", "2")
 
-        If IsNumeric(Part) Then
+        If IsNumeric(Part) AndAlso CInt(Part) > 0 Then
             Dim sLaps As Integer = CInt(Part)
             Dim iPos As Integer
             For Each Cp In CheckPoints
@@ -1601,7 +1601,8 @@ Partial Public Class mContestantObject
         If LastTime.Ticks > 0 Then
 
             If LastLapName <> "Start" Then
-                sOut = sOut & Make2(LastTime.Hours) & ":" & Make2(LastTime.Minutes) & ":" & Make2(LastTime.Seconds + 1)
+                Dim tLast As TimeSpan = LastTime.Add(New TimeSpan(0, 0, 1))
+                sOut = sOut & Make2(tLast.Hours) & ":" & Make2(tLast.Minutes) & ":" & Make2(tLast.Seconds)
             End If
         End If
 
@@ -1718,12 +1719,12 @@ Partial Public Class mContestantObject
     End Function
 
     ''' <summary>
-    ''' Tag time text is yyMMddHHmmss followed by two lowercase hex digits taken from the first two
-    ''' decimal digits of the milliseconds. Examples: 345 ms uses 34, written "22"; 7 ms is written
-    ''' "07".
+    ''' Tag time text is yyMMddHHmmss followed by two lowercase hex digits of the hundredths, as
+    ''' mBaseTag reads them. Examples: 345 ms uses 34, written "22"; 45 ms uses 4, written "04"; 7
+    ''' ms is written "00".
     ''' </summary>
     Private Function ConvertDateToTagString(MyDate As DateTime) As String
-        Dim iMsCalc As Integer = MyDate.Millisecond
+        Dim iMsCalc As Integer = MyDate.Millisecond \ 10
         If Len(CStr(MyDate.Millisecond)) > 2 Then
             iMsCalc = CInt(Mid(CStr(MyDate.Millisecond), 1, 2))
 
