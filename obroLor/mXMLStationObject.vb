@@ -576,9 +576,9 @@ Partial Public Class mXMLStationObject
         WireupCommands()
         _StationName = cs.StationName
         _StationGUID = cs.StationGUID
-        ' Here cs.LastSeen is taken directly as a duration in ticks, not as a point in time.
+        ' The same as the first Merge: LastSeen is the age since cs.LastSeen.
         ' EventID keeps its initial -1, and ReaderStates stays empty.
-        _LastSeen = New TimeSpan(cs.LastSeen)
+        _LastSeen = Now - New Date(cs.LastSeen)
         CheckIcon()
         Checkpoints = New ObservableCollection(Of mXMLCheckpointObject)
         For Each scp As wsDPS.CheckpointStateObject In cs.StationCheckpoints
