@@ -388,12 +388,13 @@ Partial Public Class vmDataServer
             Try
                 MySMTPClient = New System.Net.Mail.SmtpClient(MyData.Settings.EMailHost, MyData.Settings.EMailPort)
                 MySMTPClient.EnableSsl = False
+                ' UseDefaultCredentials = False also clears Credentials, so it is set before them.
+                MySMTPClient.UseDefaultCredentials = False
                 If MyData.Settings.EmailLoginRequired Then
                     MySMTPClient.Credentials = New System.Net.NetworkCredential(MyData.Settings.EmailUserName, MyData.Settings.EmailPassword)
                 End If
                 MySMTPClient.EnableSsl = MyData.Settings.EmailUseSSL
                 MySMTPClient.Timeout = MyData.Settings.EmailTimeout
-                MySMTPClient.UseDefaultCredentials = False
                 AddHandler MySMTPClient.SendCompleted, AddressOf evtSendEmail_Completed
                 SendMailFromQueue()
             Catch ex As Exception
@@ -450,9 +451,11 @@ Partial Public Class vmDataServer
             MyData.DebugData("SendXML:Unable to update contestant (re-queue-ed): " & vbCrLf & ex.Message, True)
         End Try
 
-        ' A clone is queued again on failure, and the running bgwQueue loop retries it.
+        ' A clone is queued again on failure, and the running bgwQueue loop retries it after
+        ' one beacon interval.
         If Not bDidCommit Then
             MessageQueue.Add(cs.Clone)
+            System.Threading.Thread.Sleep(MyBeacon.Interval)
         End If
     End Sub
 
@@ -491,7 +494,7 @@ Partial Public Class vmDataServer
         End Try
 
         ' The batch is uploaded in one call, so on any failure every contestant in it is queued
-        ' again, including those already converted.
+        ' again, including those already converted, and retried after one beacon interval.
         If Not bDidCommit Then
             Try
                 For Each cs In csList
@@ -501,6 +504,7 @@ Partial Public Class vmDataServer
             Catch ex As Exception
                 MyData.DebugData("Unable to requeue, data may not have updated to the website." & vbCrLf & vbCrLf & ex.Message, True)
             End Try
+            System.Threading.Thread.Sleep(MyBeacon.Interval)
         End If
     End Sub
 
