@@ -103,6 +103,9 @@ Public Class vmSMSGateway
                     asistProxy = Nothing
 
                 End Try
+                ' Each message's status, including a failure reply or an error, goes to the log.
+                vmDataServer.MyData.DebugData("SMS to [" & csMsg.GSMNumber & "] " & sStatus, True)
+                sStatus = ""
             Next
         End While
     End Sub
