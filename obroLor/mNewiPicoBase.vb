@@ -545,11 +545,13 @@ Partial Public Class mNewiPicoBase
                 AddTagCount(c)
 
                 c = 0
-                ' When the final piece after the last CRLF is neither 30 nor 36 chars long, it is
-                ' kept as RestBuffer and put in front of the next batch. Example: a 36-char "aa"
-                ' read, then CRLF, then "aa12" logs the full read and carries "aa12". A final
-                ' piece of exactly 30 or 36 chars was already handled as a full read above.
-                If Not (Len(tLine) = 36 Or Len(tLine) = 30) Then
+                ' When the final piece after the last CRLF is not a whole read (36 chars, or 30
+                ' chars starting "ab"), it is kept as RestBuffer and put in front of the next
+                ' batch. Example: a 36-char "aa" read, then CRLF, then "aa12" logs the full read
+                ' and carries "aa12". A 30-char piece not starting "ab" is the front of a 36-char
+                ' read; it was also written to BadTagReads.txt above, but is carried all the same.
+                ' A whole final read was already handled above.
+                If Not (Len(tLine) = 36 Or (Len(tLine) = 30 And Mid(tLine, 1, 2) = "ab")) Then
                     If Len(tLine) = 30 And Not Mid(tLine, 1, 2) = "ab" Then
 
                         LogIt("Wow you are unlucky!" & vbCrLf & "--> " & tLine)
@@ -980,7 +982,8 @@ Partial Public Class mNewiPicoBase
             dtReturn = dtReturn.AddSeconds(i)
         End If
 
-        receivedString = Trim(Mid(receivedString, 8))
+        ' The year is the text after the last space, with or without a time zone before it.
+        receivedString = Trim(Mid(receivedString, InStrRev(receivedString, " ", -1, CompareMethod.Text) + 1))
         s = Trim(receivedString)
         If IsNumeric(s) = True Then
             Dim i As Integer = CType(s, Integer) - 1
