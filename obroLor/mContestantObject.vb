@@ -1725,10 +1725,6 @@ Partial Public Class mContestantObject
     ''' </summary>
     Private Function ConvertDateToTagString(MyDate As DateTime) As String
         Dim iMsCalc As Integer = MyDate.Millisecond \ 10
-        If Len(CStr(MyDate.Millisecond)) > 2 Then
-            iMsCalc = CInt(Mid(CStr(MyDate.Millisecond), 1, 2))
-
-        End If
         Dim sMs As String = iMsCalc.ToString("X").ToLower
         If Len(sMs) < 2 Then sMs = "0" & sMs
         Return Format(MyDate, "yyMMddHHmmss") & sMs
