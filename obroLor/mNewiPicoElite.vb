@@ -205,7 +205,8 @@ Partial Public Class mNewiPicoElite
                 End Using
             End If
         Catch ex As Exception
-
+            LogIt(ex.Message)
+            Exit Sub
         End Try
 
         Try

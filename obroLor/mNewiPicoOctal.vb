@@ -413,7 +413,8 @@ Partial Public Class mNewiPicoOctal
                 End Using
             End If
         Catch ex As Exception
-
+            LogIt(ex.Message)
+            Exit Sub
         End Try
 
         Try

@@ -138,12 +138,13 @@ Public Class ConnectoriPico
                 Me.ReaderConnectionState = ReaderConnectionStates.Connecting
                 ' The TcpClient constructor connects synchronously on the caller's thread. A
                 ' refused or unreachable host lands in the Catch below, before the worker is
-                ' started.
+                ' started, and ends in ConnectionError.
                 Me.client = New TcpClient(ServerIP, ServerPort)
 
                 Me.bgwTCP.RunWorkerAsync()
             Catch ex As Exception
                 Me.TCPError = "Error Connecting:" + vbCrLf + ex.Message
+                Me.ReaderConnectionState = ReaderConnectionStates.ConnectionError
             End Try
         End If
     End Sub

@@ -30,6 +30,10 @@ Namespace SplitTimeLibTests
 
                     reader.Stop()
                     Assert.True(UiThread.WaitFor(Function() conn.ReaderConnectionState = ReaderConnectionStates.Disconnected))
+
+                    ' The stopped reader refuses the next connect.
+                    conn.Connect("127.0.0.1", reader.DataPort, "Finish")
+                    Assert.Equal(ReaderConnectionStates.ConnectionError, conn.ReaderConnectionState)
                 Finally
                     conn.Disconnect()
                 End Try
